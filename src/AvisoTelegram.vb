@@ -245,6 +245,50 @@ Public Module AvisoTelegram
         Return String.Join(vbLf, l)
     End Function
 
+    ''' <summary>
+    ''' Corte de caja (entrega de efectivo): de dónde sale lo que debe haber,
+    ''' lo entregado, lo que se queda de fondo y si cuadró, faltó o sobró.
+    ''' </summary>
+    Public Function DeEntregaDeEfectivo(corteId As Integer, entrega As String,
+                                        debeHaber As Decimal, entregado As Decimal,
+                                        quedaEnCaja As Decimal, diferencia As Decimal,
+                                        cobros As Decimal, ingresos As Decimal, gastos As Decimal,
+                                        fondoAnterior As Decimal,
+                                        usuario As String, cuando As Date) As String
+
+        ' gastos already comes negative, so the four lines above the separator add up to
+        ' debeHaber. diferencia is entregado + quedaEnCaja - debeHaber: negative is a shortfall.
+        Dim l As New List(Of String) From {
+            "💵 <b>CORTE DE CAJA #" & corteId.ToString() & "</b>",
+            "<i>Ya está sellado: ese efectivo quedó entregado.</i>",
+            "",
+            "Entregó <b>" & Esc(entrega) & "</b>",
+            "",
+            Bloque({
+                Renglon("Quedaba", fondoAnterior.ToString("#,##0.00")),
+                Renglon("Cobros", cobros.ToString("#,##0.00")),
+                Renglon("Ingresos", ingresos.ToString("#,##0.00")),
+                Renglon("Gastos", gastos.ToString("#,##0.00")),
+                Separador(),
+                Renglon("Debe haber", debeHaber.ToString("#,##0.00")),
+                Renglon("Entregado", entregado.ToString("#,##0.00")),
+                Renglon("Se queda", quedaEnCaja.ToString("#,##0.00"))
+            }),
+            ""
+        }
+
+        If diferencia = 0D Then
+            l.Add("✅ <b>Cuadra.</b>")
+        ElseIf diferencia < 0D Then
+            l.Add("⚠️ <b>FALTAN " & Pesos(-diferencia) & "</b>")
+        Else
+            l.Add("⚠️ <b>SOBRAN " & Pesos(diferencia) & "</b>")
+        End If
+        l.Add(Firma(usuario, cuando))
+
+        Return String.Join(vbLf, l)
+    End Function
+
 #End Region
 
 End Module

@@ -30,7 +30,7 @@ Public Module BajaBitacora
         ' on it already existing.
         If SoloConsulta Then Exit Sub
         If _verificado AndAlso Not forzar Then Exit Sub
-        Ejecutar(conn,
+        Datos.Ejecutar(conn,
             "
             CREATE TABLE IF NOT EXISTS `baja_bitacora` (
                 `id` int NOT NULL AUTO_INCREMENT,
@@ -70,7 +70,7 @@ Public Module BajaBitacora
                               automatica As Boolean) As Integer
         Asegurar(conn)
 
-        Ejecutar(conn,
+        Datos.Ejecutar(conn,
             "INSERT INTO baja_bitacora
                 (cliente_id_original, archivo_id, nombre, comunidad, ip, mac, fecha, usuario,
                  automatica, motivo, periodos, adeudo, pendiente)
@@ -105,7 +105,7 @@ Public Module BajaBitacora
 
         ' Every archive row is copied without a pendiente and with periodos left NULL. An empty or
         ' NULL usuario_baja becomes '(antes)'.
-        Ejecutar(conn,
+        Datos.Ejecutar(conn,
             "
             INSERT INTO baja_bitacora
                 (cliente_id_original, archivo_id, nombre, comunidad, ip, mac, fecha, usuario,
@@ -134,7 +134,7 @@ Public Module BajaBitacora
                              Parametros(New Object() {"@folio", archivoId}), 0) = 0 Then
                 ' If the folio does not exist in cliente_archivo, the SELECT returns nothing and
                 ' no row is created, without raising an error.
-                Ejecutar(conn,
+                Datos.Ejecutar(conn,
                     "
                     INSERT INTO baja_bitacora
                         (cliente_id_original, archivo_id, nombre, comunidad, ip, mac, fecha,
@@ -151,7 +151,7 @@ Public Module BajaBitacora
 
             ' Ya existe: este paso vuelve a quedar pendiente (si antes se
             ' había marcado como hecho, aquí se reabre).
-            Ejecutar(conn,
+            Datos.Ejecutar(conn,
                 "UPDATE baja_bitacora
                         SET pendiente = NULLIF(@pendiente, ''),
                             pendiente_resuelto = NULL, resuelto_por = NULL
@@ -169,7 +169,7 @@ Public Module BajaBitacora
             Asegurar(conn)
             ' Only pendiente_resuelto is checked, so rows with an empty or NULL pendiente are also
             ' stamped. Rows that were already resolved keep their first date, user and note.
-            Ejecutar(conn,
+            Datos.Ejecutar(conn,
                 "UPDATE baja_bitacora
                     SET pendiente_resuelto = @ahora, resuelto_por = @usuario, nota = @nota
                   WHERE archivo_id = @folio AND pendiente_resuelto IS NULL",
@@ -189,7 +189,7 @@ Public Module BajaBitacora
         Try
             Using conn As MySqlConnection = AbrirConexion()
                 Asegurar(conn)
-                Dim t As DataTable = Consultar(conn,
+                Dim t As DataTable = Datos.Consultar(conn,
                     "SELECT COALESCE(pendiente,'') AS pendiente, pendiente_resuelto,
                             COALESCE(resuelto_por,'') AS quien
                        FROM baja_bitacora WHERE archivo_id = @folio LIMIT 1",
@@ -222,7 +222,7 @@ Public Module BajaBitacora
             Asegurar(conn)
             ' DATEDIFF counts calendar days up to the server's NOW(), not elapsed hours. The
             ' oldest baja comes first.
-            Return Consultar(conn,
+            Return Datos.Consultar(conn,
                 "SELECT id, fecha, nombre, comunidad, ip, mac, pendiente, motivo,
                         periodos, adeudo,
                         DATEDIFF(NOW(), fecha) AS dias
@@ -260,7 +260,7 @@ Public Module BajaBitacora
             Asegurar(conn)
             ' With soloPendientes, "pendiente <> ''" also drops rows where pendiente is NULL,
             ' because a comparison with NULL is never true.
-            Return Consultar(conn,
+            Return Datos.Consultar(conn,
                 "SELECT id, fecha, nombre, comunidad, ip, mac,
                         IF(automatica = 1, 'automática', 'a mano') AS como,
                         motivo, periodos, adeudo,
@@ -281,7 +281,7 @@ Public Module BajaBitacora
             Asegurar(conn)
             ' This matches by the bitácora id, not by the folio. A row that is already resolved
             ' keeps its first resolution.
-            Ejecutar(conn,
+            Datos.Ejecutar(conn,
                 "UPDATE baja_bitacora
                     SET pendiente_resuelto = @ahora, resuelto_por = @usuario, nota = @nota
                   WHERE id = @id AND pendiente_resuelto IS NULL",

@@ -29,7 +29,7 @@ Public Module CajaCorreccion
         ' of the cash-cut transaction. The notice is built from the full nombre and concepto,
         ' while those columns get them cut to 120 characters, and mensaje is stored uncut. fecha
         ' comes from the client clock and fecha_resolucion from the server's NOW().
-        Ejecutar(conn, tx,
+        Datos.Ejecutar(conn, tx,
                  "INSERT INTO caja_correccion
                 (fecha, usuario, movimiento_id, cliente_id, nombre, concepto, accion,
                  importe_antes, importe_despues, fecha_movimiento, motivo, estado,
@@ -49,7 +49,7 @@ Public Module CajaCorreccion
     ''' </summary>
     Public Function PorAvisar(conn As MySqlConnection) As DataTable
         ' This returns every row with avisado 0, oldest fecha first, with no limit.
-        Return Consultar(conn,
+        Return Datos.Consultar(conn,
                          "SELECT id, fecha, usuario, movimiento_id, cliente_id, nombre, concepto, accion,
                     importe_antes, importe_despues, fecha_movimiento, motivo, mensaje
                FROM caja_correccion WHERE avisado = 0 ORDER BY fecha", Nothing)

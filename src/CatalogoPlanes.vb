@@ -15,7 +15,7 @@ Public Module CatalogoPlanes
         ' column already being there.
         If SoloConsulta OrElse _verificado Then Return
 
-        Ejecutar(conn, "
+        Datos.Ejecutar(conn, "
             CREATE TABLE IF NOT EXISTS `plan_servicio` (
                 `id` int NOT NULL AUTO_INCREMENT,
                 `nombre` varchar(60) NOT NULL,
@@ -31,7 +31,7 @@ Public Module CatalogoPlanes
         ' ADD COLUMN fails if the column already exists, so information_schema is checked first to
         ' keep this step repeatable.
         If Not ExisteColumna(conn, "cliente", "plan_id") Then
-            Ejecutar(conn, "ALTER TABLE `cliente` ADD COLUMN `plan_id` int DEFAULT NULL COMMENT 'Plan contratado'", Nothing)
+            Datos.Ejecutar(conn, "ALTER TABLE `cliente` ADD COLUMN `plan_id` int DEFAULT NULL COMMENT 'Plan contratado'", Nothing)
         End If
 
         ' INSERT IGNORE skips on uq_plan_nombre, so edited prices survive. A seed plan that was
@@ -51,7 +51,7 @@ Public Module CatalogoPlanes
                 ("Empresarial", 1200D, "15M", "15M")}
 
         For Each t In semilla
-            Ejecutar(conn, "INSERT IGNORE INTO plan_servicio (nombre, tarifa, velocidad_subida, velocidad_bajada, activo)
+            Datos.Ejecutar(conn, "INSERT IGNORE INTO plan_servicio (nombre, tarifa, velocidad_subida, velocidad_bajada, activo)
                  VALUES (@nombre, @tarifa, @subida, @bajada, 1)",
                      Parametros("@nombre", t.Item1, "@tarifa", t.Item2,
                                 "@subida", t.Item3, "@bajada", t.Item4))
@@ -63,7 +63,7 @@ Public Module CatalogoPlanes
         Using conn = AbrirConexion()
             Asegurar(conn)
 
-            Return Consultar(conn,
+            Return Datos.Consultar(conn,
                 "SELECT id, nombre, tarifa, velocidad_subida, velocidad_bajada, activo, notas
                  FROM plan_servicio" & If(soloActivos, " WHERE activo = 1", "") & " ORDER BY tarifa", Nothing)
         End Using
@@ -80,7 +80,7 @@ Public Module CatalogoPlanes
 
         ' Si el cliente ya tiene asignado un plan que ya no se vende, ese se
         ' sigue mostrando aunque esté inactivo.
-        Dim tabla = Consultar(conn,
+        Dim tabla = Datos.Consultar(conn,
             "SELECT id, nombre, tarifa, velocidad_subida, velocidad_bajada
              FROM plan_servicio
              WHERE activo = 1 OR id = @actual
@@ -119,7 +119,7 @@ Public Module CatalogoPlanes
         If id <= 0 Then Return Nothing
 
         Asegurar(conn)
-        Dim tabla = Consultar(conn,
+        Dim tabla = Datos.Consultar(conn,
             "SELECT id, nombre, tarifa, velocidad_subida, velocidad_bajada
              FROM plan_servicio WHERE id = @id",
             Parametros("@id", id))
@@ -147,13 +147,13 @@ Public Module CatalogoPlanes
             ' Only a positive id updates; any other value inserts a new plan. A repeated name
             ' throws on uq_plan_nombre in both branches, because neither uses IGNORE.
             If id > 0 Then
-                Ejecutar(conn, "UPDATE plan_servicio SET nombre=@nombre, tarifa=@tarifa, velocidad_subida=@subida,
+                Datos.Ejecutar(conn, "UPDATE plan_servicio SET nombre=@nombre, tarifa=@tarifa, velocidad_subida=@subida,
                                               velocidad_bajada=@bajada, activo=@activo, notas=@notas
                      WHERE id=@id",
                          Parametros("@nombre", nombre, "@tarifa", tarifa, "@subida", subida, "@bajada", bajada,
                                     "@activo", If(activo, 1, 0), "@notas", notas, "@id", id))
             Else
-                Ejecutar(conn, "INSERT INTO plan_servicio (nombre, tarifa, velocidad_subida, velocidad_bajada, activo, notas)
+                Datos.Ejecutar(conn, "INSERT INTO plan_servicio (nombre, tarifa, velocidad_subida, velocidad_bajada, activo, notas)
                      VALUES (@nombre, @tarifa, @subida, @bajada, @activo, @notas)",
                          Parametros("@nombre", nombre, "@tarifa", tarifa, "@subida", subida, "@bajada", bajada,
                                     "@activo", If(activo, 1, 0), "@notas", notas))
@@ -175,13 +175,13 @@ Public Module CatalogoPlanes
                 Parametros("@id", id), 0)
 
             If enUso > 0 Then
-                Ejecutar(conn, "UPDATE plan_servicio SET activo = 0 WHERE id = @id",
+                Datos.Ejecutar(conn, "UPDATE plan_servicio SET activo = 0 WHERE id = @id",
                          Parametros("@id", id))
                 Return $"El plan tiene {enUso} cliente(s) asignados, así que se desactivó en vez de borrarse."
             End If
 
             ' A nonexistent id deletes nothing but still reports success.
-            Ejecutar(conn, "DELETE FROM plan_servicio WHERE id = @id",
+            Datos.Ejecutar(conn, "DELETE FROM plan_servicio WHERE id = @id",
                      Parametros("@id", id))
             Return "Plan eliminado."
         End Using
@@ -196,13 +196,13 @@ Public Module CatalogoPlanes
 
         ' Only plan_id is cleared; the client's fee and speeds stay as they were.
         If plan Is Nothing OrElse plan.Id = 0 Then
-            Ejecutar(conn, "UPDATE cliente SET plan_id = NULL WHERE id = @id",
+            Datos.Ejecutar(conn, "UPDATE cliente SET plan_id = NULL WHERE id = @id",
                      Parametros("@id", clienteId))
             Return
         End If
 
         ' The client's fee is overwritten with the catalog fee, so any custom price is lost.
-        Ejecutar(conn, "UPDATE cliente
+        Datos.Ejecutar(conn, "UPDATE cliente
                 SET plan_id = @plan, cantidad = @tarifa,
                     velocidad_subida = @subida, velocidad_bajada = @bajada
               WHERE id = @id",
@@ -221,7 +221,7 @@ Public Module CatalogoPlanes
             ' Solo se asigna por tarifa si el plan es inequívoco. Si dos planes
             ' activos comparten precio, no se puede adivinar cuál le tocó al
             ' cliente, así que eso se revisa caso por caso.
-            Return Ejecutar(conn,
+            Return Datos.Ejecutar(conn,
                 "UPDATE cliente c
                    JOIN (SELECT tarifa, MIN(id) AS id
                            FROM plan_servicio
@@ -246,7 +246,7 @@ Public Module CatalogoPlanes
             ' plan" wins over everything else. TRONKAL clients skip the price check but still get
             ' the speed check. COALESCE to 0 keeps NOT IN from yielding NULL for a client with no
             ' type. Speeds read download/upload, so Básico shows "5M/1M".
-            Return Consultar(conn,
+            Return Datos.Consultar(conn,
                 "SELECT c.id, c.nombre, COALESCE(com.descripcion,'') AS comunidad,
                         COALESCE(p.nombre,'(fuera de catálogo)') AS plan_servicio,
                         c.cantidad AS tarifa,

@@ -939,7 +939,7 @@ Partial Public Class CierreInstalacion
     Private Function CuentaDelRouter(macNormalizada As String) As String
         ' An empty result here makes the UPDATE keep the previous usuario_mk.
         If macNormalizada = "" Then Return ""
-        Return If(MikrotikConfiguracion.Modo = ModoMikrotik.Hotspot AndAlso
+        Return If(MikrotikConfiguracion.Modo = MikrotikConfiguracion.ModoOperacion.Hotspot AndAlso
                   MikrotikConfiguracion.UsuarioHotspotEsMac, macNormalizada, "")
     End Function
 

@@ -149,7 +149,7 @@ Public Module CorteAdeudo
         Dim mkUser = Convert.ToString(fila("usuario_mk")).Trim()
         ' The value is trimmed, so a router user of only spaces counts as not captured.
         If mkUser <> "" Then Return mkUser
-        If MikrotikConfiguracion.Modo = TipoInstalacionMikrotik.Hotspot AndAlso
+        If MikrotikConfiguracion.Modo = MikrotikConfiguracion.ModoOperacion.Hotspot AndAlso
            MikrotikConfiguracion.UsuarioHotspotEsMac Then
             Dim mac = MikrotikServicio.NormalizarMac(Convert.ToString(fila("mac")))
             If mac <> "" Then Return mac

@@ -295,11 +295,14 @@ Public NotInheritable Class CorteEntrega
     ' El DataTable que sale de aqui se ata tal cual a los grids; los
     ' nombres de columna son los que ve la UI.
     Public Shared Function Historial(ByVal conn As MySqlConnection) As DataTable
+        ' Un COLABORADOR sólo alcanza el periodo de cobros en curso; NULL = sin tope.
+        Dim desde As Object = If(Sesion.EsColaborador, CObj(PerfilesUsuario.InicioDelPeriodoActual()), Nothing)
         Return Datos.Consultar(conn,
             "SELECT id AS corte, fecha, COALESCE(entrega, '') AS entrega, usuario AS recibio,
                     fondo_anterior, cobros_efectivo, ingresos, gastos, debe_haber,
                     entregado, queda_en_caja, diferencia, COALESCE(nota, '') AS nota, es_arranque
-               FROM caja_entrega ORDER BY id DESC", Nothing)
+               FROM caja_entrega WHERE @desde IS NULL OR fecha >= @desde ORDER BY id DESC",
+            Datos.Parametros("@desde", desde))
     End Function
 
     Public Shared Function QuienesEntregan(ByVal conn As MySqlConnection) As String()

@@ -55,7 +55,7 @@ Public Module EquipoBitacora
     Public Sub Asegurar(conn As MySqlConnection, Optional forzar As Boolean = False)
         If SoloConsulta Then Exit Sub
         If _verificado AndAlso Not forzar Then Exit Sub
-        Ejecutar(conn,
+        Datos.Ejecutar(conn,
             "
             CREATE TABLE IF NOT EXISTS `equipo_bitacora` (
                 `id` int NOT NULL AUTO_INCREMENT,
@@ -105,7 +105,7 @@ Public Module EquipoBitacora
 
             Asegurar(conn)
 
-            Ejecutar(conn,
+            Datos.Ejecutar(conn,
                 "
                 INSERT INTO equipo_bitacora
                     (mac, fecha, movimiento, cliente_id, cliente_nombre, comunidad, ip,
@@ -153,7 +153,7 @@ Public Module EquipoBitacora
     Public Function HistorialDe(conn As MySqlConnection, mac As String) As DataTable
         Asegurar(conn)
         ' When two movements share the same second, the higher id is treated as the later one.
-        Return Consultar(conn,
+        Return Datos.Consultar(conn,
             "SELECT fecha, movimiento, cliente_nombre, comunidad, ip, marca, modelo,
                     usuario, nota
                FROM equipo_bitacora
@@ -173,7 +173,7 @@ Public Module EquipoBitacora
         ' latest movement matches, not any earlier one. Passing Nothing also counts as "" and
         ' means no filter.
         Dim filtro As String = If(soloMovimiento = "", "", " WHERE b.movimiento = @mov")
-        Return Consultar(conn,
+        Return Datos.Consultar(conn,
             "SELECT b.mac, b.fecha, b.movimiento, b.cliente_nombre, b.comunidad, b.ip,
                     b.marca, b.modelo, b.usuario, b.nota
                FROM equipo_bitacora b
@@ -203,7 +203,7 @@ Public Module EquipoBitacora
         ' Any error returns "", the same as a mac with no history.
         Try
             Asegurar(conn)
-            Dim t As DataTable = Consultar(conn,
+            Dim t As DataTable = Datos.Consultar(conn,
                 "SELECT fecha, movimiento, COALESCE(cliente_nombre,'') AS quien
                    FROM equipo_bitacora WHERE mac = @mac
                   ORDER BY fecha DESC, id DESC LIMIT 1",

@@ -326,7 +326,7 @@ Public Class EquiposCliente
         Dim cuenta = ""
         ' The router account is replaced by the MAC only in hotspot mode with MAC-based users.
         ' Otherwise the empty value makes the SQL IF keep the current usuario_mk.
-        If mac <> "" AndAlso MikrotikConfiguracion.Modo = MikrotikModo.Hotspot AndAlso MikrotikConfiguracion.UsuarioHotspotEsMac Then
+        If mac <> "" AndAlso MikrotikConfiguracion.Modo = MikrotikConfiguracion.ModoOperacion.Hotspot AndAlso MikrotikConfiguracion.UsuarioHotspotEsMac Then
             cuenta = mac
         End If
         Datos.Ejecutar(conn,

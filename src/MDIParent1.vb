@@ -32,11 +32,11 @@ Public Class MDIParent1
 
     Private Sub ToolStripButton1_Click(sender As Object, e As EventArgs) Handles ToolStripButton1.Click
         ' Same permission key and form as the Pagos row in Reportes.
-        Sesion.AbrirFormularioConPermiso("repCorte", New repCorte(), Me)
+        Sesion.AbrirFormularioConPermiso("repCorte", New EntregaEfectivo(), Me)
     End Sub
 
     Private Sub PagosToolStripMenuItem1_Click(sender As Object, e As EventArgs) Handles PagosToolStripMenuItem1.Click
-        Sesion.AbrirFormularioConPermiso("repCorte", New repCorte(), Me)
+        Sesion.AbrirFormularioConPermiso("repCorte", New EntregaEfectivo(), Me)
     End Sub
 
 

@@ -70,6 +70,12 @@ Public Class Principal
         ' _inicializando blocks that, so only the explicit load on the next line runs.
         CargarComboComunidad()
         CargarClientes("", "", True)
+        ' Pestaña «Clientes Soluciones»: la columna 0 (idcliente) es la que leen Button6 y el doble clic.
+        Try
+            DataGridView2.DataSource = Datos.Consultar("SELECT idcliente, nombre, telefono, celular, ciudad FROM clientesn ORDER BY nombre")
+        Catch ex As Exception
+            MsgBox("Error al cargar clientes de Soluciones: " & ex.Message)
+        End Try
 
         _inicializando = False
 

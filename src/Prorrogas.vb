@@ -43,7 +43,7 @@ Public Module Prorrogas
         ' When SoloConsulta is set, nothing is created.
         If SoloConsulta Then Return
         ' Can run on every call. An existing table is left as is, even if its columns differ.
-        Ejecutar(conn, "
+        Datos.Ejecutar(conn, "
             CREATE TABLE IF NOT EXISTS `prorroga_pago` (
                 `id` int NOT NULL AUTO_INCREMENT,
                 `cliente_id` int NOT NULL,
@@ -114,7 +114,7 @@ Public Module Prorrogas
                                  vigente.Value, baseFecha)
         Dim vence As Date = aPartir.AddDays(dias)
 
-        Ejecutar(conn, "INSERT INTO prorroga_pago (cliente_id, periodo, dias, fecha_otorga, vence, motivo, usuario)
+        Datos.Ejecutar(conn, "INSERT INTO prorroga_pago (cliente_id, periodo, dias, fecha_otorga, vence, motivo, usuario)
              VALUES (@cliente, @periodo, @dias, @ahora, @vence, @motivo, @usuario)",
             Parametros("@cliente", clienteId, "@periodo", CorteAdeudo.FechaCargoDelMes(fecha),
                        "@dias", dias, "@ahora", DateTime.Now, "@vence", vence,
@@ -124,7 +124,7 @@ Public Module Prorrogas
 
     Public Sub Cancelar(conn As MySqlConnection, id As Integer)
         ExigirBaseDeOperacion()
-        Ejecutar(conn, "UPDATE prorroga_pago
+        Datos.Ejecutar(conn, "UPDATE prorroga_pago
                 SET cancelada = 1, fecha_cancela = @ahora, usuario_cancela = @usuario
               WHERE id = @id AND cancelada = 0",
             Parametros("@ahora", DateTime.Now, "@usuario", NombreUsuarioActual, "@id", id))
@@ -132,7 +132,7 @@ Public Module Prorrogas
 
     Public Function Vigentes(conn As MySqlConnection, Optional hoy As Date? = Nothing) As DataTable
         Dim fecha As Date = If(hoy, Date.Today).Date
-        Return Consultar(conn, "SELECT pr.id, pr.cliente_id, c.nombre AS cliente,
+        Return Datos.Consultar(conn, "SELECT pr.id, pr.cliente_id, c.nombre AS cliente,
                     COALESCE(com.descripcion,'') AS comunidad,
                     pr.dias, pr.fecha_otorga, pr.vence,
                     DATEDIFF(pr.vence, @hoy) AS le_quedan,

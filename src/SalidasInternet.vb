@@ -107,7 +107,7 @@ Public Module SalidasInternet
             End If
 
             Dim dePorDestino As Dictionary(Of String, SalidaInternet) = LeerRutasPorDefecto(ssh.ExecuteCommand("/ip route print terse without-paging where dst-address=0.0.0.0/0"))
-            Dim conInternet As Integer = dePorDestino.Values.Count(Function(s) s.ConInternet)
+            Dim conInternet As Integer = Enumerable.Count(dePorDestino.Values, Function(s) s.ConInternet)
             registro.AppendLine($"Balanceador {hostBalanceador}: {dePorDestino.Count} salida(s) configurada(s), {conInternet} dando internet.")
             ssh.Disconnect()
             Return dePorDestino

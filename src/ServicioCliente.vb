@@ -80,7 +80,7 @@ Public Module ServicioCliente
     Private Function IdentificadorDe(aparato As EquipoCliente) As String
         ' Returns the IP as stored; an empty IP makes the device skipped.
         If MikrotikConfiguracion.IdentificadorEsIP(MikrotikConfiguracion.Modo) Then Return aparato.Ip
-        If MikrotikConfiguracion.Modo = ServicioPlataformaModoConfig.Hotspot _
+        If MikrotikConfiguracion.Modo = MikrotikConfiguracion.ModoOperacion.Hotspot _
            AndAlso MikrotikConfiguracion.UsuarioHotspotEsMac Then
             Return MikrotikServicio.NormalizarMac(aparato.Mac)
         End If

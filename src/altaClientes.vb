@@ -136,7 +136,7 @@ Public Class altaClientes
         If darDeAltaEnRouter Then
             ' The comment sent to the router is the community plus the name, trimmed. With an
             ' empty community and the name "Ana", it is just "Ana", with no leading space.
-            altaEnElRouter = DarDeAltaEnRouter(clienteId,
+            altaEnElRouter = Me.DarDeAltaEnRouter(clienteId,
                                                $"{comunidad} {TextBox1.Text.Trim()}".Trim(),
                                                ip, mac, plan)
         End If
@@ -269,7 +269,7 @@ Public Class altaClientes
     ''' </summary>
     Private Function CuentaDelRouter(ByVal macNormalizada As String) As String
         If macNormalizada = "" Then Return ""
-        If MikrotikConfiguracion.Modo = TipoAutenticacionMikrotik.Hotspot AndAlso
+        If MikrotikConfiguracion.Modo = MikrotikConfiguracion.ModoOperacion.Hotspot AndAlso
            MikrotikConfiguracion.UsuarioHotspotEsMac Then
             Return macNormalizada
         End If

@@ -104,11 +104,11 @@ Public Class altainventario
     End Sub
 
     Private Sub Cargar()
-        Dim datos As DataTable = Datos.Consultar(
+        Dim datos As DataTable = SistemaAdministrativo.Datos.Consultar(
             "SELECT codigo, descripcion, id_familia, id_provedor, ubicacion_id, estado_fisico,
                     noserie, mac, por_cantidad, existencia, costo, fecha_compra, observaciones
              FROM inventarios WHERE id = @id",
-            Datos.Parametros("@id", _id))
+            SistemaAdministrativo.Datos.Parametros("@id", _id))
 
         ' The exception reaches the Load handler, which shows the message and closes the form.
         If datos.Rows.Count = 0 Then Throw New InvalidOperationException("Ese artículo ya no está en el inventario.")

@@ -57,7 +57,7 @@ Partial Public Class contratoPlantilla
         ' Items are added in the same order as PlantillaContrato.Marcadores, so the list index is
         ' also the array index that InsertarMarcador uses.
         For Each marcador In PlantillaContrato.Marcadores
-            lista.Items.Add($"{marcador.Nombre}  —  {marcador.Quien}")
+            lista.Items.Add($"{marcador.Clave}  —  {marcador.Etiqueta}")
         Next
         AddHandler lista.DoubleClick, Sub() InsertarMarcador(lista.SelectedIndex)
 
@@ -158,7 +158,7 @@ Partial Public Class contratoPlantilla
         ' read-only box gets nothing inserted.
         If indice < 0 OrElse indice >= PlantillaContrato.Marcadores.Length OrElse cajaTexto.ReadOnly Then Exit Sub
 
-        Dim nombre = PlantillaContrato.Marcadores(indice).Nombre
+        Dim nombre = PlantillaContrato.Marcadores(indice).Clave
         Dim posicion = cajaTexto.SelectionStart
         ' The name goes in at the caret and does not replace selected text. Assigning Text resets
         ' the caret, so it is placed back right after the inserted name.

@@ -169,7 +169,7 @@ Partial Public Class corteMensual
             DesmarcarSinIdentificador()
 
             Dim totalAdeudo = morosos.Sum(Function(m) m.Adeudo)
-            Dim sinIdentificador = morosos.Count(Function(m) String.IsNullOrWhiteSpace(m.Identificador))
+            Dim sinIdentificador = Enumerable.Count(morosos, Function(m) String.IsNullOrWhiteSpace(m.Identificador))
             Dim notaProrroga = If(conProrroga > 0,
                 $" {conProrroga} más quedaron fuera por prórroga vigente (Red › Prórrogas de pago).", "")
 

@@ -332,7 +332,7 @@ Public Class diagnosticoCliente
 
         Dim usuario As String = Convert.ToString(fila("usuario_mk")).Trim()
         If usuario <> "" Then Return usuario
-        If MikrotikConfiguracion.Modo = TipoEnlace.Hotspot AndAlso MikrotikConfiguracion.UsuarioHotspotEsMac Then
+        If MikrotikConfiguracion.Modo = MikrotikConfiguracion.ModoOperacion.Hotspot AndAlso MikrotikConfiguracion.UsuarioHotspotEsMac Then
             Dim mac As String = MikrotikServicio.NormalizarMac(Convert.ToString(fila("mac")))
             ' If the MAC normalizes to empty, the IP is used as the last resort.
             If mac <> "" Then Return mac

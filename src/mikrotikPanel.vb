@@ -261,7 +261,7 @@ Partial Public Class mikrotikPanel
         End If
         Dim usuario As String = TextoDe(fila, "usuario_mk", "")
         If usuario <> "" Then Return usuario
-        If MikrotikConfiguracion.Modo = ModoConexion.Hotspot AndAlso MikrotikConfiguracion.UsuarioHotspotEsMac Then
+        If MikrotikConfiguracion.Modo = MikrotikConfiguracion.ModoOperacion.Hotspot AndAlso MikrotikConfiguracion.UsuarioHotspotEsMac Then
             Dim mac As String = MikrotikServicio.NormalizarMac(TextoDe(fila, "mac", ""))
             If mac <> "" Then Return mac
         End If

@@ -713,7 +713,7 @@ Public Class modClientes
 
         'en modo hotspot con usuario por MAC, la cuenta del cliente es su MAC
         Dim cuentaNueva As String = ""
-        If macNormalizada <> "" AndAlso MikrotikConfiguracion.Modo = VelocidadCorte.Hotspot AndAlso
+        If macNormalizada <> "" AndAlso MikrotikConfiguracion.Modo = MikrotikConfiguracion.ModoOperacion.Hotspot AndAlso
            MikrotikConfiguracion.UsuarioHotspotEsMac Then
             ' Only set in hotspot mode with MAC-based users. An empty value keeps usuario_mk as it
             ' was.

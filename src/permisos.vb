@@ -142,7 +142,7 @@ Public Class permisos
     Private Sub CargarFormulariosConPermisos(ByVal idUsuario As Integer)
         Try
             ' La consulta trae todas las pantallas; "tiene_permiso" refleja el permiso guardado
-            Dim dt = Consultar("SELECT f.id, f.nombre_formulario, f.descripcion,
+            Dim dt = Datos.Consultar("SELECT f.id, f.nombre_formulario, f.descripcion,
                             IF(p.puede_abrir IS NULL, 0, 1) AS tiene_permiso
                      FROM formularios f
                      LEFT JOIN permisos p ON f.id = p.formulario_id AND p.usuario_id = @idUsuario
@@ -203,7 +203,7 @@ Public Class permisos
 
     Private Sub CargarComboUsuarios()
         Try
-            Dim dt = Consultar("SELECT id, nombre FROM usuarios ORDER BY nombre")
+            Dim dt = Datos.Consultar("SELECT id, nombre FROM usuarios ORDER BY nombre")
             With ComboBox1
                 .DataSource = dt
                 .DisplayMember = "nombre"
@@ -263,7 +263,7 @@ Public Class permisos
                 sql = "DELETE FROM permisos WHERE usuario_id = @idUsuario AND formulario_id = @idFormulario"
             End If
 
-            Ejecutar(sql, Parametros("@idUsuario", idUsuario, "@idFormulario", idFormulario))
+            Datos.Ejecutar(sql, Parametros("@idUsuario", idUsuario, "@idFormulario", idFormulario))
         Catch ex As Exception
             MessageBox.Show(Me, "Error al guardar permiso: " & ex.Message)
         End Try
