@@ -86,7 +86,15 @@ Public Module ActualizadorApp
         End Try
 
         ' The product name is appended with no separator, so the base URL must end in a slash.
-        Dim solicitud As HttpWebRequest = CType(WebRequest.Create(UrlDelManifiesto & Producto), HttpWebRequest)
+        ' La tabla configuracion (clave url_actualizacion) puede apuntar el manifiesto a otro servidor.
+        Dim base As String = UrlDelManifiesto
+        Try
+            Using cn = Datos.AbrirConexion()
+                base = ConfiguracionSistema.Leer(cn, "url_actualizacion", UrlDelManifiesto)
+            End Using
+        Catch
+        End Try
+        Dim solicitud As HttpWebRequest = CType(WebRequest.Create(base & Producto), HttpWebRequest)
         solicitud.Method = "GET"
         ' The 8 s limit applies to getting the response and to each read. This runs on a pool
         ' thread, so blocking is acceptable.

@@ -728,9 +728,9 @@ Public Class MikrotikServicio
         If Not Conectado Then Return resultado
 
         Dim respuesta As String = Ejecutar(
-            ":foreach x in=[/ip hotspot user find] do={:put ([/ip hotspot user get $x name].""," &
-            ".[:tostr [/ip hotspot user get $x bytes-in]].""," &
-            ".[:tostr [/ip hotspot user get $x bytes-out]].""," &
+            ":foreach x in=[/ip hotspot user find] do={:put ([/ip hotspot user get $x name]."",""" &
+            ".[:tostr [/ip hotspot user get $x bytes-in]]."",""" &
+            ".[:tostr [/ip hotspot user get $x bytes-out]]."",""" &
             ".[:tostr [/ip hotspot user get $x uptime]])}")
         ' Sin esto, un error del router se tomaría como líneas mal partidas y se
         ' silenciaría.

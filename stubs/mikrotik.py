@@ -437,11 +437,6 @@ class Interprete:
                 self.vars[var] = x
                 self.correr_bloque(ops["do"][1], ruta)
             return None
-        if nombre in ("local", "global", "set"):
-            par = piezas[0]
-            if par[0] == "kv":
-                self.vars[par[1]] = self.valor(par[3], ruta)
-            return None
         raise ErrorRouter("bad command name %s (line 1 column 1)" % nombre)
 
     # ---- comandos sobre menús
@@ -485,10 +480,6 @@ class Interprete:
             if verbo == "print":
                 self.salida.append("  name: " + eq.identidad)
                 return None
-            if verbo == "set":
-                eq.identidad = dict((k, v) for k, _, v in pares).get("name", eq.identidad)
-                self.cambio = True
-                return None
         if menu == "system resource" and verbo == "print":
             self.salida.extend(clave_valor(self.recursos()))
             return None
@@ -516,9 +507,6 @@ class Interprete:
             if numeros is not None:
                 elegidos = set(self.ids(menu, numeros))
                 filas = [r for r in filas if r[".id"] in elegidos]
-            if "count-only" in sueltas:
-                self.salida.append(str(len(filas)))
-                return None
             self.salida.extend(imprimir(menu, filas, "terse" if "terse" in sueltas else "detail"))
             return None
         if verbo == "add":
@@ -535,8 +523,6 @@ class Interprete:
         cambios = {}
         if verbo == "set":
             cambios = dict((k, v) for k, _, v in pares)
-        elif verbo in ("disable", "enable"):
-            cambios = {"disabled": "yes" if verbo == "disable" else "no"}
         elif verbo == "make-static" and menu == "ip dhcp-server lease":
             cambios = {"dynamic": "no"}
         elif verbo == "reset-counters" and menu == "ip hotspot user":

@@ -38,12 +38,15 @@ def ejecutar(sql, *valores):
 
 class Manejador(BaseHTTPRequestHandler):
     lector = False
+    protocol_version = "HTTP/1.1"  # contesta "100 Continue", que el cliente de .NET espera antes de mandar el cuerpo
 
     def responder(self, codigo, datos, tipo="application/json; charset=utf-8"):
         cuerpo = datos if isinstance(datos, bytes) else json.dumps(datos, ensure_ascii=False).encode("utf-8")
         self.send_response(codigo)
         self.send_header("Content-Type", tipo)
         self.send_header("Content-Length", str(len(cuerpo)))
+        self.send_header("Connection", "close")
+        self.close_connection = True
         if codigo == 401:
             self.send_header("WWW-Authenticate", 'Basic realm="wisp"')
         self.end_headers()
