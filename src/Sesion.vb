@@ -137,6 +137,10 @@ Module Sesion
         If variables.SoloConsulta Then Exit Sub
         For Each f As (Nombre As String, Descripcion As String) In CatalogoFormularios.Formularios
             Try
+                ' Con la conexión por omisión (filas encontradas), el INSERT de abajo también da 1
+                ' para un formulario que ya estaba igual; por eso se pregunta antes si es nuevo.
+                Dim esNuevo As Boolean = Datos.EscalarEntero(conn, "SELECT COUNT(*) FROM formularios WHERE nombre_formulario = @nombre",
+                                                             Datos.Parametros("@nombre", f.Nombre), 0) = 0
                 ' 1. Insertar o actualizar la descripción del formulario en la tabla principal
                 Dim actualizado As Integer
                 Using cmd As New MySqlCommand("INSERT INTO formularios (nombre_formulario, descripcion) VALUES (@nombre, @descripcion) ON DUPLICATE KEY UPDATE descripcion = VALUES(descripcion)", conn)
@@ -147,7 +151,7 @@ Module Sesion
                 End Using
 
                 ' 2. Si es un formulario nuevo en la BD, dale permiso al usuario actual
-                If actualizado = 1 AndAlso UsuarioActualID > 0 Then
+                If esNuevo AndAlso actualizado = 1 AndAlso UsuarioActualID > 0 Then
                     Dim formId As Long = 0
                     Using cmdId As New MySqlCommand("SELECT id FROM formularios WHERE nombre_formulario = @nombre", conn)
                         cmdId.Parameters.AddWithValue("@nombre", f.Nombre)

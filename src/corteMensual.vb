@@ -348,10 +348,11 @@ Partial Public Class corteMensual
 
             Dim notaFallidos = If(fallidos > 0,
                 " Los que fallaron quedaron pendientes y se reintentan al iniciar el sistema.", "")
+            ' The list is reloaded first: CargarMorosos writes its own status line, which would hide
+            ' the result of the cut.
+            CargarMorosos()
             MostrarEstado(
                 $"Corte terminado: {exitosos} cortado(s), {fallidos} con error.{notaFallidos}", fallidos > 0)
-
-            CargarMorosos()
         Catch ex As Exception
             ' If an exception stops the loop, clients already processed stay cut and logged. The
             ' remaining ones are neither cut nor queued.

@@ -60,6 +60,11 @@ Public Class pruAnt
             Dim server As String = ""
 
             For Each linea In lineas
+                ' RouterOS prints the comment on its own ";;; text" line, not as comment=.
+                If linea.Contains(";;;") Then
+                    If comment = "" Then comment = linea.Substring(linea.IndexOf(";;;") + 3).Trim()
+                    Continue For
+                End If
                 ' Each field keeps its first match within a block, so later lines in the same
                 ' block never overwrite it.
                 If linea.Contains("address=") AndAlso ip = "" Then
@@ -156,6 +161,7 @@ Public Class pruAnt
             ' Unlike the lease parser, a later matching line overwrites an earlier value in the
             ' same block.
             For Each linea In lineas
+                If linea.Contains(";;;") Then comentario = linea.Substring(linea.IndexOf(";;;") + 3).Trim() : Continue For
                 If linea.Contains("name=") Then usuario = ObtenerValorConEspacios(linea, "name=")
                 If linea.Contains("profile=") Then perfil = ExtraerValor(linea, "profile=")
                 If linea.Contains("address=") Then ip = ExtraerValor(linea, "address=")

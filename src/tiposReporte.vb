@@ -201,8 +201,10 @@ Partial Public Class tiposReporte
         Try
             ReporteTipos.Guardar(tipoSeleccionado, desc, orden, chkActivo.Checked, txtNotas.Text.Trim())
             ' tipoSeleccionado must be read before Cargar, which resets it to 0 through Limpiar.
-            lblEstado.Text = If(tipoSeleccionado > 0, "Tipo actualizado.", "Tipo agregado.")
+            Dim mensaje = If(tipoSeleccionado > 0, "Tipo actualizado.", "Tipo agregado.")
+            ' Cargar rebinds the grid, which selects a row and clears lblEstado: the message goes after it.
             Cargar()
+            lblEstado.Text = mensaje
         Catch ex As MySqlException When ex.Number = 1062
             MessageBox.Show(Me, $"Ya existe un tipo llamado '{desc}'.", "Tipos de reporte",
                             MessageBoxButtons.OK, MessageBoxIcon.Warning)
@@ -225,8 +227,8 @@ Partial Public Class tiposReporte
             Dim aviso = ReporteTipos.Eliminar(tipoSeleccionado)
             ' An empty return means the type was deleted. Any other text is shown exactly as
             ' returned.
-            lblEstado.Text = If(aviso = "", "Tipo eliminado.", aviso)
             Cargar()
+            lblEstado.Text = If(aviso = "", "Tipo eliminado.", aviso)
         Catch ex As Exception
             MessageBox.Show(Me, "No se pudo retirar: " & ex.Message, "Tipos de reporte",
                             MessageBoxButtons.OK, MessageBoxIcon.Error)

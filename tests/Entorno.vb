@@ -24,6 +24,11 @@ Public Module Entorno
         End Using
         Dim fallo = InicializadorBase.CrearBase(Servidor, Puerto, Usuario, Clave, nombre)
         Assert.Equal("", fallo)
+        ' The modules make their own tables once per process (flag _verificado): for a new database, again.
+        For Each tipo In GetType(Datos).Assembly.GetTypes()
+            Dim bandera = tipo.GetField("_verificado", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+            If bandera IsNot Nothing Then bandera.SetValue(Nothing, False)
+        Next
         variables.server = Servidor
         variables.puerto = Puerto
         variables.user = Usuario

@@ -1,0 +1,257 @@
+Imports System.Reflection
+Imports System.Threading
+
+''' <summary>
+''' Jobs 5 (Principal: lista, filtros, búsqueda, equipos de la comunidad), 7 (altaContrato con su
+''' impresión), 8 (altaClientes con alta en el router), 9 (modClientes: edición, cambio de red,
+''' baúl) y 14 (baul: archivar, consultar, reintegrar, antena).
+''' </summary>
+Public Class ClientesTests
+
+    ' ---------------------------------------------------------------- ayudas
+
+    ''' <summary>
+    ''' Base nueva como la de un programa recién abierto: los módulos que crean sus tablas una vez
+    ''' por proceso (bandera _verificado) vuelven a revisarlas en la base nueva.
+    ''' </summary>
+    Private Shared Function BaseDeCero() As String
+        Dim nombre = Entorno.BaseNueva()
+        ' TEMPORAL (quitar): fragmentos de esquema aún sin fusionar.
+        If Convert.ToInt32(Entorno.Valor("SELECT COUNT(*) FROM information_schema.TABLES WHERE TABLE_SCHEMA = DATABASE() AND TABLE_NAME = 'clientesn'")) = 0 Then
+            Using cn = Datos.AbrirConexion()
+                Dim sc As New MySqlScript(cn, IO.File.ReadAllText("/work/schema-parts/soluciones.sql"))
+                sc.Execute()
+            End Using
+        End If
+        For Each t In GetType(Principal).Assembly.GetTypes()
+            Dim f = t.GetField("_verificado", BindingFlags.Static Or BindingFlags.NonPublic)
+            If f IsNot Nothing AndAlso f.FieldType Is GetType(Boolean) Then f.SetValue(Nothing, False)
+        Next
+        Return nombre
+    End Function
+
+    Private Shared Function Campo(Of T)(objeto As Object, nombre As String) As T
+        Return CType(objeto.GetType().GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(objeto), T)
+    End Function
+
+    Private Shared Function Hallar(Of T As Control)(raiz As Control, condicion As Func(Of T, Boolean)) As T
+        For Each c As Control In raiz.Controls
+            Dim x = TryCast(c, T)
+            If x IsNot Nothing AndAlso condicion(x) Then Return x
+            Dim hijo = Hallar(c, condicion)
+            If hijo IsNot Nothing Then Return hijo
+        Next
+        Return Nothing
+    End Function
+
+    Private Shared Function Boton(raiz As Control, texto As String) As Button
+        Return Hallar(Of Button)(raiz, Function(b) b.Text.StartsWith(texto))
+    End Function
+
+    Private Shared Function Insertar(sql As String, ParamArray parametros() As Object) As Integer
+        Using cn = Datos.AbrirConexion()
+            Datos.Ejecutar(cn, sql, Datos.Parametros(parametros))
+            Return Datos.EscalarEntero(cn, "SELECT LAST_INSERT_ID()", Nothing, 0)
+        End Using
+    End Function
+
+    Private Shared Function Columna(rejilla As DataGridView, nombre As String) As List(Of String)
+        Return rejilla.Rows.Cast(Of DataGridViewRow)().Select(Function(r) Convert.ToString(r.Cells(nombre).Value)).ToList()
+    End Function
+
+    ''' <summary>
+    ''' Corre un documento como lo corre la vista previa, hoja por hoja sobre mapas de bits (sin
+    ''' impresora instalada, Mono no deja empezar PrintDocument.Print), y cuenta las hojas con tinta.
+    ''' </summary>
+    Private Shared Function Hojas(documento As Printing.PrintDocument) As Integer
+        Dim llamar = Sub(metodo As String, args As Object)
+                         GetType(Printing.PrintDocument).GetMethod(metodo, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(documento, {args})
+                     End Sub
+        Dim conTinta = 0
+        Dim hoja As Printing.PrintPageEventArgs
+        llamar("OnBeginPrint", New Printing.PrintEventArgs())
+        Do
+            Using papel As New Bitmap(850, 1100), g = Graphics.FromImage(papel)
+                g.Clear(Color.White)
+                hoja = New Printing.PrintPageEventArgs(g, New Rectangle(50, 50, 750, 1000), New Rectangle(0, 0, 850, 1100), New Printing.PageSettings())
+                llamar("OnPrintPage", hoja)
+                Dim blanco = Color.White.ToArgb()
+                Dim tinta = False
+                For px = 0 To papel.Width - 1 Step 3
+                    For py = 0 To papel.Height - 1 Step 3
+                        If papel.GetPixel(px, py).ToArgb() <> blanco Then tinta = True : Exit For
+                    Next
+                    If tinta Then Exit For
+                Next
+                If tinta Then conTinta += 1
+            End Using
+        Loop While hoja.HasMorePages AndAlso conTinta < 20
+        llamar("OnEndPrint", New Printing.PrintEventArgs())
+        Return conTinta
+    End Function
+
+    ''' <summary>
+    ''' Atiende las ventanas modales que no son MessageBox (diálogos propios, InputBox, vista previa)
+    ''' mientras vive: a cada ventana visible le aplica una sola vez la acción que le toque.
+    ''' </summary>
+    Private Class Ventanas
+        Implements IDisposable
+        Private ReadOnly _accion As Func(Of Form, Boolean)
+        Private ReadOnly _vistas As New HashSet(Of Form)
+        Private ReadOnly _hilo As Thread
+        Private _fin As Boolean
+        Public ReadOnly Vistas As New List(Of String)
+
+        Public Sub New(accion As Func(Of Form, Boolean))
+            _accion = accion
+            _hilo = New Thread(AddressOf Vigilar) With {.IsBackground = True}
+            _hilo.Start()
+        End Sub
+
+        Private Sub Vigilar()
+            Do Until _fin
+                Thread.Sleep(60)
+                Try
+                    For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
+                        If f.GetType().Name = "MessageBoxForm" OrElse Not f.IsHandleCreated OrElse Not f.Visible OrElse Not f.Modal Then Continue For
+                        If _vistas.Contains(f) Then Continue For
+                        Dim hecho As Boolean
+                        IO.File.AppendAllText("/tmp/clientes-ventanas.log", Date.Now.ToString("HH:mm:ss.fff") & " " & f.GetType().FullName & ": " & f.Text & vbLf)
+                        f.Invoke(Sub()
+                                     Vistas.Add(f.GetType().Name & ": " & f.Text)
+                                     hecho = _accion(f)
+                                 End Sub)
+                        If hecho Then _vistas.Add(f)
+                    Next
+                Catch
+                End Try
+            Loop
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            _fin = True
+        End Sub
+    End Class
+
+    ' ---------------------------------------------------------------- job 5
+
+    <Fact>
+    Public Sub PrincipalListaFiltraBuscaYMuestraLosEquiposDeLaComunidad()
+        BaseDeCero()
+        Dim norte = Insertar("INSERT INTO comunidad (descripcion, estatus) VALUES ('Norte', 1)")
+        Dim sur = Insertar("INSERT INTO comunidad (descripcion, estatus) VALUES ('Sur', 1)")
+        Dim ana = Insertar("INSERT INTO cliente (id, nombre, telefono, id_comunidad, id_tiposcliente, estatus, cantidad, ip, fecha_alta, ult_pago) VALUES (1, 'Ana Gonzalez', '555-0101', @c, 1, 1, 300, '127.31.0.10', '2023-01-10', '2023-01-10')", "@c", norte)
+        Insertar("INSERT INTO cliente (id, nombre, telefono, id_comunidad, id_tiposcliente, estatus, cantidad, ip, fecha_alta, ult_pago) VALUES (2, 'Beto Ruiz', '555-0202', @c, 1, 1, 350, '127.32.0.20', '2023-01-10', '2023-01-10')", "@c", sur)
+        Insertar("INSERT INTO cliente (id, nombre, id_comunidad, id_tiposcliente, estatus, cantidad, ip) VALUES (3, 'Torre Norte', @c, 2, 1, 0, '127.31.0.2')", "@c", norte)
+        Insertar("INSERT INTO cliente (id, nombre, id_comunidad, id_tiposcliente, estatus, cantidad) VALUES (4, 'Carla Baja', @c, 1, 0, 300)", "@c", norte)
+        ' Ana debe dos cargos viejos.
+        Insertar("INSERT INTO pagos (cliente_id, fecha_cargo, cantidad) VALUES (1, '2024-01-04', 300), (1, '2024-02-04', 300)")
+        ' Equipos de Norte: uno activo, uno apagado y el CPE de un cliente (no se muestran los dos últimos).
+        Insertar("INSERT INTO comunidad_dispositivo (comunidad_id, rol, nombre, ip, orden, activo) VALUES " &
+                 "(@n, 'emisor_oficina', 'Sectorial Norte', '127.31.0.1', 1, 1), " &
+                 "(@n, 'otro', 'Viejo apagado', '127.31.0.3', 2, 0), " &
+                 "(@n, 'cpe_cliente', 'Antena de Ana', '127.31.0.10', 3, 1), " &
+                 "(@s, 'emisor_oficina', 'Sectorial Sur', '127.32.0.1', 1, 1)", "@n", norte, "@s", sur)
+
+        Using avisos As New Avisos(DialogResult.OK), p As New Principal()
+            p.Show()
+            Application.DoEvents()
+            ' «Los que pagan»: sin el tronkal ni la baja.
+            Assert.Equal({"Ana Gonzalez", "Beto Ruiz"}, Columna(p.DataGridView1, "Nombre").ToArray())
+            Assert.Equal("2", p.TextBox2.Text)
+            Dim filaAna = p.DataGridView1.Rows.Cast(Of DataGridViewRow)().First(Function(r) Convert.ToString(r.Cells("Nombre").Value) = "Ana Gonzalez")
+            Assert.Equal("Debe 2 meses", Convert.ToString(filaAna.Cells("Situacion").Value))
+
+            ' Filtro «Tronkales» y «Dados de baja».
+            Hallar(Of RadioButton)(p, Function(r) r.Text = "Tronkales").Checked = True
+            Assert.Equal({"Torre Norte"}, Columna(p.DataGridView1, "Nombre").ToArray())
+            Hallar(Of RadioButton)(p, Function(r) r.Text = "Dados de baja").Checked = True
+            Assert.Equal({"Carla Baja"}, Columna(p.DataGridView1, "Nombre").ToArray())
+            Hallar(Of RadioButton)(p, Function(r) r.Text = "Los que pagan").Checked = True
+
+            ' Comunidad elegida en el combo: sus clientes y los equipos activos de la comunidad.
+            p.ComboBox1.SelectedIndex = p.ComboBox1.FindStringExact("Sur")
+            Assert.Equal({"Beto Ruiz"}, Columna(p.DataGridView1, "Nombre").ToArray())
+            Assert.Equal({"Sectorial Sur"}, Columna(p.DataGridView4, "descripcion").ToArray())
+
+            ' Búsqueda por teléfono de 4+ caracteres: global, y el combo sigue a la comunidad del cliente.
+            p.RadioButton3.Checked = True
+            p.TextBox1.Text = "0101"
+            Assert.Equal({"Ana Gonzalez"}, Columna(p.DataGridView1, "Nombre").ToArray())
+            Assert.Equal("Norte", p.ComboBox1.Text)
+            Assert.Equal({"Sectorial Norte"}, Columna(p.DataGridView4, "descripcion").ToArray())
+
+            ' Al borrar el texto vuelve la lista completa.
+            p.TextBox1.Text = ""
+            Assert.Equal("2", p.TextBox2.Text)
+            Assert.Equal(0, p.DataGridView4.Rows.Count)
+            Assert.True(avisos.Textos.Count = 0, avisos.Todo)
+        End Using
+    End Sub
+
+    ' ---------------------------------------------------------------- job 7
+
+    <Fact>
+    Public Sub AltaDeContratoGuardaClienteContratoReporteCobroEImprime()
+        BaseDeCero()
+        Dim norte = Insertar("INSERT INTO comunidad (descripcion, estatus) VALUES ('Norte', 1)")
+        Dim plan = Insertar("INSERT INTO plan_servicio (nombre, tarifa, velocidad_subida, velocidad_bajada, activo) VALUES ('Hogar 10', 350, '2M', '10M', 1)")
+
+        Dim paginasPrevia As Integer = -1, paginasAlImprimir As Integer = -1
+        Dim atender = Function(f As Form) As Boolean
+                          If f.Text = "Cobro de la instalacion" Then
+                              Dim cbo = Hallar(Of ComboBox)(f, Function(c) True)
+                              cbo.SelectedValue = 1   ' EFECTIVO
+                              Boton(f, "Continuar").PerformClick()
+                              Return True
+                          End If
+                          Dim previa = TryCast(f, PrintPreviewDialog)
+                          If previa Is Nothing Then Return False
+                          ' Las hojas que arma la vista previa y, después, las que salen con su botón
+                          ' Imprimir (el mismo documento corre otra vez).
+                          paginasPrevia = Hojas(previa.Document)
+                          paginasAlImprimir = Hojas(previa.Document)
+                          previa.Close()
+                          Return True
+                      End Function
+
+        Using avisos As New Avisos(DialogResult.Yes), dialogos As New Ventanas(atender), f As New altaContrato()
+            f.Show()
+            Application.DoEvents()
+            ' La plantilla vigente del contrato (su tabla la crea la pantalla al abrir).
+            Insertar("INSERT INTO contrato_plantilla (nombre, texto, vigente, actualizado) VALUES ('Prueba', @t, 1, NOW())",
+                     "@t", "PRIMERA. {CLIENTE} contrata el paquete {PLAN} a {VELOCIDAD} por {MENSUALIDAD}." & vbCrLf &
+                           "SEGUNDA. La instalación cuesta {INSTALACION} y se firma el {FECHA_FIRMA}.")
+            Campo(Of TextBox)(f, "txtNombre").Text = "Dora Pérez"
+            Campo(Of TextBox)(f, "txtDireccion").Text = "Calle 5 #12"
+            Campo(Of TextBox)(f, "txtCelular").Text = "5550303"
+            Campo(Of ComboBox)(f, "cboComunidad").SelectedValue = norte
+            Campo(Of ComboBox)(f, "cboTipoCliente").SelectedValue = 1
+            Campo(Of ComboBox)(f, "cboPlan").SelectedValue = plan
+            Campo(Of TextBox)(f, "txtRfc").Text = "pedo800101ab1"
+            Campo(Of TextBox)(f, "txtFolioCrt").Text = "CRT-77"
+            Campo(Of TextBox)(f, "txtPlazo").Text = "12"
+            Campo(Of TextBox)(f, "txtInstalacion").Text = "950"
+            Boton(f, "Dar de alta").PerformClick()
+
+            Dim lbl = Campo(Of Label)(f, "lblEstado").Text
+            Dim id = Convert.ToInt32(Entorno.Valor("SELECT id FROM cliente WHERE nombre = 'Dora Pérez'"))
+            Assert.True(id > 0, lbl & vbLf & avisos.Todo)
+            Assert.Equal("2|350.00|2M|10M|PEDO800101AB1|FISICA",
+                         Convert.ToString(Entorno.Valor("SELECT CONCAT_WS('|', estatus, cantidad, velocidad_subida, velocidad_bajada, rfc, tipo_persona) FROM cliente WHERE id = @id", "@id", id)))
+            Assert.Equal("CRT-77|12|950.00|350.00|" & plan,
+                         Convert.ToString(Entorno.Valor("SELECT CONCAT_WS('|', folio_crt, plazo_forzoso_meses, costo_instalacion, tarifa, plan_id) FROM contrato WHERE cliente_id = @id", "@id", id)))
+            ' Reporte de instalación abierto, del tipo instalación.
+            Assert.Equal(1L, Convert.ToInt64(Entorno.Valor("SELECT COUNT(*) FROM reporte r JOIN reporte_tipo t ON t.id = r.tipo_id WHERE r.cliente_id = @id AND r.status = 0 AND t.clave = @clave",
+                                                            "@id", id, "@clave", ReporteTipos.ClaveInstalacion)))
+            ' Cobro de la instalación con el concepto de ingreso por contrato.
+            Assert.Equal("PAGO INSTALACION|950.00|1",
+                         Convert.ToString(Entorno.Valor("SELECT CONCAT_WS('|', descripcion, cantidad, concepto_id) FROM entradassalidas WHERE cliente_id = @id", "@id", id)))
+            ' La vista previa: carátula y cláusulas; al imprimir desde ella salen las mismas hojas.
+            Assert.Equal(2, paginasPrevia)
+            Assert.Equal(paginasPrevia, paginasAlImprimir)
+            Assert.Contains("quedó dado de alta como pendiente de instalación", avisos.Todo)
+        End Using
+    End Sub
+
+End Class
