@@ -818,3 +818,213 @@ INSERT INTO `tiposcliente` (`id`, `descripcion`) VALUES
 -- La etiqueta de toda la vida (TipoEtiqueta.PorOmision).
 INSERT INTO `etiqueta_tipo` (`id`, `nombre`, `ancho_mm`, `alto_mm`, `orden`, `activo`) VALUES
   (1, '51 x 25 mm', 51, 25, 1, 1);
+
+-- sistema_migraciones: one row per schema step applied (MigracionesBD.AplicarPendientes).
+-- MigracionesBD also creates it with this same definition (CREATE TABLE IF NOT EXISTS) on bases older
+-- than it, before recording the first step. Keep the two in step.
+CREATE TABLE `sistema_migraciones` (
+  `id` int NOT NULL AUTO_INCREMENT,
+  `migracion` varchar(80) NOT NULL COMMENT 'Id del cambio (DefinicionMigracion.Id)',
+  `numero_esquema` int NOT NULL COMMENT 'Esquema al que lleva el cambio',
+  `descripcion` varchar(255) DEFAULT NULL,
+  `version_app` varchar(20) DEFAULT NULL COMMENT 'Version del programa que lo aplico',
+  `fecha` datetime NOT NULL DEFAULT CURRENT_TIMESTAMP COMMENT 'Cuando se aplico',
+  PRIMARY KEY (`id`),
+  UNIQUE KEY `uq_sistema_migraciones_migracion` (`migracion`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb3;
+
+-- Clientes Soluciones (Principal, pestaña «Clientes Soluciones»; modClientesn, repQueClienten,
+-- altaReportesn, modReportesn, RepQuejasn). status de reportesn: 0 activo, 1 en proceso, 2 terminado.
+
+CREATE TABLE `clientesn` (
+  `idcliente` int NOT NULL AUTO_INCREMENT,
+  `nombre` varchar(100) NOT NULL DEFAULT '',
+  `telefono` varchar(30) DEFAULT NULL,
+  `celular` varchar(30) DEFAULT NULL,
+  `ciudad` varchar(80) DEFAULT NULL,
+  PRIMARY KEY (`idcliente`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb3;
+
+CREATE TABLE `reportesn` (
+  `idreporte` int NOT NULL AUTO_INCREMENT,
+  `idcliente` int NOT NULL,
+  `detalle` text,
+  `respuesta` text,
+  `status` int NOT NULL DEFAULT 0,
+  `fecha_alta` datetime NOT NULL DEFAULT CURRENT_TIMESTAMP,
+  `fecha_termino` datetime DEFAULT NULL,
+  PRIMARY KEY (`idreporte`),
+  KEY `idx_reportesn_cliente` (`idcliente`),
+  KEY `idx_reportesn_status` (`status`, `fecha_alta`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb3;
+
+-- Monitoreo de red: lo que escribe el monitor (programa aparte) y lo que lee
+-- el sistema (MonitoreoRed, PanelHistorial, Principal, EstadoRedCliente,
+-- DiagnosticoAntena, ConsumoMensual, CorteEntrega).
+-- Las vistas leen `cliente`, `comunidad` y `pagos`: van después de esas tablas.
+
+--
+-- Lo que el monitor vigila (un cliente o un equipo de la red) y cómo lo vio
+-- la última vez. El id es el objetivo de monitoreo_disponibilidad y de
+-- monitoreo_incidencia, y cliente_id va vacío en los equipos de la red.
+--
+CREATE TABLE `monitoreo_servicio` (
+  `id` int NOT NULL AUTO_INCREMENT,
+  `cliente_id` int DEFAULT NULL COMMENT 'cliente.id, NULL si es un equipo de la red',
+  `nombre` varchar(100) DEFAULT NULL COMMENT 'Nombre del equipo cuando no es un cliente',
+  `comunidad_id` int DEFAULT NULL COMMENT 'comunidad.id del equipo cuando no es un cliente',
+  `ip` varchar(20) NOT NULL,
+  `estado` varchar(20) NOT NULL DEFAULT 'EN_LINEA' COMMENT 'EN_LINEA | CAIDO',
+  `cortado` tinyint(1) NOT NULL DEFAULT '0' COMMENT '1 = el router lo tiene cortado',
+  `caido_desde` datetime DEFAULT NULL,
+  `cortado_desde` datetime DEFAULT NULL,
+  `ping_ms` int DEFAULT NULL,
+  `ultima_lectura` datetime DEFAULT NULL,
+  PRIMARY KEY (`id`),
+  UNIQUE KEY `uq_monitoreo_servicio_cliente` (`cliente_id`),
+  KEY `idx_monitoreo_servicio_ip` (`ip`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb3;
+
+--
+-- Cada caída que vio el monitor: fin queda en NULL mientras sigue caído.
+--
+CREATE TABLE `monitoreo_incidencia` (
+  `id` int NOT NULL AUTO_INCREMENT,
+  `objetivo_id` int DEFAULT NULL COMMENT 'monitoreo_servicio.id',
+  `ip` varchar(20) NOT NULL,
+  `inicio` datetime NOT NULL,
+  `fin` datetime DEFAULT NULL,
+  `detalle` varchar(255) DEFAULT NULL,
+  PRIMARY KEY (`id`),
+  KEY `idx_monitoreo_incidencia_ip` (`ip`, `inicio`),
+  KEY `idx_monitoreo_incidencia_inicio` (`inicio`),
+  KEY `idx_monitoreo_incidencia_objetivo` (`objetivo_id`, `inicio`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb3;
+
+--
+-- Lecturas de los contadores del cliente en el router (acumulados: se
+-- ponen en cero al capturar el consumo del periodo).
+--
+CREATE TABLE `monitoreo_consumo` (
+  `id` bigint NOT NULL AUTO_INCREMENT,
+  `cliente_id` int NOT NULL,
+  `fecha` datetime NOT NULL,
+  `bytes_baja` bigint NOT NULL DEFAULT '0',
+  `bytes_sub` bigint NOT NULL DEFAULT '0',
+  PRIMARY KEY (`id`),
+  KEY `idx_monitoreo_consumo_cliente` (`cliente_id`, `fecha`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb3;
+
+--
+-- Disponibilidad por hora de cada objetivo: cuántas mediciones, cuántas lo
+-- vieron arriba y cuántas abajo. hora es el inicio de la hora (mm:ss = 0).
+--
+CREATE TABLE `monitoreo_disponibilidad` (
+  `objetivo_id` int NOT NULL COMMENT 'monitoreo_servicio.id',
+  `hora` datetime NOT NULL,
+  `muestras` int NOT NULL DEFAULT '0',
+  `arriba` int NOT NULL DEFAULT '0',
+  `abajo` int NOT NULL DEFAULT '0',
+  `ping_prom` int DEFAULT NULL,
+  PRIMARY KEY (`objetivo_id`, `hora`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb3;
+
+--
+-- Avisos en cola para Telegram: el sistema los deja con avisado = 0 y el
+-- bot (programa aparte) los manda y los marca.
+--
+CREATE TABLE `monitoreo_telegram_saliente` (
+  `id` int NOT NULL AUTO_INCREMENT,
+  `texto` text NOT NULL,
+  `origen` varchar(20) NOT NULL DEFAULT 'app',
+  `creado` datetime NOT NULL,
+  `avisado` tinyint(1) NOT NULL DEFAULT '0',
+  `fecha_avisado` datetime DEFAULT NULL,
+  PRIMARY KEY (`id`),
+  KEY `idx_monitoreo_telegram_avisado` (`avisado`, `creado`)
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb3;
+
+--
+-- Estado de cada objetivo con su cliente y su pago. El periodo vigente de un
+-- cliente empieza en su último cargo ya vencido (fecha_cargo <= hoy), y vencidos
+-- son los cargos sin pagar anteriores a él.
+--
+CREATE OR REPLACE VIEW `vista_monitoreo_estado` AS
+SELECT s.id,
+       s.cliente_id,
+       COALESCE(c.nombre, s.nombre, s.ip) AS nombre,
+       COALESCE(c.id_comunidad, s.comunidad_id) AS comunidad_id,
+       COALESCE(com.descripcion, '') AS comunidad,
+       s.ip,
+       s.estado,
+       IF(s.cortado = 1, 'CORTADO', 'ACTIVO') AS servicio,
+       s.caido_desde,
+       s.ping_ms,
+       s.ultima_lectura,
+       IF(s.cliente_id IS NULL, 0,
+          (SELECT COUNT(*) FROM pagos p
+            WHERE p.cliente_id = s.cliente_id AND p.fecha_pago IS NULL
+              AND p.fecha_cargo < (SELECT MAX(p2.fecha_cargo) FROM pagos p2
+                                    WHERE p2.cliente_id = s.cliente_id AND p2.fecha_cargo <= CURDATE()))) AS vencidos,
+       COALESCE(s.cortado_desde,
+          (SELECT MIN(p.fecha_cargo) FROM pagos p
+            WHERE p.cliente_id = s.cliente_id AND p.fecha_pago IS NULL
+              AND p.fecha_cargo < (SELECT MAX(p2.fecha_cargo) FROM pagos p2
+                                    WHERE p2.cliente_id = s.cliente_id AND p2.fecha_cargo <= CURDATE()))) AS cortado_desde,
+       IF(EXISTS (SELECT 1 FROM pagos p
+                   WHERE p.cliente_id = s.cliente_id AND p.fecha_pago IS NOT NULL
+                     AND p.fecha_cargo = (SELECT MAX(p2.fecha_cargo) FROM pagos p2
+                                           WHERE p2.cliente_id = s.cliente_id AND p2.fecha_cargo <= CURDATE())), 1, 0) AS pagado_periodo
+  FROM monitoreo_servicio s
+  LEFT JOIN cliente c ON c.id = s.cliente_id
+  LEFT JOIN comunidad com ON com.id = COALESCE(c.id_comunidad, s.comunidad_id);
+
+--
+-- Incidencias con su objetivo, cliente y comunidad. duracion_seg queda en
+-- NULL mientras siguen abiertas, y un parpadeo volvió en menos de 90 s.
+--
+CREATE OR REPLACE VIEW `vista_incidencia` AS
+SELECT i.id,
+       i.objetivo_id,
+       s.cliente_id,
+       COALESCE(c.nombre, s.nombre, i.ip) AS nombre,
+       COALESCE(c.id_comunidad, s.comunidad_id) AS comunidad_id,
+       COALESCE(com.descripcion, '') AS comunidad,
+       i.ip,
+       i.inicio,
+       i.fin,
+       TIMESTAMPDIFF(SECOND, i.inicio, i.fin) AS duracion_seg,
+       IF(i.fin IS NOT NULL AND TIMESTAMPDIFF(SECOND, i.inicio, i.fin) < 90, 1, 0) AS parpadeo,
+       i.detalle
+  FROM monitoreo_incidencia i
+  LEFT JOIN monitoreo_servicio s ON s.id = i.objetivo_id
+  LEFT JOIN cliente c ON c.id = s.cliente_id
+  LEFT JOIN comunidad com ON com.id = COALESCE(c.id_comunidad, s.comunidad_id);
+
+--
+-- Consumo del periodo vigente por cliente, en GB: la suma de lo que avanzó el
+-- contador entre lecturas (si bajó, el contador volvió a cero y cuenta la
+-- lectura entera). El periodo empieza en el último cargo ya vencido del
+-- cliente, o el día 1 del mes si aún no tiene cargos.
+--
+CREATE OR REPLACE VIEW `vista_monitoreo_consumo` AS
+SELECT d.cliente_id,
+       ROUND(SUM(d.baja + d.sub) / POW(1024, 3), 2) AS consumo_periodo,
+       ROUND(SUM(d.baja + d.sub) / POW(1024, 3) / (DATEDIFF(CURDATE(), MIN(d.inicio)) + 1), 2) AS consumo_dia,
+       DATEDIFF(CURDATE(), MIN(d.inicio)) + 1 AS dias_periodo,
+       SUM(d.baja) AS bytes_baja,
+       SUM(d.sub) AS bytes_sub
+  FROM (SELECT t.cliente_id, t.inicio,
+               CASE WHEN t.d_baja IS NULL THEN 0 WHEN t.d_baja < 0 THEN t.bytes_baja ELSE t.d_baja END AS baja,
+               CASE WHEN t.d_sub IS NULL THEN 0 WHEN t.d_sub < 0 THEN t.bytes_sub ELSE t.d_sub END AS sub
+          FROM (SELECT mc.cliente_id, pe.inicio, mc.bytes_baja, mc.bytes_sub,
+                       mc.bytes_baja - LAG(mc.bytes_baja) OVER (PARTITION BY mc.cliente_id ORDER BY mc.fecha) AS d_baja,
+                       mc.bytes_sub - LAG(mc.bytes_sub) OVER (PARTITION BY mc.cliente_id ORDER BY mc.fecha) AS d_sub
+                  FROM monitoreo_consumo mc
+                  JOIN (SELECT c.id AS cliente_id,
+                               COALESCE((SELECT MAX(p.fecha_cargo) FROM pagos p
+                                          WHERE p.cliente_id = c.id AND p.fecha_cargo <= CURDATE()),
+                                        CURDATE() - INTERVAL (DAYOFMONTH(CURDATE()) - 1) DAY) AS inicio
+                          FROM cliente c) pe ON pe.cliente_id = mc.cliente_id
+                 WHERE mc.fecha >= pe.inicio) t) d
+ GROUP BY d.cliente_id;
