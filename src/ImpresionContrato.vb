@@ -53,6 +53,12 @@ Public Class ImpresionContrato
         ' restante shrinks as pages are printed.
         clausulas = LlenarMarcadores(clausulas)
         restante = clausulas
+        ' Cada corrida del documento (la vista previa y luego su botón Imprimir) empieza por la
+        ' carátula y con todas las cláusulas.
+        AddHandler documento.BeginPrint, Sub()
+                                             caratulaImpresa = False
+                                             restante = clausulas
+                                         End Sub
         AddHandler documento.PrintPage, AddressOf Dibujar
     End Sub
 

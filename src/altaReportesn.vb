@@ -50,6 +50,8 @@ Public Class altaReportesn
 
             MsgBox("Actualizado")
             Close()
+            ' Hija de MDIParent1 antes de mostrarse: en Mono, hacerla hija en su Load ya mostrada falla.
+            Principal.MdiParent = MDIParent1
             Principal.Show()
         Catch ex As Exception
             MessageBox.Show(Me, "No se pudo registrar el reporte: " & ex.Message, "Alta de reporte", MessageBoxButtons.OK, MessageBoxIcon.Error)

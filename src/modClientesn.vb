@@ -50,6 +50,8 @@ Public Class modClientesn
 
             MsgBox("Cliente actualizado correctamente.")
             Me.Close()
+            ' Hija de MDIParent1 antes de mostrarse: en Mono, hacerla hija en su Load ya mostrada falla.
+            Principal.MdiParent = MDIParent1
             Principal.Show()
         Catch ex As Exception
             MsgBox("Error al actualizar: " & ex.Message)

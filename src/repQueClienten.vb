@@ -7,6 +7,8 @@ Public Class repQueClienten
         cerrar = 2
         idclienten = TextBox1.Text
         Me.Close()
+        ' Hija de MDIParent1 antes de mostrarse: en Mono, hacerla hija en su Load ya mostrada falla.
+        altaReportesn.MdiParent = MDIParent1
         altaReportesn.Show()
     End Sub
 
@@ -52,6 +54,7 @@ Public Class repQueClienten
         ' Index 7 must stay reportesn.idreporte in the query above.
         idquejasn = CStr(DataGridView1.Item(7, DataGridView1.CurrentRow.Index).Value)
         Me.Close()
+        modReportesn.MdiParent = MDIParent1
         modReportesn.Show()
     End Sub
 

@@ -328,7 +328,7 @@ Public Class CajaTests
                 Campo(Of Button)(pantalla, "btnConciliar").PerformClick()
 
                 Dim refs = Datos.Consultar("SELECT conciliado, usuario_concilia, nota FROM pago_referencia ORDER BY id", Nothing)
-                Assert.Equal({1, 1, 0}, refs.Rows.Cast(Of DataRow)().Select(Function(r) CInt(r("conciliado"))).ToArray())
+                Assert.Equal({1, 1, 0}, refs.Rows.Cast(Of DataRow)().Select(Function(r) Convert.ToInt32(r("conciliado"))).ToArray())
                 Assert.Equal("admin", CStr(refs.Rows(0)("usuario_concilia")))
                 Assert.Equal("visto en el estado de cuenta del 3", CStr(refs.Rows(1)("nota")))
                 Assert.Equal(1, banco.Rows.Count)
@@ -390,7 +390,7 @@ Public Class CajaTests
             Assert.Equal("4321", CStr(cuenta.Rows(0)("terminacion")))
             Assert.Equal("TARJETA", CStr(cuenta.Rows(0)("tipo")))
             Assert.Equal(3, CInt(cuenta.Rows(0)("forma_pago_id")))
-            Assert.Equal(0, CInt(cuenta.Rows(0)("activa")))
+            Assert.Equal(0, Convert.ToInt32(cuenta.Rows(0)("activa")))
             Assert.Equal("DADA DE BAJA ···4321", enLista)
             Assert.Empty(ventanas.Fallas)
         End Using

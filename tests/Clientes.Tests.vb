@@ -48,6 +48,14 @@ Public Class ClientesTests
         Return Hallar(Of Button)(raiz, Function(b) b.Text.StartsWith(texto))
     End Function
 
+    ''' <summary>
+    ''' Un clic en el botón aunque su ventana sea hija de un MDIParent1 oculto (PerformClick no hace
+    ''' nada si el botón no se ve).
+    ''' </summary>
+    Private Shared Sub Clic(b As Button)
+        GetType(Button).GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(b, {EventArgs.Empty})
+    End Sub
+
     Private Shared Function Insertar(sql As String, ParamArray parametros() As Object) As Integer
         Using cn = Datos.AbrirConexion()
             Datos.Ejecutar(cn, sql, Datos.Parametros(parametros))
@@ -75,14 +83,12 @@ Public Class ClientesTests
                 g.Clear(Color.White)
                 hoja = New Printing.PrintPageEventArgs(g, New Rectangle(50, 50, 750, 1000), New Rectangle(0, 0, 850, 1100), New Printing.PageSettings())
                 llamar("OnPrintPage", hoja)
+                Dim bits = papel.LockBits(New Rectangle(0, 0, papel.Width, papel.Height), Imaging.ImageLockMode.ReadOnly, Imaging.PixelFormat.Format32bppArgb)
+                Dim pixeles(papel.Width * papel.Height - 1) As Integer
+                Runtime.InteropServices.Marshal.Copy(bits.Scan0, pixeles, 0, pixeles.Length)
+                papel.UnlockBits(bits)
                 Dim blanco = Color.White.ToArgb()
-                Dim tinta = False
-                For px = 0 To papel.Width - 1 Step 3
-                    For py = 0 To papel.Height - 1 Step 3
-                        If papel.GetPixel(px, py).ToArgb() <> blanco Then tinta = True : Exit For
-                    Next
-                    If tinta Then Exit For
-                Next
+                Dim tinta = pixeles.Any(Function(p) p <> blanco)
                 If tinta Then conTinta += 1
             End Using
         Loop While hoja.HasMorePages AndAlso conTinta < 20
@@ -98,9 +104,11 @@ Public Class ClientesTests
         Implements IDisposable
         Private ReadOnly _accion As Func(Of Form, Boolean)
         Private ReadOnly _vistas As New HashSet(Of Form)
+        Private ReadOnly _desde As New Dictionary(Of Form, DateTime)
         Private ReadOnly _hilo As Thread
         Private _fin As Boolean
-        Public ReadOnly Vistas As New List(Of String)
+        ''' <summary>Las que nadie atendió en 10 s: se cerraron para no colgar la prueba.</summary>
+        Public ReadOnly Cerradas As New List(Of String)
 
         Public Sub New(accion As Func(Of Form, Boolean))
             _accion = accion
@@ -111,20 +119,37 @@ Public Class ClientesTests
         Private Sub Vigilar()
             Do Until _fin
                 Thread.Sleep(60)
+                Dim abiertas As List(Of Form)
                 Try
-                    For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
-                        If f.GetType().Name = "MessageBoxForm" OrElse Not f.IsHandleCreated OrElse Not f.Visible OrElse Not f.Modal Then Continue For
-                        If _vistas.Contains(f) Then Continue For
+                    abiertas = Application.OpenForms.Cast(Of Form).ToList()
+                Catch
+                    Continue Do
+                End Try
+                For Each f As Form In abiertas
+                    Try
+                        If f.IsDisposed OrElse Not f.IsHandleCreated Then Continue For
+                        ' Un mensaje vacío despierta el ciclo modal de Mono, que si no se queda
+                        ' esperando eventos aunque su ventana ya se haya cerrado.
+                        f.BeginInvoke(New Action(Sub()
+                                                 End Sub))
+                        If f.GetType().Name = "MessageBoxForm" OrElse _vistas.Contains(f) Then Continue For
                         Dim hecho As Boolean
-                        IO.File.AppendAllText("/tmp/clientes-ventanas.log", Date.Now.ToString("HH:mm:ss.fff") & " " & f.GetType().FullName & ": " & f.Text & vbLf)
                         f.Invoke(Sub()
-                                     Vistas.Add(f.GetType().Name & ": " & f.Text)
+                                     If Not f.Visible OrElse Not f.Modal Then Return
+                                     If Not _desde.ContainsKey(f) Then _desde(f) = DateTime.Now
                                      hecho = _accion(f)
+                                     If Not hecho AndAlso DateTime.Now - _desde(f) > TimeSpan.FromSeconds(10) Then
+                                         Cerradas.Add(f.GetType().Name & ": " & f.Text)
+                                         f.DialogResult = DialogResult.Cancel
+                                         f.Close()
+                                         hecho = True
+                                     End If
                                  End Sub)
                         If hecho Then _vistas.Add(f)
-                    Next
-                Catch
-                End Try
+                    Catch
+                        ' Una ventana que se cierra mientras se mira.
+                    End Try
+                Next
             Loop
         End Sub
 
@@ -251,7 +276,71 @@ Public Class ClientesTests
             Assert.Equal(2, paginasPrevia)
             Assert.Equal(paginasPrevia, paginasAlImprimir)
             Assert.Contains("quedó dado de alta como pendiente de instalación", avisos.Todo)
+            Assert.Empty(dialogos.Cerradas)
         End Using
+    End Sub
+
+    ' ---------------------------------------------------------------- job 8
+
+    ''' <summary>Lo que el router (el sustituto de stubs/) contesta a una instrucción.</summary>
+    Private Shared Function Router(instruccion As String) As String
+        Using mk As New MikrotikServicio()
+            Assert.True(mk.Conectar().Exito)
+            Return mk.Ejecutar(instruccion).Trim()
+        End Using
+    End Function
+
+    ''' <summary>Quita del router lo que una corrida anterior pudo dejar con esa IP y esa MAC.</summary>
+    Private Shared Sub LimpiarRouter(ip As String, mac As String)
+        Router($"/ip dhcp-server lease remove [find mac-address=""{mac}""]")
+        Router($"/ip dhcp-server lease remove [find address=""{ip}""]")
+        Router($"/queue simple remove [find target=""{ip}/32""]")
+        Router($"/ip hotspot user remove [find name=""{mac}""]")
+    End Sub
+
+    <Fact>
+    Public Sub AltaDeClienteLoDaDeAltaEnElRouterYLoActiva()
+        BaseDeCero()
+        Const ip = "127.77.8.10", mac = "02:C1:1E:08:00:10"
+        LimpiarRouter(ip, mac)
+        Dim norte = Insertar("INSERT INTO comunidad (descripcion, estatus) VALUES ('Norte', 1)")
+        Dim plan = Insertar("INSERT INTO plan_servicio (nombre, tarifa, velocidad_subida, velocidad_bajada, activo) VALUES ('Hogar 10', 350, '2M', '10M', 1)")
+
+        Using avisos As New Avisos(DialogResult.Yes), f As New altaClientes()
+            f.Show()
+            Application.DoEvents()
+            f.TextBox1.Text = "Eva Luna"
+            f.TextBox2.Text = "Calle 8"
+            f.ComboBox1.SelectedValue = norte
+            f.ComboBox2.SelectedValue = 1
+            Campo(Of ComboBox)(f, "cboPlan").SelectedValue = plan
+            Campo(Of TextBox)(f, "txtIp").Text = ip
+            ' Una MAC que no se puede leer se rechaza antes de guardar nada.
+            Campo(Of TextBox)(f, "txtMac").Text = "02:C1:1E"
+            Campo(Of CheckBox)(f, "chkRouter").Checked = True
+            Clic(f.Button1)
+            Assert.Contains("no es una MAC válida", avisos.Todo)
+            Assert.Equal(0L, Convert.ToInt64(Entorno.Valor("SELECT COUNT(*) FROM cliente")))
+
+            Campo(Of TextBox)(f, "txtMac").Text = mac.ToLower().Replace(":", "-")
+            Campo(Of CheckBox)(f, "chkRouter").Checked = True
+            Clic(f.Button1)
+        End Using
+        SistemaAdministrativo.My.MyProject.Forms.Principal.Close()
+
+        ' Activo, con su plan, su equipo y su cuenta (la MAC, en hotspot).
+        Assert.Equal("1|350.00|2M|10M|" & ip & "|" & mac & "|" & mac,
+                     Convert.ToString(Entorno.Valor("SELECT CONCAT_WS('|', estatus, cantidad, velocidad_subida, velocidad_bajada, ip, mac, usuario_mk) FROM cliente WHERE nombre = 'Eva Luna'")))
+        Assert.Equal(1L, Convert.ToInt64(Entorno.Valor("SELECT COUNT(*) FROM mikrotik_bitacora WHERE operacion = 'ALTA' AND exito = 1 AND identificador = @mac", "@mac", mac)))
+        Assert.Equal(1L, Convert.ToInt64(Entorno.Valor("SELECT COUNT(*) FROM comunidad_dispositivo WHERE ip = @ip AND mac = @mac AND cliente_id = 1", "@ip", ip, "@mac", mac)))
+        ' En el router: lease fijo de esa MAC con su IP, cola con la velocidad del plan y usuario de hotspot.
+        Try
+            Assert.Equal("1", Router($":put [:len [/ip dhcp-server lease find mac-address=""{mac}"" address=""{ip}"" comment=""Norte Eva Luna""]]"))
+            Assert.Equal("2M/10M", Router($":put [/queue simple get [find target=""{ip}/32""] max-limit]"))
+            Assert.Equal("1", Router($":put [:len [/ip hotspot user find name=""{mac}""]]"))
+        Finally
+            LimpiarRouter(ip, mac)
+        End Try
     End Sub
 
 End Class

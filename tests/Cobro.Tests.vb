@@ -477,13 +477,19 @@ Public Class CobroTests
             Sesion.cargarPerfiles(conn)
         End Using
         Dim mdi = SistemaAdministrativo.My.MyProject.Forms.MDIParent1
-        IO.File.AppendAllText("/tmp/cobro-diag.txt", $"VP {mdi.GetHashCode()} vis={mdi.Visible} disp={mdi.IsDisposed} hc={mdi.IsHandleCreated} {New StackTrace().GetFrame(1).GetMethod().Name}{vbLf}")
         If Not mdi.Visible Then
             Using New Avisos(DialogResult.Yes)
                 mdi.Show()
                 Application.DoEvents()
             End Using
         End If
+        ' Whatever an earlier test or the start left open (the live monitor's timer among them) goes.
+        For Each hijo In mdi.MdiChildren.ToList()
+            Try
+                hijo.Close()
+            Catch
+            End Try
+        Next
     End Sub
 
     ''' <summary>Opens a client screen as Principal's buttons do (variables.idcliente, then into MDIParent1).</summary>
@@ -739,24 +745,31 @@ Public Class CobroTests
         Private Sub Vigilar()
             Do Until _fin
                 Thread.Sleep(50)
+                Dim abiertas As List(Of Form)
                 Try
-                    For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
-                        If _vistas.Contains(f) OrElse Not f.IsHandleCreated OrElse f.GetType().Name = "MessageBoxForm" Then Continue For
-                        Dim accion = CType(f.Invoke(New Func(Of Action(Of Form))(
+                    abiertas = Application.OpenForms.Cast(Of Form).ToList()
+                Catch
+                    Continue Do
+                End Try
+                For Each f In abiertas
+                    If _vistas.Contains(f) OrElse f.IsDisposed OrElse Not f.IsHandleCreated OrElse f.GetType().Name = "MessageBoxForm" Then Continue For
+                    Dim accion As Action(Of Form) = Nothing
+                    Try
+                        accion = CType(f.Invoke(New Func(Of Action(Of Form))(
                             Function()
                                 If Not f.Visible Then Return Nothing
                                 SyncLock _reglas
                                     Return _reglas.Where(Function(r) r.Key(f)).Select(Function(r) r.Value).FirstOrDefault()
                                 End SyncLock
                             End Function)), Action(Of Form))
-                        If accion Is Nothing Then Continue For
-                        _vistas.Add(f)
-                        Dim hilo As New Thread(Sub() Actuar(f, accion)) With {.IsBackground = True}
-                        hilo.Start()
-                    Next
-                Catch
-                    ' A window closing while it is looked at.
-                End Try
+                    Catch
+                        ' A window closing while it is looked at.
+                    End Try
+                    If accion Is Nothing Then Continue For
+                    _vistas.Add(f)
+                    Dim hilo As New Thread(Sub() Actuar(f, accion)) With {.IsBackground = True}
+                    hilo.Start()
+                Next
             Loop
         End Sub
 

@@ -14,12 +14,13 @@ Public Class InventarioTests
     <Fact>
     Public Sub AltaDeArticuloConFotoBusquedaYMovimiento()
         Entrar()
-        AplicarEsquemaDeInicio()
-        Datos.Ejecutar("INSERT INTO familias (descripcion) VALUES ('Antenas')")
-        Datos.Ejecutar("INSERT INTO inventarios (codigo, descripcion, noserie, ubicacion_id, activo) VALUES ('INV-09000', 'Cable UTP', 'CAB-1', @u, 1)",
-                       Datos.Parametros("@u", Entorno.Valor("SELECT id FROM vista_inventario_ubicacion WHERE ruta = 'Vitrina'")))
+        Using avisos As New Avisos(DialogResult.Yes)
+            Dim ventana = VentanaPrincipal()
+            AplicarEsquemaDeInicio()
+            Datos.Ejecutar("INSERT INTO familias (descripcion) VALUES ('Antenas')")
+            Datos.Ejecutar("INSERT INTO inventarios (codigo, descripcion, noserie, ubicacion_id, activo) VALUES ('INV-09000', 'Cable UTP', 'CAB-1', @u, 1)",
+                           Datos.Parametros("@u", Entorno.Valor("SELECT id FROM vista_inventario_ubicacion WHERE ruta = 'Bodega / Vitrina'")))
 
-        Using avisos As New Avisos()
             ' La ficha nueva (BtnNuevo la abre con id_inventarios = 0).
             variables.id_inventarios = "0"
             Dim codigo As String
@@ -55,10 +56,9 @@ Public Class InventarioTests
                 End Using
             End Using
 
-            ' Búsqueda por serie y traslado a la vitrina.
-            Using consulta As New ConsultaInventario()
-                consulta.Show()
-                Application.DoEvents()
+            ' Búsqueda por serie y traslado a la vitrina (Inventario > Consulta).
+            ventana.ConsultaToolStripMenuItem.PerformClick()
+            Using consulta = ventana.MdiChildren.OfType(Of ConsultaInventario)().Single()
                 consulta.TextFiltro.Text = "lb-7788"
                 Dim filas = consulta.DataGridView1.Rows.Cast(Of DataGridViewRow)().ToList()
                 Assert.Equal({codigo}, filas.Select(Function(f) Convert.ToString(f.Cells("codigo").Value)).ToArray())
@@ -85,12 +85,13 @@ Public Class InventarioTests
     <Fact>
     Public Sub LugarNuevoTamanoDeEtiquetaEImpresion()
         Entrar()
-        AplicarEsquemaDeInicio()
         Dim carpeta = If(Environment.GetEnvironmentVariable("WISP_ETIQUETAS"), "/tmp/etiquetas")
         Dim impresora = "Zebra-" & Guid.NewGuid().ToString("N").Substring(0, 10)
         Dim pppAntes = EtiquetaInventario.PuntosPorPulgada
         Try
-            Using avisos As New Avisos()
+            Using avisos As New Avisos(DialogResult.Yes)
+                Dim ventana = VentanaPrincipal()
+                AplicarEsquemaDeInicio()
                 ' Un lugar dentro de la Bodega.
                 Using lugares As New ubicacionesInventario()
                     lugares.Show()
@@ -119,9 +120,8 @@ Public Class InventarioTests
                 Datos.Ejecutar("INSERT INTO inventarios (codigo, descripcion, ubicacion_id, activo) VALUES ('INV-00077', 'Bobina UTP', @u, 1)",
                                Datos.Parametros("@u", Entorno.Valor("SELECT id FROM vista_inventario_ubicacion WHERE ruta = 'Bodega / Camioneta 2'")))
 
-                Using consulta As New ConsultaInventario()
-                    consulta.Show()
-                    Application.DoEvents()
+                ventana.ConsultaToolStripMenuItem.PerformClick()
+                Using consulta = ventana.MdiChildren.OfType(Of ConsultaInventario)().Single()
                     consulta.DataGridView1.ClearSelection()
                     consulta.DataGridView1.Rows.Cast(Of DataGridViewRow)().First(Function(f) Convert.ToString(f.Cells("codigo").Value) = "INV-00077").Selected = True
                     Pulsar(consulta.PanelEtiquetas.Controls.Cast(Of Button)().First(Function(b) b.Text = "Imprimir Cable"))
@@ -183,9 +183,10 @@ Public Class InventarioTests
     <Fact>
     Public Sub ComunidadAltaCambioYBaja()
         Entrar()
-        Using avisos As New Avisos(DialogResult.Yes), forma As New altaComunidades()
-            forma.Show()
-            Application.DoEvents()
+        Using avisos As New Avisos(DialogResult.Yes)
+            Dim ventana = VentanaPrincipal()
+            ventana.AltaComunidadesToolStripMenuItem.PerformClick()
+            Dim forma = ventana.MdiChildren.OfType(Of altaComunidades)().Single()
             Campo(Of TextBox)(forma, "txtDescripcion").Text = "San Pedro"
             Pulsar(Campo(Of Button)(forma, "btnGuardar"))
             Dim id = Convert.ToInt32(Entorno.Valor("SELECT id FROM comunidad WHERE descripcion = 'San Pedro' AND estatus = 1"))
@@ -208,19 +209,20 @@ Public Class InventarioTests
             Pulsar(Campo(Of Button)(forma, "btnEstatus"))
             Assert.Equal(0, Convert.ToInt32(Entorno.Valor("SELECT estatus FROM comunidad WHERE id = @id", "@id", id)))
             Assert.DoesNotContain("Error", avisos.Todo)
+            forma.Close()
         End Using
     End Sub
 
     <Fact>
     Public Sub RutasDeComunidadesAvisaYAbreEquipos()
         Entrar()
-        Dim mdi = SistemaAdministrativo.My.MyProject.Forms.MDIParent1
-        Using avisos As New Avisos()
+        Using avisos As New Avisos(DialogResult.Yes)
+            Dim mdi = VentanaPrincipal()
+            avisos.Textos.Clear()
             mdi.AltaRutasComunidadesToolStripMenuItem.PerformClick()
             Assert.Contains("Las rutas de comunidad se retiraron", avisos.Todo)
             Dim abierta = mdi.MdiChildren.OfType(Of equipos)().SingleOrDefault()
-            Assert.True(abierta IsNot Nothing, avisos.Todo & " | " & String.Join(",", Application.OpenForms.Cast(Of Form)().Select(Function(f) f.GetType().Name)))
-            Assert.Same(mdi, abierta.MdiParent)
+            Assert.True(abierta IsNot Nothing AndAlso abierta.Created, avisos.Todo)
             abierta.Close()
         End Using
     End Sub
@@ -231,9 +233,10 @@ Public Class InventarioTests
     Public Sub PlanNuevoRevisionPorTarifaYBajaDeUnPlanEnUso()
         Entrar()
         Datos.Ejecutar("INSERT INTO cliente (nombre, estatus, cantidad, velocidad_subida, velocidad_bajada) VALUES ('Luis Gómez', 1, 650, '4M', '12M')")
-        Using avisos As New Avisos(DialogResult.Yes), forma As New planes()
-            forma.Show()
-            Application.DoEvents()
+        Using avisos As New Avisos(DialogResult.Yes)
+            Dim ventana = VentanaPrincipal()
+            ventana.PlanesToolStripMenuItem.PerformClick()
+            Dim forma = ventana.MdiChildren.OfType(Of planes)().Single()
             Dim estado = Campo(Of Label)(forma, "lblEstado")
             Pulsar(Boton(forma, "Nuevo"))
             Campo(Of TextBox)(forma, "txtNombre").Text = "Plus"
@@ -253,7 +256,7 @@ Public Class InventarioTests
             Dim fuera = Campo(Of DataGridView)(forma, "dgvFuera")
             Assert.Equal("Sin plan asignado", Convert.ToString(fuera.Rows.Cast(Of DataGridViewRow)().Single(Function(f) Convert.ToString(f.Cells("nombre").Value) = "Luis Gómez").Cells("estado").Value))
             Pulsar(Boton(forma, "Asignar plan por tarifa"))
-            Assert.True(plan.Equals(Entorno.Valor("SELECT plan_id FROM cliente WHERE nombre = 'Luis Gómez'")), estado.Text & avisos.Todo)
+            Assert.Equal(CStr(plan), Convert.ToString(Entorno.Valor("SELECT plan_id FROM cliente WHERE nombre = 'Luis Gómez'")))
 
             ' Un plan con clientes no se borra: se desactiva.
             Dim rejilla = Campo(Of DataGridView)(forma, "dgvPlanes")
@@ -261,6 +264,7 @@ Public Class InventarioTests
             Pulsar(Boton(forma, "Eliminar"))
             Assert.Contains("se desactivó", estado.Text)
             Assert.Equal(0, Convert.ToInt32(Entorno.Valor("SELECT activo FROM plan_servicio WHERE id = @id", "@id", plan)))
+            forma.Close()
         End Using
     End Sub
 
@@ -270,14 +274,15 @@ Public Class InventarioTests
     Public Sub TipoDeReporteAltaYRetiro()
         Entrar()
         Datos.Ejecutar("INSERT INTO reporte_tipo (clave, descripcion, orden) VALUES ('VISITA', 'Visita técnica', 20)")
-        Using avisos As New Avisos(DialogResult.Yes), forma As New tiposReporte()
-            forma.Show()
-            Application.DoEvents()
+        Using avisos As New Avisos(DialogResult.Yes)
+            Dim ventana = VentanaPrincipal()
+            ventana.TiposReporteToolStripMenuItem.PerformClick()
+            Dim forma = ventana.MdiChildren.OfType(Of tiposReporte)().Single()
             Campo(Of TextBox)(forma, "txtDescripcion").Text = "Cambio de domicilio"
             Campo(Of TextBox)(forma, "txtOrden").Text = "50"
             Campo(Of TextBox)(forma, "txtNotas").Text = "El cliente se muda"
             Pulsar(Boton(forma, "Guardar"))
-            Assert.True("Tipo agregado." = Campo(Of Label)(forma, "lblEstado").Text, avisos.Todo)
+            Assert.Equal("Tipo agregado.", Campo(Of Label)(forma, "lblEstado").Text)
             Dim nuevo = Convert.ToInt32(Entorno.Valor("SELECT id FROM reporte_tipo WHERE clave IS NULL AND descripcion = 'Cambio de domicilio' AND orden = 50 AND activo = 1"))
 
             ' Uno dado de alta aquí y sin uso se borra; uno del sistema sólo se desactiva.
@@ -291,6 +296,7 @@ Public Class InventarioTests
             Pulsar(Campo(Of Button)(forma, "btnEliminar"))
             Assert.Equal(0, Convert.ToInt32(Entorno.Valor("SELECT activo FROM reporte_tipo WHERE id = @id", "@id", visita)))
             Assert.Contains("tipo del sistema", Campo(Of Label)(forma, "lblEstado").Text)
+            forma.Close()
         End Using
     End Sub
 
@@ -307,6 +313,19 @@ Public Class InventarioTests
         Sesion.UsuarioWeb = "admin"
         Sesion.ClaveWeb = "admin"
     End Sub
+
+    ''' <summary>
+    ''' La ventana principal como la deja el login (su Load es el arranque del programa). Las pantallas del
+    ''' menú son sus hijas y Mono sólo las carga si está a la vista.
+    ''' </summary>
+    Private Shared Function VentanaPrincipal() As MDIParent1
+        Dim ventana = SistemaAdministrativo.My.MyProject.Forms.MDIParent1
+        If Not ventana.Visible Then
+            ventana.Show()
+            Application.DoEvents()
+        End If
+        Return ventana
+    End Function
 
     ''' <summary>Los pasos de esquema que MDIParent1 aplica al arrancar (entre ellos InventarioEsquema).</summary>
     Private Shared Sub AplicarEsquemaDeInicio()

@@ -419,6 +419,8 @@ Public Class RedTests
             Application.DoEvents()
             Assert.StartsWith("Ana · últimas 24 horas · bajó 300 MB en total (20 MB de subida)", Campo(Of Label)(ventana, "lblResumen").Text)
             Assert.Equal("", avisos.Todo)
+            ' Cerrarla detiene su reloj de 30 s.
+            ventana.Close()
         End Using
     End Sub
 

@@ -9,17 +9,25 @@ consola=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.con
 export PATH="$PWD/../stubs/bin:$PATH"
 # The label printer stand-in, where Mono looks for winspool.drv.
 [ -f "${STUBS_DIR:-/tmp/wisp-stubs}/libwinspool.so" ] && cp "${STUBS_DIR:-/tmp/wisp-stubs}/libwinspool.so" bin/Debug/net48/libwinspool.drv.so
-rm -f resultados.xml
+rm -f resultados*.xml
 pre=(); [ -z "${DISPLAY:-}" ] && pre=(xvfb-run -a -s "-screen 0 1280x1024x24")
-"${pre[@]}" mono "$consola" bin/Debug/net48/SistemaAdministrativo.Tests.dll -parallel none -noshadow -xml resultados.xml "$@"
-python3 - <<'PY'
-import sys, xml.etree.ElementTree as ET
-try:
-    r = ET.parse("resultados.xml").getroot()
-    a = [x for x in r.iter("assembly")]
-    p = sum(int(x.get("passed", 0)) for x in a); f = sum(int(x.get("failed", 0)) + int(x.get("errors", 0)) for x in a)
-except Exception:
-    p, f = 0, 1
+# Each test class runs in a process of its own: the program keeps its session and its forms in shared state.
+clases=$(sed -n 's/^Public Class \([A-Za-z]*Tests\)$/\1/p' *.vb)
+if [ "${1:-}" = -class ]; then clases=${2##*.}; shift 2; fi
+for clase in $clases; do
+    timeout 900 "${pre[@]}" mono "$consola" bin/Debug/net48/SistemaAdministrativo.Tests.dll -parallel none -noshadow \
+        -class "SistemaAdministrativo.Tests.$clase" -xml "resultados-$clase.xml" "$@"
+done
+CLASES="$clases" python3 - <<'PY'
+import os, sys, xml.etree.ElementTree as ET
+p = f = 0
+for clase in os.environ["CLASES"].split():
+    nombre = f"resultados-{clase}.xml"
+    try:
+        for x in ET.parse(nombre).getroot().iter("assembly"):
+            p += int(x.get("passed", 0)); f += int(x.get("failed", 0)) + int(x.get("errors", 0))
+    except Exception:
+        f += 1
 print(f"{p} passed, {f} failed")
 sys.exit(1 if f or not p else 0)
 PY
