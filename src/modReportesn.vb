@@ -17,11 +17,10 @@ Public Class modReportesn
     ''' to the main screen.
     ''' </summary>
     Private Sub Regresar()
-        ' Hija de MDIParent1 antes de mostrarse: en Mono, hacerla hija en su Load ya mostrada falla.
         If cerrar = 0 Then
-            RepQuejasn.MdiParent = MDIParent1
             RepQuejasn.Show()
         Else
+            ' Hija de MDIParent1 antes de mostrarse: en Mono, hacerla hija en su Load ya mostrada falla.
             Principal.MdiParent = MDIParent1
             Principal.Show()
         End If

@@ -30,6 +30,8 @@ Public Class repQueClienten
         With DataGridView1
             .SelectionMode = DataGridViewSelectionMode.FullRowSelect
             .MultiSelect = False
+            ' Lista de consulta: sin el renglón para agregar (en Mono, con él, una lista vacía falla al cargarse).
+            .AllowUserToAddRows = False
         End With
         Try
             ' The column order of this SELECT matters. The double click reads index 7, which is

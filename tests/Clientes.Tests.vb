@@ -343,4 +343,99 @@ Public Class ClientesTests
         End Try
     End Sub
 
+    ' ---------------------------------------------------------------- job 9
+
+    ''' <summary>Cliente 1 activo en Norte con el plan dado, su IP y su MAC, y el paquete siguiente.</summary>
+    Private Shared Function ClienteConPlan(ip As String, mac As String) As (Norte As Integer, Plan10 As Integer, Plan20 As Integer)
+        Dim norte = Insertar("INSERT INTO comunidad (descripcion, estatus) VALUES ('Norte', 1)")
+        Dim p10 = Insertar("INSERT INTO plan_servicio (nombre, tarifa, velocidad_subida, velocidad_bajada, activo) VALUES ('Hogar 10', 350, '2M', '10M', 1)")
+        Dim p20 = Insertar("INSERT INTO plan_servicio (nombre, tarifa, velocidad_subida, velocidad_bajada, activo) VALUES ('Hogar 20', 450, '4M', '20M', 1)")
+        Insertar("INSERT INTO cliente (id, nombre, telefono, id_comunidad, id_tiposcliente, estatus, cantidad, plan_id, velocidad_subida, velocidad_bajada, ip, mac, usuario_mk, fecha_alta, ult_pago) " &
+                 "VALUES (1, 'Fer Soto', '555-0909', @c, 1, 1, 350, @p, '2M', '10M', @ip, @mac, @mac, '2024-01-10', '2024-03-04')",
+                 "@c", norte, "@p", p10, "@ip", ip, "@mac", mac)
+        Insertar("INSERT INTO comunidad_dispositivo (comunidad_id, rol, nombre, ip, mac, orden, activo, cliente_id) VALUES (@c, 'cpe_cliente', 'CPE Fer Soto', @ip, @mac, 1, 1, 1)",
+                 "@c", norte, "@ip", ip, "@mac", mac)
+        ' En el router: su lease fijo, su cola y su usuario de hotspot.
+        LimpiarRouter(ip, mac)
+        Router($"/ip dhcp-server lease add address=""{ip}"" mac-address=""{mac}"" comment=""Norte Fer Soto""")
+        Router($"/queue simple add name=""Norte Fer Soto"" target=""{ip}"" max-limit=2M/10M")
+        Router($"/ip hotspot user add name=""{mac}"" comment=""Norte Fer Soto""")
+        Return (norte, p10, p20)
+    End Function
+
+    Private Shared Function AbrirFicha(idCliente As Integer) As modClientes
+        variables.idcliente = idCliente.ToString()
+        Dim f As New modClientes()
+        f.Show()
+        Application.DoEvents()
+        Clic(Boton(f, "Habilitar edición"))
+        Return f
+    End Function
+
+    <Fact(Skip:="DEV")>
+    Public Sub FichaDelClienteGuardaEdicionCambioDePaqueteYEquipos()
+        BaseDeCero()
+        Const ip = "127.77.9.10", mac = "02:C1:1E:09:00:10"
+        Dim cat = ClienteConPlan(ip, mac)
+        Insertar("INSERT INTO pagos (cliente_id, fecha_cargo, cantidad, fecha_pago, forma_pago) VALUES (1, '2024-02-04', 350, '2024-02-05', 1)")
+        Insertar("INSERT INTO pagos (cliente_id, fecha_cargo, cantidad) VALUES (1, '2024-03-04', 350)")
+
+        Dim atender = Function(f As Form) As Boolean
+                          Select Case f.Text
+                              Case "Cambio de paquete"
+                                  Hallar(Of ComboBox)(f, Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = "El cliente contrató más velocidad"
+                                  Boton(f, "Guardar el cambio").PerformClick()
+                                  Return True
+                              Case "Equipos del cliente"
+                                  ' Agregar abre su propio diálogo; al volver, Cerrar.
+                                  f.BeginInvoke(New Action(Sub()
+                                                               Boton(f, "Agregar").PerformClick()
+                                                               Boton(f, "Cerrar").PerformClick()
+                                                           End Sub))
+                                  Return True
+                              Case "Agregar equipo"
+                                  Dim cajas = f.Controls.OfType(Of TextBox)().OrderBy(Function(t) t.Top).ToList()
+                                  cajas(0).Text = "Router casa"
+                                  cajas(1).Text = "127.77.9.11"
+                                  Boton(f, "Aceptar").PerformClick()
+                                  Return True
+                          End Select
+                          Return False
+                      End Function
+
+        Try
+            Using avisos As New Avisos(DialogResult.Yes), dialogos As New Ventanas(atender), f = AbrirFicha(1)
+                Assert.Equal("Fer Soto", f.TextBox2.Text)
+                Assert.Equal("350", Campo(Of TextBox)(f, "txtCosto").Text)
+                ' Equipos del cliente: se le agrega el router de su casa detrás de la antena.
+                Clic(Boton(f, "Equipos del cliente"))
+                Assert.Equal("2 equipos instalados.", Campo(Of Label)(f, "lblOtrosEquipos").Text)
+
+                f.TextBox2.Text = "Fernanda Soto"
+                f.TextBox4.Text = "555-1010"
+                Campo(Of ComboBox)(f, "cboPlan").SelectedValue = cat.Plan20
+                Assert.Equal("450", Campo(Of TextBox)(f, "txtCosto").Text)
+                Clic(f.Button1)
+                Assert.Empty(dialogos.Cerradas)
+                Assert.Contains("Cliente actualizado correctamente", avisos.Todo)
+                Assert.Contains("1 recibo(s) sin pagar quedaron", avisos.Todo)
+            End Using
+            SistemaAdministrativo.My.MyProject.Forms.Principal.Close()
+
+            Assert.Equal("Fernanda Soto|555-1010|" & cat.Plan20 & "|450.00|4M|20M",
+                         Convert.ToString(Entorno.Valor("SELECT CONCAT_WS('|', nombre, telefono, plan_id, cantidad, velocidad_subida, velocidad_bajada) FROM cliente WHERE id = 1")))
+            ' El recibo sin pagar pasa a la cuota nueva; el pagado no se toca.
+            Assert.Equal("350.00|450.00", Convert.ToString(Entorno.Valor("SELECT GROUP_CONCAT(cantidad ORDER BY fecha_cargo SEPARATOR '|') FROM pagos WHERE cliente_id = 1")))
+            Assert.Equal("350.00|450.00|El cliente contrató más velocidad",
+                         Convert.ToString(Entorno.Valor("SELECT CONCAT_WS('|', costo_anterior, costo_nuevo, motivo) FROM bitacora_costo WHERE cliente_id = 1")))
+            Assert.Equal("Hogar 10|Hogar 20|1",
+                         Convert.ToString(Entorno.Valor("SELECT CONCAT_WS('|', plan_anterior, plan_nuevo, aplicado_router) FROM bitacora_plan WHERE cliente_id = 1")))
+            Assert.Equal("CPE Fer Soto|Router casa", Convert.ToString(Entorno.Valor("SELECT GROUP_CONCAT(nombre ORDER BY orden SEPARATOR '|') FROM comunidad_dispositivo WHERE cliente_id = 1")))
+            ' La cola del cliente en el router ya va a la velocidad del paquete nuevo.
+            Assert.Equal("4M/20M", Router($":put [/queue simple get [find target=""{ip}/32""] max-limit]"))
+        Finally
+            LimpiarRouter(ip, mac)
+        End Try
+    End Sub
+
 End Class

@@ -457,6 +457,8 @@ Public Class CobroTests
 #Region "Ayudas"
 
     Private Shared _hiloDePantallas As Thread
+    Private Shared _conManejador As Boolean
+    Private Shared ReadOnly _errores As New List(Of Exception)
 
     ''' <summary>A new database, with the main window on screen before any client exists.</summary>
     Private Shared Function BaseNueva() As String
@@ -471,6 +473,17 @@ Public Class CobroTests
     ''' </summary>
     Private Shared Sub VentanaPrincipal()
         _hiloDePantallas = Thread.CurrentThread
+        If Not _conManejador Then
+            ' Without a handler, Mono ends the application (MDIParent1 included) on any exception
+            ' in a window message, e.g. a mouse move that reaches a form already disposed. They
+            ' are kept instead, and Ventanas reports those of the program.
+            _conManejador = True
+            AddHandler Application.ThreadException, Sub(o, e)
+                                                        SyncLock _errores
+                                                            _errores.Add(e.Exception)
+                                                        End SyncLock
+                                                    End Sub
+        End If
         Using conn = Datos.AbrirConexion()
             Sesion.SincronizarCatalogoFormularios(conn)
             PerfilesUsuario.AplicarPermisos(conn, Sesion.UsuarioActualID, Sesion.PerfilActual)
@@ -717,9 +730,13 @@ Public Class CobroTests
         Private ReadOnly _vistas As New HashSet(Of Form)
         Private ReadOnly _fallas As New List(Of String)
         Private ReadOnly _hilo As Thread
+        Private ReadOnly _desde As Integer
         Private _fin As Boolean
 
         Public Sub New()
+            SyncLock _errores
+                _desde = _errores.Count
+            End SyncLock
             _hilo = New Thread(AddressOf Vigilar) With {.IsBackground = True}
             _hilo.Start()
         End Sub
@@ -734,11 +751,18 @@ Public Class CobroTests
             End SyncLock
         End Sub
 
+        ''' <summary>The failed actions, and the exceptions the screens raised meanwhile in their
+        ''' messages (but Mono's messages to windows already disposed).</summary>
         Public ReadOnly Property Todo As String
             Get
+                Dim lista As New List(Of String)
                 SyncLock _fallas
-                    Return String.Join(vbLf, _fallas)
+                    lista.AddRange(_fallas)
                 End SyncLock
+                SyncLock _errores
+                    lista.AddRange(_errores.Skip(_desde).Where(Function(e) Not TypeOf e Is ObjectDisposedException).Select(Function(e) e.ToString()))
+                End SyncLock
+                Return String.Join(vbLf, lista)
             End Get
         End Property
 

@@ -199,13 +199,13 @@ Public Class InventarioTests
 
             ' Con un cliente operando no se inactiva; dado de baja el cliente, sí.
             Datos.Ejecutar("INSERT INTO cliente (nombre, id_comunidad, estatus) VALUES ('Rosa Pérez', @c, 1)", Datos.Parametros("@c", id))
-            Seleccionar(forma, rejilla, id)
+            Seleccionar(rejilla, id)
             Pulsar(Campo(Of Button)(forma, "btnEstatus"))
             Assert.Contains("tiene 1 cliente(s) operando", avisos.Todo)
             Assert.Equal(1, Convert.ToInt32(Entorno.Valor("SELECT estatus FROM comunidad WHERE id = @id", "@id", id)))
 
             Datos.Ejecutar("UPDATE cliente SET estatus = 0 WHERE id_comunidad = @c", Datos.Parametros("@c", id))
-            Seleccionar(forma, rejilla, id)
+            Seleccionar(rejilla, id)
             Pulsar(Campo(Of Button)(forma, "btnEstatus"))
             Assert.Equal(0, Convert.ToInt32(Entorno.Valor("SELECT estatus FROM comunidad WHERE id = @id", "@id", id)))
             Assert.DoesNotContain("Error", avisos.Todo)
@@ -287,12 +287,12 @@ Public Class InventarioTests
 
             ' Uno dado de alta aquí y sin uso se borra; uno del sistema sólo se desactiva.
             Dim rejilla = Campo(Of DataGridView)(forma, "dgvTipos")
-            Seleccionar(forma, rejilla, nuevo)
+            Seleccionar(rejilla, nuevo)
             Pulsar(Campo(Of Button)(forma, "btnEliminar"))
             Assert.Null(Entorno.Valor("SELECT id FROM reporte_tipo WHERE id = @id", "@id", nuevo))
 
             Dim visita = Convert.ToInt32(Entorno.Valor("SELECT id FROM reporte_tipo WHERE clave = 'VISITA'"))
-            Seleccionar(forma, rejilla, visita)
+            Seleccionar(rejilla, visita)
             Pulsar(Campo(Of Button)(forma, "btnEliminar"))
             Assert.Equal(0, Convert.ToInt32(Entorno.Valor("SELECT activo FROM reporte_tipo WHERE id = @id", "@id", visita)))
             Assert.Contains("tipo del sistema", Campo(Of Label)(forma, "lblEstado").Text)
@@ -324,6 +324,11 @@ Public Class InventarioTests
             ventana.Show()
             Application.DoEvents()
         End If
+        ' Lo que abrió al entrar (el monitoreo) se cierra: cada prueba abre su pantalla.
+        For Each abierta In ventana.MdiChildren
+            abierta.Close()
+        Next
+        Application.DoEvents()
         Return ventana
     End Function
 
@@ -334,7 +339,7 @@ Public Class InventarioTests
         End Using
     End Sub
 
-    ''' <summary>El clic del usuario. Las hijas de MDIParent1 (oculta en las pruebas) no aceptan PerformClick.</summary>
+    ''' <summary>El clic del usuario (OnClick: PerformClick pide que el botón se pueda enfocar).</summary>
     Private Shared Sub Pulsar(boton As Button)
         GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(boton, {EventArgs.Empty})
     End Sub
@@ -357,7 +362,7 @@ Public Class InventarioTests
     End Function
 
     ''' <summary>Señala la fila de ese id como lo hace el usuario con un clic.</summary>
-    Private Shared Sub Seleccionar(forma As Form, rejilla As DataGridView, id As Integer)
+    Private Shared Sub Seleccionar(rejilla As DataGridView, id As Integer)
         Dim fila = rejilla.Rows.Cast(Of DataGridViewRow)().First(Function(f) Convert.ToInt32(f.Cells("id").Value) = id)
         rejilla.CurrentCell = fila.Cells.Cast(Of DataGridViewCell)().First(Function(c) c.Visible)
         fila.Selected = True
@@ -385,6 +390,10 @@ Public Class InventarioTests
             inicio.EnvironmentVariables("LECTOR_PUERTO") = CStr(lector)
             inicio.EnvironmentVariables("RACK_CARPETA") = Path.Combine(Path.GetTempPath(), "inventario-rack")
             inicio.EnvironmentVariables("WISP_BD") = base
+            inicio.EnvironmentVariables("WISP_BD_HOST") = Entorno.Servidor
+            inicio.EnvironmentVariables("WISP_BD_PUERTO") = Entorno.Puerto
+            inicio.EnvironmentVariables("WISP_BD_USUARIO") = Entorno.Usuario
+            inicio.EnvironmentVariables("WISP_BD_CLAVE") = Entorno.Clave
             _proceso = Process.Start(inicio)
             Dim limite = DateTime.Now.AddSeconds(10)
             Do

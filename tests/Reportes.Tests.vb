@@ -348,11 +348,17 @@ Public Class ReportesTests
             PerfilesUsuario.AplicarPermisos(cn, Sesion.UsuarioActualID, Sesion.PerfilActual)
             Sesion.cargarPerfiles(cn)
         End Using
-        Using avisos As New Avisos()
-            Dim mdi = SistemaAdministrativo.My.MyProject.Forms.MDIParent1
-            If Not mdi.Visible Then mdi.Show()
-            Application.DoEvents()
-        End Using
+        Dim mdi = SistemaAdministrativo.My.MyProject.Forms.MDIParent1
+        If Not mdi.Visible Then
+            Using avisos As New Avisos(DialogResult.Yes)
+                mdi.Show()
+                Application.DoEvents()
+            End Using
+        End If
+        ' Lo que el arranque dejó abierto (el monitor y su timer) se cierra.
+        For Each hijo In mdi.MdiChildren.ToList()
+            hijo.Close()
+        Next
     End Sub
 
     Private Shared Function Numero(sql As String, ParamArray parametros() As Object) As Integer

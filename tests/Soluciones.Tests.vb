@@ -55,6 +55,7 @@ Public Class SolucionesTests
             ' La ficha del cliente: doble clic en la pestaña.
             Dim pantalla = Hija(Of Principal)(ventana)
             pantalla.TabControl1.SelectedIndex = 1
+            Application.DoEvents()
             Dim fila = SeñalarCliente(pantalla, cliente)
             Llamar(pantalla, "DataGridView2_CellContentDoubleClick", pantalla.DataGridView2, New DataGridViewCellEventArgs(1, fila))
             Dim ficha = Hija(Of modClientesn)(ventana)
@@ -88,16 +89,23 @@ Public Class SolucionesTests
             ventana.Show()
             Application.DoEvents()
         End If
+        ' Lo que abrió al entrar (el monitoreo) se cierra: cada prueba abre su pantalla.
+        For Each abierta In ventana.MdiChildren
+            abierta.Close()
+        Next
+        Application.DoEvents()
         Return ventana
     End Function
 
     Private Shared Function Hija(Of T As Form)(ventana As MDIParent1) As T
+        Application.DoEvents()
         Return ventana.MdiChildren.OfType(Of T)().Where(Function(f) Not f.IsDisposed).Single()
     End Function
 
     ''' <summary>Pestaña «Clientes Soluciones», el cliente señalado y el botón Reportes.</summary>
     Private Shared Sub ReportesDe(pantalla As Principal, cliente As Integer)
         pantalla.TabControl1.SelectedIndex = 1
+        Application.DoEvents()
         SeñalarCliente(pantalla, cliente)
         Pulsar(pantalla.Button6)
     End Sub
