@@ -113,9 +113,12 @@ Public Class RepQuejas
             End If
 
             Dim donde = If(condiciones.Count = 0, "", " WHERE " & String.Join(" AND ", condiciones))
+            ' Sin autoajuste mientras se enlaza: Mono falla al medir las columnas nuevas contra los renglones.
+            DataGridView1.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.None
             DataGridView1.DataSource = Datos.Consultar(
                 "SELECT * FROM vista_reportes" & donde & " ORDER BY fecha_alta ASC",
                 parametros)
+            DataGridView1.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.DisplayedCells
 
             With DataGridView1
                 ' Each column is checked by name so a view without it still loads.
@@ -177,6 +180,7 @@ Public Class RepQuejas
         cerrar = 0
         ' Read by column name, so hiding or moving columns does not change the id.
         idquejas = CStr(Convert.ToInt32(fila("No_Reporte")))
+        modReportes.MdiParent = MDIParent1
         modReportes.Show()
         Me.Close()
     End Sub

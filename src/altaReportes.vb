@@ -6,6 +6,7 @@ Public Class altaReportes
     Private cboTipo As ComboBox
 
     Private Sub reportes_Leave(sender As Object, e As EventArgs) Handles Me.Leave
+        Principal.MdiParent = MDIParent1
         Principal.Show()
     End Sub
 
@@ -91,6 +92,7 @@ Public Class altaReportes
 
             MsgBox("Actualizado")
             Close()
+            Principal.MdiParent = MDIParent1
             Principal.Show()
         Catch ex As Exception
             MessageBox.Show(Me, "No se pudo registrar el reporte: " & ex.Message, "Alta de reporte", MessageBoxButtons.OK, MessageBoxIcon.Error)

@@ -10,8 +10,10 @@ Public Class modReportes
         ' cerrar decides where focus goes when this form is left: 0 returns to the report list,
         ' anything else to the main screen.
         If cerrar = 0 Then
+            RepQuejas.MdiParent = MDIParent1
             RepQuejas.Show()
         Else
+            Principal.MdiParent = MDIParent1
             Principal.Show()
         End If
     End Sub
@@ -273,6 +275,7 @@ Public Class modReportes
         End Using
 
         Close()
+        RepQuejas.MdiParent = MDIParent1
         RepQuejas.Show()
     End Sub
 
@@ -328,6 +331,7 @@ Public Class modReportes
 
             MsgBox("Actualizado")
             Me.Close()
+            RepQuejas.MdiParent = MDIParent1
             RepQuejas.Show()
 
         Catch ex As Exception

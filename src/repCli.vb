@@ -44,9 +44,8 @@ Public Class repCli
 
     Private Sub CargarDatos()
         Try
-            ' The same DataTable stays bound to the grid. Clear drops the rows and keeps the
-            ' columns, so Fill refills them.
-            datos.Clear()
+            ' Una tabla nueva cada vez: la rejilla de Mono no vuelve a pintar la misma tabla vaciada y rellenada.
+            datos = New DataTable()
             Using conexion As New MySqlConnection(cadenaConexion)
                 conexion.Open()
 

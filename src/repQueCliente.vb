@@ -22,9 +22,12 @@ Public Class repQueCliente
             .MultiSelect = False
         End With
         Try
+            ' Sin autoajuste mientras se enlaza: Mono falla al medir las columnas nuevas contra los renglones.
+            DataGridView1.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.None
             DataGridView1.DataSource = Datos.Consultar(
                 "SELECT * FROM vista_reportes WHERE clave = @cliente ORDER BY fecha_alta ASC",
                 Datos.Parametros("@cliente", idcliente))
+            DataGridView1.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.DisplayedCells
         Catch ex As Exception
             MessageBox.Show(Me, "No se pudieron cargar las quejas del cliente: " & ex.Message, "Quejas por cliente",
                             MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -35,6 +38,7 @@ Public Class repQueCliente
         cerrar = 2
         idcliente = TextBox1.Text
         Me.Close()
+        altaReportes.MdiParent = MDIParent1
         altaReportes.Show()
     End Sub
 
@@ -44,6 +48,7 @@ Public Class repQueCliente
         ' decides what is passed.
         idquejas = CStr(DataGridView1.Item(0, DataGridView1.CurrentRow.Index).Value)
         Me.Close()
+        modReportes.MdiParent = MDIParent1
         modReportes.Show()
     End Sub
 

@@ -215,10 +215,15 @@ Public Class CajaTests
               ventanas As New Ventanas(New Ventanas.Regla(
                   Function(f) TypeOf f Is correccionFormaDialogo,
                   Sub(f)
-                      Campo(Of DataGridView)(f, "rejilla").Rows(0).Cells("corregir").Value = True
-                      Campo(Of ComboBox)(f, "cboForma").SelectedValue = 1
-                      Campo(Of ComboBox)(f, "cboMotivo").Text = motivo
-                      Campo(Of Button)(f, "btnPedir").PerformClick()
+                      Try
+                          Campo(Of DataGridView)(f, "rejilla").Rows(0).Cells("corregir").Value = True
+                          Campo(Of ComboBox)(f, "cboForma").SelectedValue = 1
+                          Campo(Of ComboBox)(f, "cboMotivo").Text = motivo
+                          Campo(Of Button)(f, "btnPedir").PerformClick()
+                      Finally
+                          ' Si no se pudo corregir, el diálogo sigue abierto.
+                          If Not f.IsDisposed Then f.Close()
+                      End Try
                   End Sub))
             Dim principal = VentanaPrincipal()
             Dim cliente = NuevoCliente("BETO PRUEBA")
@@ -349,17 +354,21 @@ Public Class CajaTests
         Dim dialogo = New Ventanas.Regla(
             Function(f) TypeOf f Is cuentaPagoDialogo,
             Sub(f)
-                Campo(Of TextBox)(f, "txtAlias").Text = "Tarjeta Banorte"
-                Campo(Of ComboBox)(f, "cboTipo").SelectedItem = "TARJETA"
-                Campo(Of TextBox)(f, "txtBanco").Text = "BANORTE"
-                Campo(Of TextBox)(f, "txtTitular").Text = "JUANA EJEMPLO"
-                Campo(Of ComboBox)(f, "cboForma").SelectedValue = 3
-                Campo(Of TextBox)(f, "txtNumero").Text = "432"
-                Boton(f, "Guardar").PerformClick()
-                rechazada = f.Visible AndAlso
-                    CInt(Entorno.Valor("SELECT COUNT(*) FROM cuenta_casa WHERE alias = 'Tarjeta Banorte'")) = 0
-                Campo(Of TextBox)(f, "txtNumero").Text = "5204 1650 0000 4321"
-                Boton(f, "Guardar").PerformClick()
+                Try
+                    Campo(Of TextBox)(f, "txtAlias").Text = "Tarjeta Banorte"
+                    Campo(Of ComboBox)(f, "cboTipo").SelectedItem = "TARJETA"
+                    Campo(Of TextBox)(f, "txtBanco").Text = "BANORTE"
+                    Campo(Of TextBox)(f, "txtTitular").Text = "JUANA EJEMPLO"
+                    Campo(Of ComboBox)(f, "cboForma").SelectedValue = 3
+                    Campo(Of TextBox)(f, "txtNumero").Text = "432"
+                    Boton(f, "Guardar").PerformClick()
+                    rechazada = f.Visible AndAlso
+                        CInt(Entorno.Valor("SELECT COUNT(*) FROM cuenta_casa WHERE alias = 'Tarjeta Banorte'")) = 0
+                    Campo(Of TextBox)(f, "txtNumero").Text = "5204 1650 0000 4321"
+                    Boton(f, "Guardar").PerformClick()
+                Finally
+                    If Not f.IsDisposed Then f.Close()
+                End Try
             End Sub)
         Dim lista = New Ventanas.Regla(
             Function(f) TypeOf f Is cuentasPago,
@@ -622,7 +631,8 @@ Public Class CajaTests
     ''' <summary>
     ''' Like Avisos, for the other windows a screen opens modally (print preview, save dialog,
     ''' input box, the screen's own dialogs): the first rule that matches a new window acts on it,
-    ''' on its thread. A rule that fails is recorded in Fallas and its window closed.
+    ''' on its thread. A rule that fails is recorded in Fallas and its window closed, and so is a
+    ''' modal window that no rule answers.
     ''' </summary>
     Private NotInheritable Class Ventanas
         Implements IDisposable
@@ -639,6 +649,7 @@ Public Class CajaTests
         Public ReadOnly Fallas As New List(Of String)
         Private ReadOnly _reglas As List(Of Regla)
         Private ReadOnly _vistas As New HashSet(Of Form)
+        Private ReadOnly _desde As New Dictionary(Of Form, Date)
         Private ReadOnly _hilo As Thread
         Private _fin As Boolean
 
@@ -654,8 +665,21 @@ Public Class CajaTests
                 Try
                     For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
                         If _vistas.Contains(f) OrElse Not f.IsHandleCreated OrElse f.GetType().Name = "MessageBoxForm" Then Continue For
-                        Dim regla = CType(f.Invoke(New Func(Of Regla)(Function() _reglas.FirstOrDefault(Function(r) f.Visible AndAlso r.Cuando(f)))), Regla)
-                        If regla Is Nothing Then Continue For
+                        Dim visto = CType(f.Invoke(New Func(Of Object())(
+                            Function() {_reglas.FirstOrDefault(Function(r) f.Visible AndAlso r.Cuando(f)), f.Visible AndAlso f.Modal, f.Text})), Object())
+                        Dim regla = TryCast(visto(0), Regla)
+                        If regla Is Nothing Then
+                            ' A modal window no rule answers would hang the test: closed after 5 s.
+                            If CBool(visto(1)) Then
+                                If Not _desde.ContainsKey(f) Then _desde(f) = Date.Now
+                                If Date.Now - _desde(f) > TimeSpan.FromSeconds(5) Then
+                                    _vistas.Add(f)
+                                    Fallas.Add("Ventana sin respuesta: " & CStr(visto(2)))
+                                    f.BeginInvoke(New Action(AddressOf f.Close))
+                                End If
+                            End If
+                            Continue For
+                        End If
                         _vistas.Add(f)
                         ' BeginInvoke: the rule may open another modal window that this thread must see.
                         f.BeginInvoke(Sub()

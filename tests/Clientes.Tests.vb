@@ -56,6 +56,17 @@ Public Class ClientesTests
         GetType(Button).GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(b, {EventArgs.Empty})
     End Sub
 
+    ''' <summary>
+    ''' Cierra la lista de clientes que la pantalla vuelve a mostrar al terminar (su instancia por
+    ''' omisión), dejándola pintarse antes para que Mono no despache después mensajes a una ventana
+    ''' ya desechada.
+    ''' </summary>
+    Private Shared Sub CerrarLaLista()
+        Application.DoEvents()
+        SistemaAdministrativo.My.MyProject.Forms.Principal.Close()
+        Application.DoEvents()
+    End Sub
+
     Private Shared Function Insertar(sql As String, ParamArray parametros() As Object) As Integer
         Using cn = Datos.AbrirConexion()
             Datos.Ejecutar(cn, sql, Datos.Parametros(parametros))
@@ -182,7 +193,7 @@ Public Class ClientesTests
             p.Show()
             Application.DoEvents()
             ' «Los que pagan»: sin el tronkal ni la baja.
-            Assert.Equal({"Ana Gonzalez", "Beto Ruiz"}, Columna(p.DataGridView1, "Nombre").ToArray())
+            Assert.True(Columna(p.DataGridView1, "Nombre").SequenceEqual({"Ana Gonzalez", "Beto Ruiz"}), String.Join(",", Columna(p.DataGridView1, "Nombre")) & vbLf & avisos.Todo)
             Assert.Equal("2", p.TextBox2.Text)
             Dim filaAna = p.DataGridView1.Rows.Cast(Of DataGridViewRow)().First(Function(r) Convert.ToString(r.Cells("Nombre").Value) = "Ana Gonzalez")
             Assert.Equal("Debe 2 meses", Convert.ToString(filaAna.Cells("Situacion").Value))
@@ -326,7 +337,7 @@ Public Class ClientesTests
             Campo(Of CheckBox)(f, "chkRouter").Checked = True
             Clic(f.Button1)
         End Using
-        SistemaAdministrativo.My.MyProject.Forms.Principal.Close()
+        CerrarLaLista()
 
         ' Activo, con su plan, su equipo y su cuenta (la MAC, en hotspot).
         Assert.Equal("1|350.00|2M|10M|" & ip & "|" & mac & "|" & mac,
@@ -372,7 +383,7 @@ Public Class ClientesTests
         Return f
     End Function
 
-    <Fact(Skip:="DEV")>
+    <Fact>
     Public Sub FichaDelClienteGuardaEdicionCambioDePaqueteYEquipos()
         BaseDeCero()
         Const ip = "127.77.9.10", mac = "02:C1:1E:09:00:10"
@@ -420,7 +431,7 @@ Public Class ClientesTests
                 Assert.Contains("Cliente actualizado correctamente", avisos.Todo)
                 Assert.Contains("1 recibo(s) sin pagar quedaron", avisos.Todo)
             End Using
-            SistemaAdministrativo.My.MyProject.Forms.Principal.Close()
+            CerrarLaLista()
 
             Assert.Equal("Fernanda Soto|555-1010|" & cat.Plan20 & "|450.00|4M|20M",
                          Convert.ToString(Entorno.Valor("SELECT CONCAT_WS('|', nombre, telefono, plan_id, cantidad, velocidad_subida, velocidad_bajada) FROM cliente WHERE id = 1")))
@@ -435,6 +446,63 @@ Public Class ClientesTests
             Assert.Equal("4M/20M", Router($":put [/queue simple get [find target=""{ip}/32""] max-limit]"))
         Finally
             LimpiarRouter(ip, mac)
+        End Try
+    End Sub
+
+    ''' <summary>Contesta un InputBox de ese título con el texto dado.</summary>
+    Private Shared Function ContestarInputBox(f As Form, titulo As String, texto As String) As Boolean
+        If f.Text <> titulo OrElse f.GetType() IsNot GetType(Form) Then Return False
+        Hallar(Of TextBox)(f, Function(t) True).Text = texto
+        f.DialogResult = DialogResult.OK
+        Return True
+    End Function
+
+    <Fact>
+    Public Sub CambioDeIpYMacSeMueveEnElRouterYDespuesSeEnviaAlBaul()
+        BaseDeCero()
+        Const ip = "127.77.10.10", mac = "02:C1:1E:0A:00:10"
+        Const ipNueva = "127.77.10.20", macNueva = "02:C1:1E:0A:00:20"
+        ClienteConPlan(ip, mac)
+        LimpiarRouter(ipNueva, macNueva)
+        Insertar("INSERT INTO pagos (cliente_id, fecha_cargo, cantidad, fecha_pago, forma_pago) VALUES (1, '2024-02-04', 350, '2024-02-05', 1), (1, '2024-03-04', 350, NULL, NULL)")
+
+        Dim atender = Function(f As Form) As Boolean
+                          Return ContestarInputBox(f, "Cambio de datos de red", "Se le cambió la antena por una nueva") OrElse
+                                 ContestarInputBox(f, "Enviar al baúl", "Se cambió de proveedor")
+                      End Function
+        Try
+            Using avisos As New Avisos(DialogResult.Yes), dialogos As New Ventanas(atender)
+                Using f = AbrirFicha(1)
+                    f.TextBox7.Text = ipNueva
+                    Campo(Of TextBox)(f, "txtMac").Text = macNueva
+                    Clic(f.Button1)
+                End Using
+                CerrarLaLista()
+                Assert.Contains("quedó movido en el router", avisos.Todo)
+
+                ' La bitácora de red guarda lo de antes, lo nuevo, el motivo y que sí se aplicó.
+                Assert.Equal($"{ip}|{ipNueva}|{mac}|{macNueva}|Se le cambió la antena por una nueva|1",
+                             Convert.ToString(Entorno.Valor("SELECT CONCAT_WS('|', ip_anterior, ip_nueva, mac_anterior, mac_nueva, motivo, aplicado_router) FROM bitacora_red WHERE cliente_id = 1")))
+                Assert.Equal($"{ipNueva}|{macNueva}|{macNueva}", Convert.ToString(Entorno.Valor("SELECT CONCAT_WS('|', ip, mac, usuario_mk) FROM cliente WHERE id = 1")))
+                ' En el router: nada cuelga ya de la IP y la MAC viejas; lease, cola y cuenta van con las nuevas.
+                Assert.Equal("0|0|0", Router($":put ([:len [/ip dhcp-server lease find mac-address=""{mac}""]] . ""|"" . [:len [/queue simple find target=""{ip}/32""]] . ""|"" . [:len [/ip hotspot user find name=""{mac}""]])"))
+                Assert.Equal("1|1|1", Router($":put ([:len [/ip dhcp-server lease find mac-address=""{macNueva}"" address=""{ipNueva}""]] . ""|"" . [:len [/queue simple find target=""{ipNueva}/32""]] . ""|"" . [:len [/ip hotspot user find name=""{macNueva}""]])"))
+
+                ' Enviar al baúl desde la ficha: queda en baja con su historial en el baúl y fuera del router.
+                Using f = AbrirFicha(1)
+                    Clic(Boton(f, "Enviar al baúl"))
+                End Using
+                Assert.Empty(dialogos.Cerradas)
+            End Using
+            Assert.Equal(0, Convert.ToInt32(Entorno.Valor("SELECT estatus FROM cliente WHERE id = 1")))
+            Assert.Equal("1|Fer Soto|Se cambió de proveedor|2|1|350.00",
+                         Convert.ToString(Entorno.Valor("SELECT CONCAT_WS('|', cliente_id_original, nombre, motivo, cargos_totales, cargos_pagados, adeudo_final) FROM cliente_archivo")))
+            Assert.Equal(0L, Convert.ToInt64(Entorno.Valor("SELECT COUNT(*) FROM pagos WHERE cliente_id = 1")))
+            Assert.Equal(2L, Convert.ToInt64(Entorno.Valor("SELECT COUNT(*) FROM pagos_archivo WHERE cliente_id = 1")))
+            Assert.Equal("0|0|0", Router($":put ([:len [/ip dhcp-server lease find mac-address=""{macNueva}""]] . ""|"" . [:len [/queue simple find target=""{ipNueva}/32""]] . ""|"" . [:len [/ip hotspot user find name=""{macNueva}""]])"))
+        Finally
+            LimpiarRouter(ip, mac)
+            LimpiarRouter(ipNueva, macNueva)
         End Try
     End Sub
 

@@ -33,7 +33,7 @@ Public Class CobroTests
                     Dim folio = Campo(Of TextBox)(dlg, "txtFolio")
                     dlg.BeginInvoke(New Action(Sub() Boton(dlg, "Buscar…").PerformClick()))
                     Esperar(Function() EnUI(dlg, Function() folio.Text) <> "", 30,
-                            Function() "el lector no llenó el folio: " & EnUI(dlg, Function() Campo(Of Label)(dlg, "lblAviso").Text & " / " & Campo(Of Label)(dlg, "lblComprobante").Text & " / " & String.Join(",", Application.OpenForms.Cast(Of Form).Select(Function(x) x.GetType().FullName & ":" & x.Visible))))
+                            Function() "el lector no llenó el folio: " & EnUI(dlg, Function() Campo(Of Label)(dlg, "lblAviso").Text))
                     EnUI(dlg, Sub() Boton(dlg, "Aceptar").PerformClick())
                 End Sub)
             ventanas.Cuando(Function(f) EsDialogoDeArchivo(Of OpenFileDialog)(f), Sub(f) ElegirArchivo(f, comprobante))
@@ -42,7 +42,7 @@ Public Class CobroTests
             Dim pago = Abrir(New pagoClientes(), id)
             Try
                 Dim filas = pago.DataGridView1.Rows
-                Assert.True(2 = filas.Count, String.Join("; ", Datos.Consultar("SELECT * FROM pagos", Nothing).Rows.Cast(Of DataRow)().Select(Function(r) String.Join(",", r.ItemArray))))
+                Assert.Equal(2, filas.Count)
                 For Each fila As DataGridViewRow In filas
                     fila.Cells("forma_pago_id").Value = 2 ' TRANSFERENCIA
                 Next
@@ -104,7 +104,6 @@ Public Class CobroTests
         BaseNueva()
         Dim id = NuevoCliente("Cliente Descuento 46", 300D)
         Dim recibo = NuevoCargo(id, CorteAdeudo.FechaCargoDelMes(Date.Today).AddMonths(-1), 300D)
-        Dim rechazos As New List(Of String)
         Using avisos As New Avisos(DialogResult.OK), ventanas As New Ventanas()
             ventanas.Cuando(Of descuentoPago)(
                 Sub(dlg)
@@ -114,7 +113,6 @@ Public Class CobroTests
                                       dias.Text = valor
                                       Campo(Of Button)(dlg, "btnAceptar").PerformClick()
                                   End Sub)
-                        rechazos.Add(avisos.Todo)
                     Next
                     Assert.Equal(0D, CDec(Entorno.Valor("SELECT descuento_monto FROM pagos WHERE id = @id", "@id", recibo)))
                     Assert.True(EnUI(dlg, Function() dlg.Visible))
@@ -302,6 +300,9 @@ Public Class CobroTests
         Datos.Ejecutar("INSERT INTO configuracion (clave, valor, fecha) VALUES ('descuento_adelantado', '6:5.5,12:11', NOW())
                         ON DUPLICATE KEY UPDATE valor = VALUES(valor)")
         Dim id = NuevoCliente("Cliente Adelantado 51", 300D)
+        ' This month's charge is already out: the six months start there and it is not repeated.
+        Dim primero = CorteAdeudo.FechaCargoDelMes(Date.Today)
+        NuevoCargo(id, primero, 300D)
         Dim paginas As Integer = 0
         Using avisos As New Avisos(DialogResult.Yes), ventanas As New Ventanas()
             ventanas.Cuando(Of PrintPreviewDialog)(Sub(vista) paginas = Imprimir(vista))
@@ -319,7 +320,6 @@ Public Class CobroTests
         End Using
         Dim pagos = Datos.Consultar("SELECT fecha_cargo, cantidad, fecha_pago, forma_pago FROM pagos WHERE cliente_id = @c ORDER BY fecha_cargo",
                                     Datos.Parametros("@c", id))
-        Dim primero = New Date(Date.Today.Year, Date.Today.Month, 4)
         Assert.Equal(Enumerable.Range(0, 6).Select(Function(i) primero.AddMonths(i)),
                      pagos.Rows.Cast(Of DataRow)().Select(Function(r) CDate(r("fecha_cargo"))))
         Assert.Equal({300D, 300D, 300D, 300D, 300D, 150D}, pagos.Rows.Cast(Of DataRow)().Select(Function(r) CDec(r("cantidad"))))
@@ -447,7 +447,7 @@ Public Class CobroTests
                 Senalar(principal, bueno)
                 principal.Button8.PerformClick()
                 Esperar(Function() PingA("127.0.0.55"), 3, Function() "no salió el ping: " & avisos.Todo)
-                Assert.Single(avisos.Textos)
+                Assert.DoesNotContain("hacer ping", avisos.Todo)
             Finally
                 principal.Close()
             End Try

@@ -21,9 +21,7 @@ Public Class ReportesTests
         Dim cerrado = NuevoReporte(cliente, visita, "Ya resuelto", 2)
         Try
             Using avisos As New Avisos(DialogResult.Yes)
-                Dim lista As New RepQuejas()
-                lista.Show()
-                Application.DoEvents()
+                Dim lista = Abrir(Of RepQuejas)(Ventana.PendientesToolStripMenuItem)
                 Dim filas = lista.DataGridView1.Rows.Cast(Of DataGridViewRow)().Where(Function(f) Not f.IsNewRow).ToList()
                 ' «Pendientes» muestra el sin atender y no el terminado.
                 Assert.Equal({abierto}, filas.Select(Function(f) Convert.ToInt32(f.Cells("No_Reporte").Value)).ToArray())
@@ -42,7 +40,7 @@ Public Class ReportesTests
                 Assert.Equal(1, Numero("SELECT COUNT(*) FROM reporte_seguimiento WHERE reporte_id = @r AND status_nuevo = 1 AND usuario = 'admin'", "@r", abierto))
 
                 ' Cierre, desde la lista otra vez (la que el guardado volvió a abrir).
-                Dim otraVez = Abiertas().OfType(Of RepQuejas)().Last()
+                Dim otraVez = Abierta(Of RepQuejas)()
                 Dim fila = otraVez.DataGridView1.Rows.Cast(Of DataGridViewRow)().Single(Function(f) Not f.IsNewRow)
                 Assert.Equal("En seguimiento", Convert.ToString(fila.Cells("estado").Value))
                 otraVez.DataGridView1.CurrentCell = fila.Cells("No_Reporte")
@@ -73,8 +71,7 @@ Public Class ReportesTests
         Try
             Using avisos As New Avisos(DialogResult.Yes)
                 ' Terminado sin respuesta: se rechaza y nada cambia.
-                variables.idquejas = CStr(visita)
-                Dim pantalla = Abrir(Of modReportes)()
+                Dim pantalla = Seguimiento(visita)
                 pantalla.ComboBox1.SelectedIndex = 2
                 pantalla.RichTextBox2.Text = "   "
                 Pulsar(pantalla.Button1)
@@ -84,8 +81,7 @@ Public Class ReportesTests
                 pantalla.Close()
 
                 ' Instalación pendiente: el combo queda bloqueado y guardar remite a su cierre.
-                variables.idquejas = CStr(instalacion)
-                Dim otra = Abrir(Of modReportes)()
+                Dim otra = Seguimiento(instalacion)
                 Assert.False(otra.ComboBox1.Enabled)
                 Assert.True(Campo(Of Button)(otra, "btnCerrarInstalacion").Visible)
                 otra.RichTextBox2.Text = "Ya se instaló"
@@ -115,7 +111,7 @@ Public Class ReportesTests
         NuevoPago(ana, 888D, cargo.AddMonths(-1), Nothing)    ' otro mes: no cuenta
         Try
             Using avisos As New Avisos(DialogResult.Yes)
-                Dim porMes = Abrir(Of repPagMes)()
+                Dim porMes = Abrir(Of repPagMes)(Ventana.ReportePagosToolStripMenuItem)
                 Assert.Equal("2", porMes.TextBox1.Text)
                 Assert.Equal(750D.ToString("C2"), porMes.TextBox2.Text)
                 porMes.ComboBox3.SelectedItem = "Sur"
@@ -127,9 +123,9 @@ Public Class ReportesTests
                 porMes.DataGridView1.Rows(0).Selected = True
                 Pulsar(porMes.Button2)
                 Assert.True(IsDBNull(Entorno.Valor("SELECT fecha_pago FROM pagos WHERE id = @id", "@id", pagado)))
-                Assert.Equal(0, porMes.DataGridView1.Rows.Count)
+                Assert.Empty(Recibos(porMes.DataGridView1))
 
-                Dim simple = Abrir(Of reportePagosSimple)()
+                Dim simple = Abrir(Of reportePagosSimple)(Ventana.ReportePagosSimpleToolStripMenuItem)
                 Assert.Equal("2", simple.TextBox1.Text)
                 simple.ComboBox4.SelectedItem = "No pagados"
                 Assert.Equal({pagado, sinPagar}.OrderBy(Function(x) x).ToArray(), Recibos(simple.DataGridView1).OrderBy(Function(x) x).ToArray())
@@ -154,7 +150,7 @@ Public Class ReportesTests
         Dim antes = Environment.CurrentDirectory
         Try
             Using avisos As New Avisos()
-                Dim reporte = Abrir(Of repCli)()
+                Dim reporte = Abrir(Of repCli)(Ventana.ReporteClientesToolStripMenuItem)
                 Assert.Equal({"ANA ACTIVA", "BETO SUR"}, Nombres(reporte.DataGridView1, "Nombre"))
                 reporte.ComboBox2.SelectedItem = "Norte"
                 Assert.Equal({"ANA ACTIVA"}, Nombres(reporte.DataGridView1, "Nombre"))
@@ -164,7 +160,7 @@ Public Class ReportesTests
 
                 ' El libro se guarda en la carpeta de trabajo (Clientes_<fecha>.xlsx).
                 Environment.CurrentDirectory = carpeta
-                Pulsar(Campo(Of Button)(reporte, "Button2"))
+                Pulsar(Campo(Of Button)(reporte, "_Button2"))
                 Dim archivo = Directory.GetFiles(carpeta, "Clientes_*.xlsx").Single()
                 Using libro As New XLWorkbook(archivo)
                     Dim hoja = libro.Worksheet("Clientes")
@@ -195,7 +191,7 @@ Public Class ReportesTests
         Dim ruta = Path.Combine(Path.GetTempPath(), "reportes-equipos-" & Guid.NewGuid().ToString("N") & ".xlsx")
         Try
             Using ventanas As New Ventanas(GuardarComo(ruta))
-                Dim reporte = Abrir(Of repEquipos)()
+                Dim reporte = Abrir(Of repEquipos)(Ventana.ReporteEquiposToolStripMenuItem)
                 Dim rejilla = Campo(Of DataGridView)(reporte, "dgv")
                 Assert.Equal({"BETO DEUDOR", "ANA AL CORRIENTE"}, Nombres(rejilla, "Cliente"))
                 Assert.Equal("Debe 2 meses", Convert.ToString(rejilla.Rows(0).Cells("Situacion").Value))
@@ -240,7 +236,7 @@ Public Class ReportesTests
         NuevoDetalle(d2, "cliente", "127.0.0.20", True, 20D)
         NuevoDetalle(d3, "emisor_oficina", "127.0.0.9", True, 30D)
         Try
-            Dim reporte = Abrir(Of repDiagnosticos)()
+            Dim reporte = Abrir(Of repDiagnosticos)(Ventana.ReporteDiagnosticosToolStripMenuItem)
             Dim clientes = Campo(Of DataGridView)(reporte, "dgvClientes")
             Assert.Equal({"ANA FALLAS", "BETO BIEN"}, Nombres(clientes, "cliente"))
             Assert.Equal("2|1|50", String.Join("|", {"revisiones", "fallas", "porcentaje_falla"}.Select(Function(c) Convert.ToString(clientes.Rows(0).Cells(c).Value))))
@@ -275,7 +271,7 @@ Public Class ReportesTests
         NuevoMovimiento(gasolina, -100D, New Date(anio, 3, 12))
         Try
             Using avisos As New Avisos()
-                Dim resumen = Abrir(Of resumenMensual)()
+                Dim resumen = Abrir(Of resumenMensual)(Renglon(Ventana.MenuStrip.Items, "resumenMensual"))
                 Dim meses = Campo(Of DataGridView)(resumen, "dgvMeses")
                 Assert.Equal({"Marzo", "Enero"}, Nombres(meses, "Mes"))
                 Assert.Equal("2|700|800|300|1200", String.Join("|", {"Recibos", "Mensualidades", "Otros_ingresos", "Egresos", "Neto"}.Select(
@@ -303,8 +299,8 @@ Public Class ReportesTests
         NuevoReporte(otro, visita, "De otro", 0)
         Try
             Using avisos As New Avisos(DialogResult.Yes)
-                variables.idcliente = CStr(cliente)
-                Dim quejas = Abrir(Of repQueCliente)()
+                Ventana.NewToolStripButton.PerformClick()
+                Dim quejas = ReportesDelCliente(cliente)
                 Assert.Equal(CStr(cliente), quejas.TextBox1.Text)
                 Assert.Equal({viejo}, quejas.DataGridView1.Rows.Cast(Of DataGridViewRow)().Where(Function(f) Not f.IsNewRow).
                                  Select(Function(f) Convert.ToInt32(f.Cells("No_Reporte").Value)).ToArray())
@@ -320,7 +316,7 @@ Public Class ReportesTests
                                    "@c", cliente, "@t", visita)
 
                 ' De vuelta en sus reportes, doble clic al nuevo: el seguimiento.
-                Dim otraVez = Abrir(Of repQueCliente)()
+                Dim otraVez = ReportesDelCliente(cliente)
                 Dim fila = otraVez.DataGridView1.Rows.Cast(Of DataGridViewRow)().Single(Function(f) Convert.ToInt32(f.Cells("No_Reporte").Value) = nuevo)
                 otraVez.DataGridView1.CurrentCell = fila.Cells(0)
                 Llamar(otraVez, "DataGridView1_CellContentDoubleClick", otraVez.DataGridView1, New DataGridViewCellEventArgs(0, fila.Index))
@@ -428,15 +424,49 @@ Public Class ReportesTests
             Select(Function(f) Convert.ToString(f.Cells(columna).Value)).ToArray()
     End Function
 
-    ''' <summary>Abre la pantalla como lo hace el menú (New y Show) y deja correr su Load.</summary>
-    Private Shared Function Abrir(Of T As {Form, New})() As T
-        Dim forma As New T()
-        forma.Show()
+    Private Shared ReadOnly Property Ventana As MDIParent1
+        Get
+            Return SistemaAdministrativo.My.MyProject.Forms.MDIParent1
+        End Get
+    End Property
+
+    ''' <summary>Abre la pantalla con su renglón del menú de MDIParent1 y la devuelve (su hija).</summary>
+    Private Shared Function Abrir(Of T As Form)(renglon As ToolStripItem) As T
+        renglon.PerformClick()
         Application.DoEvents()
-        Return forma
+        Return Abierta(Of T)()
     End Function
 
-    ''' <summary>El clic del usuario. Las hijas de MDIParent1 (oculta en las pruebas) no aceptan PerformClick.</summary>
+    ''' <summary>El renglón del menú que lleva esa etiqueta (los que MDIParent1 agrega en código).</summary>
+    Private Shared Function Renglon(items As ToolStripItemCollection, etiqueta As String) As ToolStripMenuItem
+        For Each item In items.OfType(Of ToolStripMenuItem)()
+            If Convert.ToString(item.Tag) = etiqueta Then Return item
+            Dim hallado = Renglon(item.DropDownItems, etiqueta)
+            If hallado IsNot Nothing Then Return hallado
+        Next
+        Return Nothing
+    End Function
+
+    ''' <summary>Reportes > Pendientes y doble clic en el renglón de ese reporte: su seguimiento.</summary>
+    Private Shared Function Seguimiento(reporte As Integer) As modReportes
+        Dim lista = Abrir(Of RepQuejas)(Ventana.PendientesToolStripMenuItem)
+        Dim fila = lista.DataGridView1.Rows.Cast(Of DataGridViewRow)().Single(Function(f) Not f.IsNewRow AndAlso Convert.ToInt32(f.Cells("No_Reporte").Value) = reporte)
+        lista.DataGridView1.CurrentCell = fila.Cells("No_Reporte")
+        Llamar(lista, "DataGridView1_CellContentDoubleClick", lista.DataGridView1,
+               New DataGridViewCellEventArgs(fila.Cells("No_Reporte").ColumnIndex, fila.Index))
+        Return Abierta(Of modReportes)()
+    End Function
+
+    ''' <summary>En la consulta de clientes (Principal, ya abierta), el cliente señalado y el botón de sus reportes.</summary>
+    Private Shared Function ReportesDelCliente(cliente As Integer) As repQueCliente
+        Dim consulta = Abierta(Of Principal)()
+        Dim fila = consulta.DataGridView1.Rows.Cast(Of DataGridViewRow)().Single(Function(f) Not f.IsNewRow AndAlso Convert.ToInt32(f.Cells(0).Value) = cliente)
+        consulta.DataGridView1.CurrentCell = fila.Cells.Cast(Of DataGridViewCell)().First(Function(c) c.Visible)
+        Pulsar(consulta.Button5)
+        Return Abierta(Of repQueCliente)()
+    End Function
+
+    ''' <summary>El clic del usuario (OnClick: PerformClick pide que el botón se pueda enfocar).</summary>
     Private Shared Sub Pulsar(boton As Button)
         GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(boton, {EventArgs.Empty})
         Application.DoEvents()
@@ -480,10 +510,10 @@ Public Class ReportesTests
         Loop
     End Sub
 
-    ''' <summary>Las formas abiertas, también las hijas de MDIParent1 (que sin mostrarse no entran en OpenForms).</summary>
+    ''' <summary>Las hijas abiertas de MDIParent1.</summary>
     Private Shared Function Abiertas() As List(Of Form)
-        Return SistemaAdministrativo.My.MyProject.Forms.MDIParent1.MdiChildren.Concat(Application.OpenForms.Cast(Of Form)()).
-            Where(Function(f) Not f.IsDisposed).Distinct().ToList()
+        Application.DoEvents()
+        Return Ventana.MdiChildren.Where(Function(f) Not f.IsDisposed).ToList()
     End Function
 
     Private Shared Function Abierta(Of T As Form)() As T
