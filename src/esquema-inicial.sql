@@ -179,7 +179,7 @@ CREATE TABLE `plan_ajuste` (
   `detalle` varchar(255) DEFAULT NULL,
   `mensaje` text,
   PRIMARY KEY (`id`)
-) ENGINE=InnoDB DEFAULT CHARSET=utf8mb3;
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
 -- ------------------------------------------------------------------
 -- Cobros y caja
@@ -305,7 +305,7 @@ CREATE TABLE `caja_correccion` (
   `fecha_resolucion` datetime DEFAULT NULL,
   `mensaje` text,
   PRIMARY KEY (`id`)
-) ENGINE=InnoDB DEFAULT CHARSET=utf8mb3;
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
 CREATE TABLE `forma_correccion` (
   `id` int NOT NULL AUTO_INCREMENT,
@@ -329,7 +329,7 @@ CREATE TABLE `forma_correccion` (
   `fecha_resolucion` datetime DEFAULT NULL,
   `mensaje` text,
   PRIMARY KEY (`id`)
-) ENGINE=InnoDB DEFAULT CHARSET=utf8mb3;
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
 -- Misma definición que le da ReferenciaPago.Asegurar (con sus columnas añadidas):
 -- CorreccionFormaPago y ComprobantePago la leen sin pasar por él.
@@ -942,7 +942,7 @@ CREATE TABLE `monitoreo_telegram_saliente` (
   `fecha_avisado` datetime DEFAULT NULL,
   PRIMARY KEY (`id`),
   KEY `idx_monitoreo_telegram_avisado` (`avisado`, `creado`)
-) ENGINE=InnoDB DEFAULT CHARSET=utf8mb3;
+) ENGINE=InnoDB DEFAULT CHARSET=utf8mb4;
 
 --
 -- Estado de cada objetivo con su cliente y su pago. El periodo vigente de un

@@ -185,10 +185,13 @@ Public Class CajaTests
                 Senalar(rejilla, id, "id")
                 Campo(Of TextBox)(caja, "txtCantidadEdicion").Text = "200"
                 Campo(Of Button)(caja, "btnGuardar").PerformClick()
+                Dim estado = Campo(Of Label)(caja, "lblEstado")
+                Assert.Contains($"Movimiento {id} corregido", estado.Text)
                 Assert.Equal(-200D, CDec(Entorno.Valor("SELECT cantidad FROM entradassalidas WHERE id = @id", "@id", id)))
 
                 Senalar(rejilla, id, "id")
                 Campo(Of Button)(caja, "btnCancelarMovimiento").PerformClick()
+                Assert.Contains($"Movimiento {id} cancelado", estado.Text)
                 Assert.Equal(0D, CDec(Entorno.Valor("SELECT cantidad FROM entradassalidas WHERE id = @id", "@id", id)))
                 Assert.Contains("CANCELADO", CStr(Entorno.Valor("SELECT descripcion FROM entradassalidas WHERE id = @id", "@id", id)))
 
@@ -237,6 +240,7 @@ Public Class CajaTests
                 Senalar(rejilla, cliente, "cliente_id")
                 ' Doble clic en el pago: abre su corrección.
                 Hacer(rejilla, "OnCellDoubleClick", New DataGridViewCellEventArgs(rejilla.CurrentCell.ColumnIndex, 0))
+                Assert.Contains("Corregido (folio", avisos.Todo)
 
                 Assert.Equal(1, CInt(Entorno.Valor("SELECT forma_pago FROM pagos WHERE id = @id", "@id", pago)))
                 Dim registro = Datos.Consultar("SELECT * FROM forma_correccion", Nothing)
@@ -249,7 +253,6 @@ Public Class CajaTests
                 Assert.Contains("SUBE", CStr(registro.Rows(0)("mensaje")))
                 ' La pantalla vuelve a cargar con la forma nueva.
                 Assert.Equal("EFECTIVO", CStr(rejilla.Rows(0).Cells("forma").Value))
-                Assert.Contains("Corregido", avisos.Todo)
                 Assert.Empty(ventanas.Fallas)
             Finally
                 pantalla.Close()

@@ -506,4 +506,164 @@ Public Class ClientesTests
         End Try
     End Sub
 
+    ' ---------------------------------------------------------------- job 14
+
+    <Fact>
+    Public Sub BaulArchivaConsultaRecogeLaAntenaYReintegra()
+        BaseDeCero()
+        Const ip = "127.77.14.10", mac = "02:C1:1E:0E:00:10"
+        Dim cat = ClienteConPlan(ip, mac)
+        Insertar("INSERT INTO pagos (cliente_id, fecha_cargo, cantidad, fecha_pago, forma_pago) VALUES (1, '2024-02-04', 350, '2024-02-05', 1), (1, '2024-03-04', 350, NULL, NULL)")
+        Insertar("INSERT INTO reporte (cliente_id, detalles, status) VALUES (1, 'Se va: no le llega la señal', 0)")
+        Insertar("INSERT INTO cliente (id, nombre, id_comunidad, id_tiposcliente, estatus, cantidad) VALUES (2, 'Hugo Paz', @c, 1, 1, 300)", "@c", cat.Norte)
+
+        Dim fichaDelReintegro As String = Nothing
+        Dim atender = Function(f As Form) As Boolean
+                          If ContestarInputBox(f, "Antena recogida", "La trajo su hijo, en buen estado") Then Return True
+                          If f.Text <> "Reintegrar del baúl" Then Return False
+                          fichaDelReintegro = Campo(Of Label)(f, "lblFicha").Text
+                          Dim reintegrar = Campo(Of Button)(f, "btnReintegrar")
+                          ' La comunidad y el tipo se preseleccionan con lo que guardó el baúl.
+                          If Not reintegrar.Enabled Then Return False
+                          reintegrar.PerformClick()
+                          Return True
+                      End Function
+
+        Try
+            Using avisos As New Avisos(DialogResult.Yes), dialogos As New Ventanas(atender), b As New baul()
+                b.Show()
+                Application.DoEvents()
+                Dim estado = Campo(Of Label)(b, "lblEstado")
+                ' Dar de baja: se marca al cliente, se escribe el motivo y se archiva (borrando su registro).
+                Dim candidatos = Campo(Of DataGridView)(b, "dgvCandidatos")
+                Dim fila = candidatos.Rows.Cast(Of DataGridViewRow)().First(Function(r) Convert.ToString(r.Cells("Cliente").Value) = "Fer Soto")
+                fila.Cells("Archivar").Value = True
+                Campo(Of TextBox)(b, "txtMotivo").Text = "Se mudó de la comunidad"
+                Clic(Campo(Of Button)(b, "btnArchivar"))
+                Assert.True(estado.Text.StartsWith("1 cliente(s) archivados"), estado.Text & vbLf & avisos.Todo)
+                Assert.Equal({"Hugo Paz"}, Columna(candidatos, "Cliente").ToArray())
+                Assert.Equal(0L, Convert.ToInt64(Entorno.Valor("SELECT COUNT(*) FROM cliente WHERE id = 1")))
+                Assert.Equal("2|1|Se mudó de la comunidad|" & mac,
+                             Convert.ToString(Entorno.Valor("SELECT CONCAT_WS('|', (SELECT COUNT(*) FROM pagos_archivo), (SELECT COUNT(*) FROM reporte_archivo), motivo, mac) FROM cliente_archivo")))
+                Assert.Equal("0|0|0", Router($":put ([:len [/ip dhcp-server lease find mac-address=""{mac}""]] . ""|"" . [:len [/queue simple find target=""{ip}/32""]] . ""|"" . [:len [/ip hotspot user find name=""{mac}""]])"))
+
+                ' Consultar archivados: por nombre, con su cobranza y sus reportes.
+                Campo(Of TextBox)(b, "txtBuscarArchivo").Text = "Soto"
+                Clic(Boton(b, "Buscar"))
+                Dim archivo = Campo(Of DataGridView)(b, "dgvArchivo")
+                Assert.Equal({"Fer Soto"}, Columna(archivo, "nombre").ToArray())
+                archivo.CurrentCell = archivo.Rows(0).Cells("nombre")
+                Assert.Equal(2, Campo(Of DataGridView)(b, "dgvPagosArchivo").Rows.Count)
+                Assert.Equal({"SIN ATENDER"}, Columna(Campo(Of DataGridView)(b, "dgvReportesArchivo"), "estado").ToArray())
+
+                ' La antena: primero queda pendiente de recoger, luego se recoge.
+                Dim pendiente = Campo(Of Label)(b, "lblPendienteBaja")
+                Clic(Boton(b, "Falta recoger antena"))
+                Assert.Equal("PENDIENTE: Recoger antena", pendiente.Text)
+                Clic(Boton(b, "Ya recogí la antena"))
+                Assert.StartsWith("Recoger antena: hecho el", pendiente.Text)
+                Assert.Equal("La trajo su hijo, en buen estado", Convert.ToString(Entorno.Valor("SELECT nota FROM baja_bitacora")))
+                Assert.Equal(1L, Convert.ToInt64(Entorno.Valor("SELECT COUNT(*) FROM equipo_bitacora WHERE mac = @mac AND movimiento = 'RETIRADO'", "@mac", mac)))
+
+                ' Reintegrar: vuelve como cliente nuevo (el número libre más bajo), pendiente de instalar.
+                Clic(Campo(Of Button)(b, "btnReintegrar"))
+                Assert.Contains("antes era el cliente 1", fichaDelReintegro)
+                Assert.Equal("Fer Soto|2|" & cat.Norte & "|1|0",
+                             Convert.ToString(Entorno.Valor("SELECT CONCAT_WS('|', nombre, estatus, id_comunidad, id_tiposcliente, (SELECT COUNT(*) FROM pagos WHERE cliente_id = 1)) FROM cliente WHERE id = 1")))
+                Assert.Equal(1, Convert.ToInt32(Entorno.Valor("SELECT cliente_id_nuevo FROM cliente_archivo")))
+                Assert.Equal(1L, Convert.ToInt64(Entorno.Valor("SELECT COUNT(*) FROM reporte r JOIN reporte_tipo t ON t.id = r.tipo_id WHERE r.cliente_id = 1 AND r.status = 0 AND t.clave = @clave", "@clave", ReporteTipos.ClaveInstalacion)))
+                Assert.Contains("quedó reintegrado como cliente 1", avisos.Todo)
+
+                ' Un folio ya reintegrado no se reintegra dos veces.
+                archivo.CurrentCell = archivo.Rows(0).Cells("nombre")
+                Clic(Campo(Of Button)(b, "btnReintegrar"))
+                Assert.Contains("ya se había reintegrado como cliente 1", estado.Text)
+                Assert.Equal(1L, Convert.ToInt64(Entorno.Valor("SELECT COUNT(*) FROM cliente WHERE nombre = 'Fer Soto'")))
+                Assert.Empty(dialogos.Cerradas)
+            End Using
+        Finally
+            LimpiarRouter(ip, mac)
+        End Try
+    End Sub
+
+    ' ---------------------------------------------------------------- reglas
+
+    <Fact(Skip:="DEV")>
+    Public Sub AltaDeClienteSinEquipoOSinRouterQuedaPendienteDeInstalarConSuReporte()
+        BaseDeCero()
+        Dim norte = Insertar("INSERT INTO comunidad (descripcion, estatus) VALUES ('Norte', 1)")
+        Dim plan = Insertar("INSERT INTO plan_servicio (nombre, tarifa, velocidad_subida, velocidad_bajada, activo) VALUES ('Hogar 10', 350, '2M', '10M', 1)")
+        Dim alta = Sub(nombre As String, ip As String, mac As String)
+                       Using f As New altaClientes()
+                           f.Show()
+                           Application.DoEvents()
+                           f.TextBox1.Text = nombre
+                           f.ComboBox1.SelectedValue = norte
+                           Campo(Of ComboBox)(f, "cboPlan").SelectedValue = plan
+                           Campo(Of TextBox)(f, "txtIp").Text = ip
+                           Campo(Of TextBox)(f, "txtMac").Text = mac
+                           If ip <> "" Then Campo(Of CheckBox)(f, "chkRouter").Checked = True
+                           Clic(f.Button1)
+                       End Using
+                       CerrarLaLista()
+                   End Sub
+        Dim reporte = Function(nombre As String) Convert.ToString(Entorno.Valor(
+            "SELECT CONCAT_WS('|', c.estatus, t.clave, r.status, r.detalles) FROM cliente c JOIN reporte r ON r.cliente_id = c.id JOIN reporte_tipo t ON t.id = r.tipo_id WHERE c.nombre = @n", "@n", nombre))
+
+        Using avisos As New Avisos(DialogResult.Yes)
+            ' Sin IP ni MAC: nada que crear en el router todavía.
+            alta("Ivan Ríos", "", "")
+            Assert.StartsWith("2|INSTALACION|0|", reporte("Ivan Ríos"))
+            Assert.Contains("Falta instalarle el equipo", reporte("Ivan Ríos"))
+
+            ' Con IP y MAC pero el router no contesta: queda guardado, pendiente y con la nota de lo que faltó.
+            MikrotikConfiguracion.Puerto = 1
+            alta("Julia Mar", "127.77.15.10", "02:C1:1E:0F:00:10")
+            Assert.Contains("no se pudo entrar al router", avisos.Todo)
+            Assert.StartsWith("2|INSTALACION|0|", reporte("Julia Mar"))
+            Assert.Contains("el router no aceptó el alta", reporte("Julia Mar"))
+            Assert.Equal(0L, Convert.ToInt64(Entorno.Valor("SELECT COUNT(*) FROM cliente WHERE estatus = 1")))
+        End Using
+    End Sub
+
+    <Fact(Skip:="DEV")>
+    Public Sub CambioDeCuotaSinCambioDePaquetePideMotivoYNoActivaAlPendiente()
+        BaseDeCero()
+        Dim norte = Insertar("INSERT INTO comunidad (descripcion, estatus) VALUES ('Norte', 1)")
+        Dim p10 = Insertar("INSERT INTO plan_servicio (nombre, tarifa, velocidad_subida, velocidad_bajada, activo) VALUES ('Hogar 10', 350, '2M', '10M', 1)")
+        Dim p20 = Insertar("INSERT INTO plan_servicio (nombre, tarifa, velocidad_subida, velocidad_bajada, activo) VALUES ('Hogar 20', 450, '4M', '20M', 1)")
+        ' Pendiente de instalar, con la cuota de antes de que el paquete subiera a 350.
+        Insertar("INSERT INTO cliente (id, nombre, id_comunidad, id_tiposcliente, estatus, cantidad, plan_id, velocidad_subida, velocidad_bajada, fecha_alta, ult_pago) " &
+                 "VALUES (1, 'Karla Cruz', @c, 1, 2, 300, @p, '2M', '10M', '2024-01-10', '2024-01-10')", "@c", norte, "@p", p10)
+
+        Dim motivo As String = ""
+        Dim atender = Function(f As Form) ContestarInputBox(f, "Cambio de cuota mensual", motivo)
+        Using avisos As New Avisos(DialogResult.Yes), dialogos As New Ventanas(atender)
+            Dim guardar = Sub()
+                              Using f = AbrirFicha(1)
+                                  ' Se vuelve a elegir su mismo paquete: la cuota pasa a la tarifa vigente.
+                                  Dim cbo = Campo(Of ComboBox)(f, "cboPlan")
+                                  cbo.SelectedValue = p20
+                                  cbo.SelectedValue = p10
+                                  Assert.Equal("350", Campo(Of TextBox)(f, "txtCosto").Text)
+                                  Clic(f.Button1)
+                              End Using
+                              CerrarLaLista()
+                          End Sub
+            ' Sin motivo no se guarda nada.
+            guardar()
+            Assert.Contains("Sin motivo no se guarda el cambio de cuota", avisos.Todo)
+            Assert.Equal("300.00|2", Convert.ToString(Entorno.Valor("SELECT CONCAT_WS('|', cantidad, estatus) FROM cliente WHERE id = 1")))
+
+            motivo = "Se actualizó la tarifa del paquete"
+            guardar()
+            Assert.Empty(dialogos.Cerradas)
+        End Using
+        ' La cuota nueva queda con su motivo en la bitácora de costos; sigue pendiente de instalar.
+        Assert.Equal("350.00|2|" & p10, Convert.ToString(Entorno.Valor("SELECT CONCAT_WS('|', cantidad, estatus, plan_id) FROM cliente WHERE id = 1")))
+        Assert.Equal("300.00|350.00|Se actualizó la tarifa del paquete",
+                     Convert.ToString(Entorno.Valor("SELECT CONCAT_WS('|', costo_anterior, costo_nuevo, motivo) FROM bitacora_costo WHERE cliente_id = 1")))
+        Assert.Equal(0L, Convert.ToInt64(Entorno.Valor("SELECT COUNT(*) FROM information_schema.TABLES t WHERE t.TABLE_SCHEMA = DATABASE() AND t.TABLE_NAME = 'bitacora_plan' AND EXISTS (SELECT 1 FROM bitacora_plan)")))
+    End Sub
+
 End Class
