@@ -10,26 +10,6 @@ Public Class ClientesTests
 
     ' ---------------------------------------------------------------- ayudas
 
-    ''' <summary>
-    ''' Base nueva como la de un programa recién abierto: los módulos que crean sus tablas una vez
-    ''' por proceso (bandera _verificado) vuelven a revisarlas en la base nueva.
-    ''' </summary>
-    Private Shared Function BaseDeCero() As String
-        Dim nombre = Entorno.BaseNueva()
-        ' TEMPORAL (quitar): fragmentos de esquema aún sin fusionar.
-        If Convert.ToInt32(Entorno.Valor("SELECT COUNT(*) FROM information_schema.TABLES WHERE TABLE_SCHEMA = DATABASE() AND TABLE_NAME = 'clientesn'")) = 0 Then
-            Using cn = Datos.AbrirConexion()
-                Dim sc As New MySqlScript(cn, IO.File.ReadAllText("/work/schema-parts/soluciones.sql"))
-                sc.Execute()
-            End Using
-        End If
-        For Each t In GetType(Principal).Assembly.GetTypes()
-            Dim f = t.GetField("_verificado", BindingFlags.Static Or BindingFlags.NonPublic)
-            If f IsNot Nothing AndAlso f.FieldType Is GetType(Boolean) Then f.SetValue(Nothing, False)
-        Next
-        Return nombre
-    End Function
-
     Private Shared Function Campo(Of T)(objeto As Object, nombre As String) As T
         Return CType(objeto.GetType().GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(objeto), T)
     End Function
@@ -76,35 +56,6 @@ Public Class ClientesTests
 
     Private Shared Function Columna(rejilla As DataGridView, nombre As String) As List(Of String)
         Return rejilla.Rows.Cast(Of DataGridViewRow)().Select(Function(r) Convert.ToString(r.Cells(nombre).Value)).ToList()
-    End Function
-
-    ''' <summary>
-    ''' Corre un documento como lo corre la vista previa, hoja por hoja sobre mapas de bits (sin
-    ''' impresora instalada, Mono no deja empezar PrintDocument.Print), y cuenta las hojas con tinta.
-    ''' </summary>
-    Private Shared Function Hojas(documento As Printing.PrintDocument) As Integer
-        Dim llamar = Sub(metodo As String, args As Object)
-                         GetType(Printing.PrintDocument).GetMethod(metodo, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(documento, {args})
-                     End Sub
-        Dim conTinta = 0
-        Dim hoja As Printing.PrintPageEventArgs
-        llamar("OnBeginPrint", New Printing.PrintEventArgs())
-        Do
-            Using papel As New Bitmap(850, 1100), g = Graphics.FromImage(papel)
-                g.Clear(Color.White)
-                hoja = New Printing.PrintPageEventArgs(g, New Rectangle(50, 50, 750, 1000), New Rectangle(0, 0, 850, 1100), New Printing.PageSettings())
-                llamar("OnPrintPage", hoja)
-                Dim bits = papel.LockBits(New Rectangle(0, 0, papel.Width, papel.Height), Imaging.ImageLockMode.ReadOnly, Imaging.PixelFormat.Format32bppArgb)
-                Dim pixeles(papel.Width * papel.Height - 1) As Integer
-                Runtime.InteropServices.Marshal.Copy(bits.Scan0, pixeles, 0, pixeles.Length)
-                papel.UnlockBits(bits)
-                Dim blanco = Color.White.ToArgb()
-                Dim tinta = pixeles.Any(Function(p) p <> blanco)
-                If tinta Then conTinta += 1
-            End Using
-        Loop While hoja.HasMorePages AndAlso conTinta < 20
-        llamar("OnEndPrint", New Printing.PrintEventArgs())
-        Return conTinta
     End Function
 
     ''' <summary>
@@ -173,10 +124,10 @@ Public Class ClientesTests
 
     <Fact>
     Public Sub PrincipalListaFiltraBuscaYMuestraLosEquiposDeLaComunidad()
-        BaseDeCero()
+        Entorno.BaseNueva()
         Dim norte = Insertar("INSERT INTO comunidad (descripcion, estatus) VALUES ('Norte', 1)")
         Dim sur = Insertar("INSERT INTO comunidad (descripcion, estatus) VALUES ('Sur', 1)")
-        Dim ana = Insertar("INSERT INTO cliente (id, nombre, telefono, id_comunidad, id_tiposcliente, estatus, cantidad, ip, fecha_alta, ult_pago) VALUES (1, 'Ana Gonzalez', '555-0101', @c, 1, 1, 300, '127.31.0.10', '2023-01-10', '2023-01-10')", "@c", norte)
+        Insertar("INSERT INTO cliente (id, nombre, telefono, id_comunidad, id_tiposcliente, estatus, cantidad, ip, fecha_alta, ult_pago) VALUES (1, 'Ana Gonzalez', '555-0101', @c, 1, 1, 300, '127.31.0.10', '2023-01-10', '2023-01-10')", "@c", norte)
         Insertar("INSERT INTO cliente (id, nombre, telefono, id_comunidad, id_tiposcliente, estatus, cantidad, ip, fecha_alta, ult_pago) VALUES (2, 'Beto Ruiz', '555-0202', @c, 1, 1, 350, '127.32.0.20', '2023-01-10', '2023-01-10')", "@c", sur)
         Insertar("INSERT INTO cliente (id, nombre, id_comunidad, id_tiposcliente, estatus, cantidad, ip) VALUES (3, 'Torre Norte', @c, 2, 1, 0, '127.31.0.2')", "@c", norte)
         Insertar("INSERT INTO cliente (id, nombre, id_comunidad, id_tiposcliente, estatus, cantidad) VALUES (4, 'Carla Baja', @c, 1, 0, 300)", "@c", norte)
@@ -229,7 +180,7 @@ Public Class ClientesTests
 
     <Fact>
     Public Sub AltaDeContratoGuardaClienteContratoReporteCobroEImprime()
-        BaseDeCero()
+        Entorno.BaseNueva()
         Dim norte = Insertar("INSERT INTO comunidad (descripcion, estatus) VALUES ('Norte', 1)")
         Dim plan = Insertar("INSERT INTO plan_servicio (nombre, tarifa, velocidad_subida, velocidad_bajada, activo) VALUES ('Hogar 10', 350, '2M', '10M', 1)")
 
@@ -243,10 +194,15 @@ Public Class ClientesTests
                           End If
                           Dim previa = TryCast(f, PrintPreviewDialog)
                           If previa Is Nothing Then Return False
-                          ' Las hojas que arma la vista previa y, después, las que salen con su botón
-                          ' Imprimir (el mismo documento corre otra vez).
-                          paginasPrevia = Hojas(previa.Document)
-                          paginasAlImprimir = Hojas(previa.Document)
+                          ' Las hojas que armó la vista previa.
+                          Dim hojas = CType(GetType(PrintPreviewControl).GetField("page_infos", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(previa.PrintPreviewControl), Printing.PreviewPageInfo())
+                          If hojas Is Nothing Then Return False
+                          paginasPrevia = hojas.Length
+                          ' Su botón Imprimir corre el mismo documento otra vez.
+                          Dim otraVez As New Printing.PreviewPrintController()
+                          previa.Document.PrintController = otraVez
+                          previa.Document.Print()
+                          paginasAlImprimir = otraVez.GetPreviewPageInfo().Length
                           previa.Close()
                           Return True
                       End Function
@@ -311,7 +267,7 @@ Public Class ClientesTests
 
     <Fact>
     Public Sub AltaDeClienteLoDaDeAltaEnElRouterYLoActiva()
-        BaseDeCero()
+        Entorno.BaseNueva()
         Const ip = "127.77.8.10", mac = "02:C1:1E:08:00:10"
         LimpiarRouter(ip, mac)
         Dim norte = Insertar("INSERT INTO comunidad (descripcion, estatus) VALUES ('Norte', 1)")
@@ -385,7 +341,7 @@ Public Class ClientesTests
 
     <Fact>
     Public Sub FichaDelClienteGuardaEdicionCambioDePaqueteYEquipos()
-        BaseDeCero()
+        Entorno.BaseNueva()
         Const ip = "127.77.9.10", mac = "02:C1:1E:09:00:10"
         Dim cat = ClienteConPlan(ip, mac)
         Insertar("INSERT INTO pagos (cliente_id, fecha_cargo, cantidad, fecha_pago, forma_pago) VALUES (1, '2024-02-04', 350, '2024-02-05', 1)")
@@ -459,7 +415,7 @@ Public Class ClientesTests
 
     <Fact>
     Public Sub CambioDeIpYMacSeMueveEnElRouterYDespuesSeEnviaAlBaul()
-        BaseDeCero()
+        Entorno.BaseNueva()
         Const ip = "127.77.10.10", mac = "02:C1:1E:0A:00:10"
         Const ipNueva = "127.77.10.20", macNueva = "02:C1:1E:0A:00:20"
         ClienteConPlan(ip, mac)
@@ -510,7 +466,7 @@ Public Class ClientesTests
 
     <Fact>
     Public Sub BaulArchivaConsultaRecogeLaAntenaYReintegra()
-        BaseDeCero()
+        Entorno.BaseNueva()
         Const ip = "127.77.14.10", mac = "02:C1:1E:0E:00:10"
         Dim cat = ClienteConPlan(ip, mac)
         Insertar("INSERT INTO pagos (cliente_id, fecha_cargo, cantidad, fecha_pago, forma_pago) VALUES (1, '2024-02-04', 350, '2024-02-05', 1), (1, '2024-03-04', 350, NULL, NULL)")
@@ -588,9 +544,9 @@ Public Class ClientesTests
 
     ' ---------------------------------------------------------------- reglas
 
-    <Fact(Skip:="DEV")>
+    <Fact>
     Public Sub AltaDeClienteSinEquipoOSinRouterQuedaPendienteDeInstalarConSuReporte()
-        BaseDeCero()
+        Entorno.BaseNueva()
         Dim norte = Insertar("INSERT INTO comunidad (descripcion, estatus) VALUES ('Norte', 1)")
         Dim plan = Insertar("INSERT INTO plan_servicio (nombre, tarifa, velocidad_subida, velocidad_bajada, activo) VALUES ('Hogar 10', 350, '2M', '10M', 1)")
         Dim alta = Sub(nombre As String, ip As String, mac As String)
@@ -626,9 +582,9 @@ Public Class ClientesTests
         End Using
     End Sub
 
-    <Fact(Skip:="DEV")>
+    <Fact>
     Public Sub CambioDeCuotaSinCambioDePaquetePideMotivoYNoActivaAlPendiente()
-        BaseDeCero()
+        Entorno.BaseNueva()
         Dim norte = Insertar("INSERT INTO comunidad (descripcion, estatus) VALUES ('Norte', 1)")
         Dim p10 = Insertar("INSERT INTO plan_servicio (nombre, tarifa, velocidad_subida, velocidad_bajada, activo) VALUES ('Hogar 10', 350, '2M', '10M', 1)")
         Dim p20 = Insertar("INSERT INTO plan_servicio (nombre, tarifa, velocidad_subida, velocidad_bajada, activo) VALUES ('Hogar 20', 450, '4M', '20M', 1)")
@@ -663,7 +619,8 @@ Public Class ClientesTests
         Assert.Equal("350.00|2|" & p10, Convert.ToString(Entorno.Valor("SELECT CONCAT_WS('|', cantidad, estatus, plan_id) FROM cliente WHERE id = 1")))
         Assert.Equal("300.00|350.00|Se actualizó la tarifa del paquete",
                      Convert.ToString(Entorno.Valor("SELECT CONCAT_WS('|', costo_anterior, costo_nuevo, motivo) FROM bitacora_costo WHERE cliente_id = 1")))
-        Assert.Equal(0L, Convert.ToInt64(Entorno.Valor("SELECT COUNT(*) FROM information_schema.TABLES t WHERE t.TABLE_SCHEMA = DATABASE() AND t.TABLE_NAME = 'bitacora_plan' AND EXISTS (SELECT 1 FROM bitacora_plan)")))
+        ' Queda como ajuste del mismo paquete, no como cambio de paquete.
+        Assert.Equal($"{p10}|{p10}|300.00|350.00", Convert.ToString(Entorno.Valor("SELECT CONCAT_WS('|', plan_antes, plan_despues, cuota_antes, cuota_despues) FROM plan_ajuste WHERE cliente_id = 1")))
     End Sub
 
 End Class
