@@ -2,6 +2,7 @@
 # Starts the stand-ins for what is outside the program (router, balancer, antennas, rack server, receipt
 # reader, update portal) on 127.0.0.0/8 and builds the winspool stand-in; used when running/testing here,
 # not part of the program. Settings by environment variables (defaults below); see README.md. Stop: stop.sh
+# (OMP_THREAD_LIMIT=1: tesseract reads a receipt in a fraction of a second instead of tens on a busy machine.)
 set -u
 AQUI=$(cd "$(dirname "$0")" && pwd)
 PY=${PYTHON:-/usr/bin/python3}
@@ -14,7 +15,7 @@ MIKROTIK_CLAVE=${MIKROTIK_CLAVE:-admin}
 ANTENAS=${ANTENAS-127.0.0.3:airos 127.0.0.4:routeros}
 ANTENA_USUARIO=${ANTENA_USUARIO:-ubnt}
 ANTENA_CLAVE=${ANTENA_CLAVE:-clave-antena}
-export RACK_ESCUCHA=127.0.0.1 RACK_PUERTO=${RACK_PUERTO:-8080} LECTOR_PUERTO=${LECTOR_PUERTO:-8098}
+export OMP_THREAD_LIMIT=1 RACK_ESCUCHA=127.0.0.1 RACK_PUERTO=${RACK_PUERTO:-8080} LECTOR_PUERTO=${LECTOR_PUERTO:-8098}
 export RACK_CARPETA=${RACK_CARPETA:-$STUBS_DIR/fotos} WISP_BD=${WISP_BD:-wisp_op}
 export ACTUALIZACION_ESCUCHA=127.0.0.1 ACTUALIZACION_PUERTO=${ACTUALIZACION_PUERTO:-8097}
 export ACTUALIZACION_VERSION=${ACTUALIZACION_VERSION:-16.9}

@@ -67,6 +67,7 @@ Public Class CobroTests
             Assert.True(paginas >= 1, "el recibo no se dibujó")
             Assert.Contains("Servicio reactivado", avisos.Todo)
         End Using
+        File.Delete(comprobante)
         Assert.False(Cortado(cuenta))
     End Sub
 
@@ -77,7 +78,7 @@ Public Class CobroTests
         Dim cargo = CorteAdeudo.FechaCargoDelMes(Date.Today)
         NuevoCargo(id, cargo.AddMonths(-2), 300D)
         NuevoCargo(id, cargo.AddMonths(-1), 300D)
-        Using avisos As New Avisos(DialogResult.Yes)
+        Using avisos As New Avisos(DialogResult.Yes), ventanas As New Ventanas()
             Dim pago = Abrir(New pagoClientes(), id)
             Try
                 Dim filas = pago.DataGridView1.Rows
@@ -96,6 +97,7 @@ Public Class CobroTests
             Finally
                 pago.Close()
             End Try
+            Assert.True(ventanas.Todo = "", ventanas.Todo)
         End Using
     End Sub
 
@@ -203,6 +205,7 @@ Public Class CobroTests
                 pantalla.TextBox7.Text = "150"
                 pantalla.RichTextBox1.Text = "Devolución de anticipo"
                 pantalla.Button1.PerformClick()
+                DeVueltaALaLista()
             Finally
                 pantalla.Close()
                 CerrarPrincipal()
@@ -230,7 +233,7 @@ Public Class CobroTests
         Datos.Ejecutar("INSERT INTO herramientas (descripcion) VALUES ('Pinzas')")
         Datos.Ejecutar("INSERT INTO flujos (Descripcion) VALUES ('Alinear antena')")
         Dim reparacion = CInt(Entorno.Valor("SELECT id FROM tipos_orden WHERE descripcion = 'Reparación'"))
-        Using avisos As New Avisos(DialogResult.Yes)
+        Using avisos As New Avisos(DialogResult.Yes), ventanas As New Ventanas()
             Dim pantalla = Abrir(New ordenes(), id)
             Try
                 Assert.Equal("Cliente Orden 48", pantalla.TextBox2.Text)
@@ -241,10 +244,12 @@ Public Class CobroTests
                 pantalla.CheckedListBox3.SetItemChecked(0, True)
                 pantalla.CheckedListBox4.SetItemChecked(0, True)
                 pantalla.Button1.PerformClick()
+                DeVueltaALaLista()
             Finally
                 pantalla.Close()
                 CerrarPrincipal()
             End Try
+            Assert.True(ventanas.Todo = "", ventanas.Todo)
             Assert.Contains("creada", avisos.Todo)
         End Using
         Dim orden = Datos.Consultar("SELECT id, cliente_id, nombre, descripcion, tipos_orden_id FROM ordenes", Nothing)
@@ -393,15 +398,20 @@ Public Class CobroTests
                        Datos.Parametros("@id", id))
         Using avisos As New Avisos(DialogResult.Yes), ventanas As New Ventanas()
             ventanas.Cuando(Of CierreInstalacion)(
-                Sub(dlg) EnUI(dlg, Sub()
-                                       Dim leases = Campo(Of DataGridView)(dlg, "dgvLeases")
-                                       Assert.Equal(1, leases.Rows.Count)
-                                       leases.Rows(0).Selected = True
-                                       leases.CurrentCell = leases.Rows(0).Cells(0)
-                                       Campo(Of ComboBox)(dlg, "cboPlan").SelectedValue = plan
-                                       Campo(Of TextBox)(dlg, "txtNota").Text = "Instaló Pedro, antena en el techo"
-                                       Campo(Of Button)(dlg, "btnCerrar").PerformClick()
-                                   End Sub))
+                Sub(dlg)
+                    ' The screen shows itself while it still reads the router's leases.
+                    Dim estado = Campo(Of Label)(dlg, "lblEstadoLeases")
+                    Esperar(Function() Not EnUI(dlg, Function() estado.Text).StartsWith("Consultando"), 15, Function() "no leyó los leases")
+                    EnUI(dlg, Sub()
+                                  Dim leases = Campo(Of DataGridView)(dlg, "dgvLeases")
+                                  Assert.True(leases.Rows.Count = 1, estado.Text)
+                                  leases.Rows(0).Selected = True
+                                  leases.CurrentCell = leases.Rows(0).Cells(0)
+                                  Campo(Of ComboBox)(dlg, "cboPlan").SelectedValue = plan
+                                  Campo(Of TextBox)(dlg, "txtNota").Text = "Instaló Pedro, antena en el techo"
+                                  Campo(Of Button)(dlg, "btnCerrar").PerformClick()
+                              End Sub)
+                End Sub)
             Dim principal = AbrirPrincipal()
             Try
                 Senalar(principal, id)
@@ -438,7 +448,7 @@ Public Class CobroTests
         BaseNueva()
         Dim malo = NuevoCliente("Cliente Ping Malo 55", 300D, "127.0.0.1;reboot")
         Dim bueno = NuevoCliente("Cliente Ping 55", 300D, "127.0.0.55")
-        Using avisos As New Avisos(DialogResult.OK)
+        Using avisos As New Avisos(DialogResult.OK), ventanas As New Ventanas()
             Dim principal = AbrirPrincipal()
             Try
                 Senalar(principal, malo)
@@ -448,6 +458,7 @@ Public Class CobroTests
                 principal.Button8.PerformClick()
                 Esperar(Function() PingA("127.0.0.55"), 3, Function() "no salió el ping: " & avisos.Todo)
                 Assert.DoesNotContain("hacer ping", avisos.Todo)
+                Assert.True(ventanas.Todo = "", ventanas.Todo)
             Finally
                 principal.Close()
             End Try
@@ -533,7 +544,14 @@ Public Class CobroTests
         Application.DoEvents()
     End Sub
 
-    ''' <summary>IngresosEgresos and ordenes bring the client list back when they finish.</summary>
+    ''' <summary>IngresosEgresos and ordenes close and bring the client list back when they finish.</summary>
+    Private Shared Sub DeVueltaALaLista()
+        Application.DoEvents()
+        Dim hijos = SistemaAdministrativo.My.MyProject.Forms.MDIParent1.MdiChildren
+        Assert.Contains(hijos, Function(f) TypeOf f Is Principal AndAlso f.Visible)
+    End Sub
+
+    ''' <summary>Closes the client list that those screens brought back.</summary>
     Private Shared Sub CerrarPrincipal()
         Application.DoEvents()
         For Each f In Application.OpenForms.OfType(Of Principal)().ToList()
@@ -789,7 +807,17 @@ Public Class CobroTests
                     Catch
                         ' A window closing while it is looked at.
                     End Try
-                    If accion Is Nothing Then Continue For
+                    If accion Is Nothing Then
+                        ' A modal window no rule expects (e.g. the receipt preview after a charge
+                        ' that should have been refused) is noted and closed, not left hanging.
+                        Dim inesperada = False
+                        Try
+                            inesperada = CBool(f.Invoke(New Func(Of Boolean)(Function() f.Visible AndAlso f.Modal)))
+                        Catch
+                        End Try
+                        If Not inesperada Then Continue For
+                        accion = Sub(v) Throw New InvalidOperationException("ventana inesperada: " & v.Text)
+                    End If
                     _vistas.Add(f)
                     Dim hilo As New Thread(Sub() Actuar(f, accion)) With {.IsBackground = True}
                     hilo.Start()
@@ -881,6 +909,7 @@ Public Class CobroTests
             Try
                 _proceso.Kill()
                 _proceso.WaitForExit(3000)
+                Directory.Delete(Carpeta, True)
             Catch
             End Try
         End Sub
