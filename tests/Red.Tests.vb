@@ -14,24 +14,8 @@ Public Class RedTests
 
     ' ---------------------------------------------------------------- ayudas
 
-    ''' <summary>
-    ''' Base nueva como la de un programa recién abierto: los módulos que crean sus tablas una vez
-    ''' por proceso (bandera _verificado) vuelven a revisarlas en la base nueva.
-    ''' </summary>
     Private Shared Function BaseDeCero() As String
-        Dim nombre = Entorno.BaseNueva()
-        ' TEMPORAL (quitar cuando el esquema lo traiga): las tablas del monitor aún sin fusionar.
-        If Convert.ToInt32(Entorno.Valor("SELECT COUNT(*) FROM information_schema.TABLES WHERE TABLE_SCHEMA = DATABASE() AND TABLE_NAME = 'monitoreo_servicio'")) = 0 Then
-            Using cn = Datos.AbrirConexion()
-                Dim sc As New MySqlScript(cn, IO.File.ReadAllText("/work/schema-parts/monitor.sql"))
-                sc.Execute()
-            End Using
-        End If
-        For Each t In GetType(mapaRed).Assembly.GetTypes()
-            Dim f = t.GetField("_verificado", BindingFlags.Static Or BindingFlags.NonPublic)
-            If f IsNot Nothing AndAlso f.FieldType Is GetType(Boolean) Then f.SetValue(Nothing, False)
-        Next
-        Return nombre
+        Return Entorno.BaseNueva()
     End Function
 
     Private Shared Function Campo(Of T)(objeto As Object, nombre As String) As T

@@ -58,16 +58,11 @@ Public Class RouterTests
     End Sub
 
     ''' <summary>
-    ''' Base nueva como la de un programa recién abierto (los módulos que crean sus tablas una vez
-    ''' por proceso vuelven a revisarlas) y el router en modo hotspot, usuario = MAC, velocidad por
+    ''' Base nueva y el router en modo hotspot, usuario = MAC, velocidad por
     ''' cola, cargo el día 4.
     ''' </summary>
     Private Shared Sub Preparar()
         Entorno.BaseNueva()
-        For Each t In GetType(Principal).Assembly.GetTypes()
-            Dim f = t.GetField("_verificado", BindingFlags.Static Or BindingFlags.NonPublic)
-            If f IsNot Nothing AndAlso f.FieldType Is GetType(Boolean) Then f.SetValue(Nothing, False)
-        Next
         MikrotikConfiguracion.Modo = MikrotikConfiguracion.ModoOperacion.Hotspot
         MikrotikConfiguracion.UsuarioHotspotEsMac = True
         MikrotikConfiguracion.VelocidadPorCola = True
