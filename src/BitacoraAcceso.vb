@@ -80,9 +80,9 @@ Public Module BitacoraAcceso
                           "@dispositivo", Equipo(),
                           "@exito", If(exito, 1, 0),
                           "@motivo", Recortar(motivo, 255),
-                          "@version", "16.5",
+                          "@version", ModVersionApp.VersionApp,
                           "@esquema", identidad,
-                          "@requerido", 54,
+                          "@requerido", ModVersionApp.EsquemaRequerido,
                           "@base", Recortar($"{variables.server}/{variables.bd}", 120)))
             End Using
         Catch

@@ -134,7 +134,7 @@ Public Class MDIParent1
                 migracionesPendientes.Select(Function(m) $"  · Esquema {m.NumeroEsquema} ({m.VersionApp}): {m.Descripcion}"))
 
             Dim respuesta As DialogResult = MessageBox.Show(Me,
-                $"Esta base de datos va en el esquema {esquemaEnBase} y el programa necesita el {54}." &
+                $"Esta base de datos va en el esquema {esquemaEnBase} y el programa necesita el {ModVersionApp.EsquemaRequerido}." &
                 Environment.NewLine & Environment.NewLine &
                 $"Falta(n) {migracionesPendientes.Count} cambio(s) de estructura:" & Environment.NewLine & listaCambios &
                 Environment.NewLine & Environment.NewLine &
@@ -161,7 +161,7 @@ Public Class MDIParent1
             End Try
 
             MessageBox.Show(Me,
-                $"Base actualizada: {aplicados} cambio(s) aplicado(s). Ahora va en el esquema {54}." &
+                $"Base actualizada: {aplicados} cambio(s) aplicado(s). Ahora va en el esquema {ModVersionApp.EsquemaRequerido}." &
                 Environment.NewLine & Environment.NewLine &
                 "Queda registrado en la tabla sistema_migraciones con la fecha y la versión que los aplicó.",
                 "Base de datos al día",

@@ -64,7 +64,7 @@ Partial Public Class PLoginForm1
             .AutoSize = False, .Font = New Font("Segoe UI", 9.5F),
             .ForeColor = Color.FromArgb(170, 200, 240),
             .TextAlign = ContentAlignment.MiddleCenter,
-            .Text = String.Format("Versión {0}", "16.5"), .Parent = panelMarca}
+            .Text = String.Format("Versión {0}", ModVersionApp.VersionApp), .Parent = panelMarca}
         lblVersion.SetBounds(16, Label1.Bottom + 4, 268, 22)
 
         ' Panel derecho: formulario de acceso
