@@ -10,12 +10,20 @@ export PATH="$PWD/../stubs/bin:$PATH"
 # The label printer stand-in, where Mono looks for winspool.drv.
 [ -f "${STUBS_DIR:-/tmp/wisp-stubs}/libwinspool.so" ] && cp "${STUBS_DIR:-/tmp/wisp-stubs}/libwinspool.so" bin/Debug/net48/libwinspool.drv.so
 rm -f resultados*.xml
-pre=(); [ -z "${DISPLAY:-}" ] && pre=(xvfb-run -a -s "-screen 0 1280x1024x24")
+# One virtual display for the whole run when there is none.
+if [ -z "${DISPLAY:-}" ]; then
+    n=90; while [ -e /tmp/.X$n-lock ] || [ -e /tmp/.X11-unix/X$n ]; do n=$((n + 1)); done
+    Xvfb :$n -screen 0 1280x1024x24 -nolisten tcp >/dev/null 2>&1 &
+    xvfb=$!
+    trap 'kill $xvfb 2>/dev/null' EXIT
+    for i in $(seq 100); do [ -e /tmp/.X11-unix/X$n ] && break; sleep 0.1; done
+    export DISPLAY=:$n
+fi
 # Each test class runs in a process of its own: the program keeps its session and its forms in shared state.
 clases=$(sed -n 's/^Public Class \([A-Za-z]*Tests\)$/\1/p' *.vb)
 if [ "${1:-}" = -class ]; then clases=${2##*.}; shift 2; fi
 for clase in $clases; do
-    timeout 900 "${pre[@]}" mono "$consola" bin/Debug/net48/SistemaAdministrativo.Tests.dll -parallel none -noshadow \
+    timeout 900 mono "$consola" bin/Debug/net48/SistemaAdministrativo.Tests.dll -parallel none -noshadow \
         -class "SistemaAdministrativo.Tests.$clase" -xml "resultados-$clase.xml" "$@"
 done
 CLASES="$clases" python3 - <<'PY'
