@@ -554,17 +554,6 @@ Public Class CajaTests
         Return {filas.Sum(Function(r) CDec(r.Cells("Total").Value)), filas.Sum(Function(r) CDec(r.Cells("Recibos").Value))}
     End Function
 
-    ''' <summary>A private field of a screen (the controls of these screens are not Friend).</summary>
-    Private Shared Function Campo(Of T)(objeto As Object, nombre As String) As T
-        Dim tipo = objeto.GetType()
-        Do While tipo IsNot Nothing
-            Dim f = tipo.GetField(nombre, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance)
-            If f IsNot Nothing Then Return CType(f.GetValue(objeto), T)
-            tipo = tipo.BaseType
-        Loop
-        Throw New MissingFieldException(objeto.GetType().Name, nombre)
-    End Function
-
     ''' <summary>Calls a non-public method, e.g. a control's OnCellDoubleClick (what a double click raises).</summary>
     Private Shared Sub Hacer(objeto As Object, metodo As String, ParamArray argumentos() As Object)
         Dim tipo = objeto.GetType()

@@ -10,10 +10,6 @@ Public Class ClientesTests
 
     ' ---------------------------------------------------------------- ayudas
 
-    Private Shared Function Campo(Of T)(objeto As Object, nombre As String) As T
-        Return CType(objeto.GetType().GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(objeto), T)
-    End Function
-
     Private Shared Function Hallar(Of T As Control)(raiz As Control, condicion As Func(Of T, Boolean)) As T
         For Each c As Control In raiz.Controls
             Dim x = TryCast(c, T)

@@ -695,17 +695,6 @@ Public Class CobroTests
         Return lista
     End Function
 
-    ''' <summary>A non-public field of a screen (its controls built in code are Private).</summary>
-    Private Shared Function Campo(Of T)(objeto As Object, nombre As String) As T
-        Dim tipo = objeto.GetType()
-        Do While tipo IsNot Nothing
-            Dim f = tipo.GetField(nombre, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance)
-            If f IsNot Nothing Then Return CType(f.GetValue(objeto), T)
-            tipo = tipo.BaseType
-        Loop
-        Throw New MissingFieldException(objeto.GetType().Name, nombre)
-    End Function
-
     Private Shared Sub Hacer(objeto As Object, metodo As String, ParamArray argumentos() As Object)
         Dim tipo = objeto.GetType()
         Do While tipo IsNot Nothing

@@ -53,6 +53,17 @@ Public Module Entorno
         Return nombre
     End Function
 
+    ''' <summary>A field of a screen (its private controls too), looked up in its type and its bases.</summary>
+    Public Function Campo(Of T)(objeto As Object, nombre As String) As T
+        Dim tipo = objeto.GetType()
+        Do While tipo IsNot Nothing
+            Dim f = tipo.GetField(nombre, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance)
+            If f IsNot Nothing Then Return CType(f.GetValue(objeto), T)
+            tipo = tipo.BaseType
+        Loop
+        Throw New MissingFieldException(objeto.GetType().Name, nombre)
+    End Function
+
     Public Function Valor(sql As String, ParamArray parametros() As Object) As Object
         Dim t = Datos.Consultar(sql, Datos.Parametros(parametros))
         Return If(t.Rows.Count = 0, Nothing, t.Rows(0)(0))

@@ -34,17 +34,6 @@ Public Class InicioTests
         Return Application.OpenForms.OfType(Of MDIParent1)().FirstOrDefault()
     End Function
 
-    ''' <summary>A private control of a form built in code.</summary>
-    Private Shared Function Campo(Of T)(objeto As Object, nombre As String) As T
-        Dim tipo = objeto.GetType()
-        Do While tipo IsNot Nothing
-            Dim f = tipo.GetField(nombre, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance)
-            If f IsNot Nothing Then Return CType(f.GetValue(objeto), T)
-            tipo = tipo.BaseType
-        Loop
-        Throw New ArgumentException("No existe el campo " & nombre)
-    End Function
-
     ''' <summary>The button with that text, anywhere inside the control.</summary>
     Private Shared Function Boton(contenedor As Control, texto As String) As Button
         For Each c As Control In contenedor.Controls

@@ -348,10 +348,6 @@ Public Class InventarioTests
         Return combo.Items.OfType(Of UbicacionInventario)().First(Function(u) u.Ruta = ruta)
     End Function
 
-    Private Shared Function Campo(Of T)(objeto As Object, nombre As String) As T
-        Return DirectCast(objeto.GetType().GetField(nombre, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).GetValue(objeto), T)
-    End Function
-
     Private Shared Function Boton(raiz As Control, texto As String) As Button
         For Each c As Control In raiz.Controls
             If TypeOf c Is Button AndAlso c.Text = texto Then Return DirectCast(c, Button)

@@ -491,17 +491,6 @@ Public Class ReportesTests
         Throw New MissingMethodException(objeto.GetType().Name, metodo)
     End Sub
 
-    ''' <summary>Un campo privado de una pantalla (los controles hechos en código no son Friend).</summary>
-    Private Shared Function Campo(Of T)(objeto As Object, nombre As String) As T
-        Dim tipo = objeto.GetType()
-        Do While tipo IsNot Nothing
-            Dim f = tipo.GetField(nombre, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance)
-            If f IsNot Nothing Then Return CType(f.GetValue(objeto), T)
-            tipo = tipo.BaseType
-        Loop
-        Throw New MissingFieldException(objeto.GetType().Name, nombre)
-    End Function
-
     Private Shared Sub Esperar(condicion As Func(Of Boolean))
         Dim limite = Date.Now.AddSeconds(10)
         Do Until condicion() OrElse Date.Now > limite

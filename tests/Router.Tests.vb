@@ -137,10 +137,6 @@ Public Class RouterTests
         Return fila.Table.Columns.Contains("banderas") AndAlso Convert.ToString(fila("banderas")).Contains("X")
     End Function
 
-    Private Shared Function Campo(Of T)(objeto As Object, nombre As String) As T
-        Return CType(objeto.GetType().GetField(nombre, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(objeto), T)
-    End Function
-
     Private Shared Function Boton(raiz As Control, texto As String) As Button
         For Each c As Control In raiz.Controls
             Dim b = TryCast(c, Button)
