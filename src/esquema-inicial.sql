@@ -819,6 +819,10 @@ INSERT INTO `tiposcliente` (`id`, `descripcion`) VALUES
 INSERT INTO `etiqueta_tipo` (`id`, `nombre`, `ancho_mm`, `alto_mm`, `orden`, `activo`) VALUES
   (1, '51 x 25 mm', 51, 25, 1, 1);
 
+-- Pago meses adelantados: meses:meses que se cobran (6 meses con medio mes de descuento, 12 con uno).
+INSERT INTO `configuracion` (`clave`, `valor`, `fecha`) VALUES
+  ('descuento_adelantado', '6:5.5,12:11', NOW());
+
 -- sistema_migraciones: one row per schema step applied (MigracionesBD.AplicarPendientes).
 -- MigracionesBD also creates it with this same definition (CREATE TABLE IF NOT EXISTS) on bases older
 -- than it, before recording the first step. Keep the two in step.

@@ -302,8 +302,6 @@ Public Class CobroTests
     <Fact>
     Public Sub PagaSeisMesesAdelantadosConMedioMesDeDescuento()
         BaseNueva()
-        Datos.Ejecutar("INSERT INTO configuracion (clave, valor, fecha) VALUES ('descuento_adelantado', '6:5.5,12:11', NOW())
-                        ON DUPLICATE KEY UPDATE valor = VALUES(valor)")
         Dim id = NuevoCliente("Cliente Adelantado 51", 300D)
         ' This month's charge is already out: the six months start there and it is not repeated.
         Dim primero = CorteAdeudo.FechaCargoDelMes(Date.Today)
