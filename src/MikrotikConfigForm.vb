@@ -35,9 +35,6 @@ Partial Public Class mikrotikConfig
         Me.FormBorderStyle = FormBorderStyle.FixedDialog
         Me.MaximizeBox = False
         Me.MinimizeBox = False
-        ' The height matches the last row of buttons. Adding rows means enlarging it.
-        Me.ClientSize = New Size(560, 744)
-
         ' y is the running top edge. Each step adds the height of the row just placed. Inputs sit
         ' at y - 3 so their text lines up with the labels.
         Dim y As Integer = 15
@@ -190,6 +187,8 @@ Partial Public Class mikrotikConfig
             .DialogResult = DialogResult.Cancel}
         Me.Controls.Add(btnCerrar)
         Me.CancelButton = btnCerrar
+        ' The height follows the last row of buttons, with the same margin as the top.
+        Me.ClientSize = New Size(560, y + 30 + 15)
     End Sub
 
     Private Sub AgregarTitulo(ByVal texto As String, ByVal y As Integer)

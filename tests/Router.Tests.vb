@@ -433,6 +433,8 @@ Public Class RouterTests
             f.Show()
             Application.DoEvents()
             Dim estado = Campo(Of Label)(f, "lblEstado")
+            ' Los botones de abajo caen dentro de la ventana: se pueden pulsar.
+            Assert.All({"Probar conexión", "Guardar", "Cerrar"}, Sub(t) Assert.True(f.ClientRectangle.Contains(Boton(f, t).Bounds), t))
             Assert.Equal("2222", Campo(Of TextBox)(f, "txtPuerto").Text)
 
             Pulsar(f, "Probar conexión")
