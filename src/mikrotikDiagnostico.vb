@@ -130,9 +130,12 @@ Public Class mikrotikDiagnostico
                                          .Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or
                                                    AnchorStyles.Left Or AnchorStyles.Right}
         pestana.Controls.Add(dgvClientesRed)
-        AgregarBoton(pestana, "Guardar equipos", 15, 465, 160, AddressOf btnGuardarTopologia_Click)
-        AgregarBoton(pestana, "Eliminar equipo", 183, 465, 160, AddressOf btnEliminarDispositivo_Click, Color.Firebrick)
-        AgregarBoton(pestana, "Guardar clientes", 351, 465, 160, AddressOf btnGuardarClientesRed_Click)
+        AgregarBoton(pestana, "Guardar equipos", 15, 465, 160, AddressOf btnGuardarTopologia_Click,
+                    anclaje:=AnchorStyles.Bottom Or AnchorStyles.Left)
+        AgregarBoton(pestana, "Eliminar equipo", 183, 465, 160, AddressOf btnEliminarDispositivo_Click, Color.Firebrick,
+                    anclaje:=AnchorStyles.Bottom Or AnchorStyles.Left)
+        AgregarBoton(pestana, "Guardar clientes", 351, 465, 160, AddressOf btnGuardarClientesRed_Click,
+                    anclaje:=AnchorStyles.Bottom Or AnchorStyles.Left)
         Return pestana
     End Function
 
@@ -177,8 +180,9 @@ Public Class mikrotikDiagnostico
     ''' With no color the button keeps the default text color.
     ''' </summary>
     Private Sub AgregarBoton(contenedor As Control, texto As String, x As Integer, y As Integer,
-                             ancho As Integer, manejador As EventHandler, Optional color As Color? = Nothing)
-        Dim boton As New Button With {.Text = texto, .Location = New Point(x, y), .Size = New Size(ancho, 28)}
+                             ancho As Integer, manejador As EventHandler, Optional color As Color? = Nothing,
+                             Optional anclaje As AnchorStyles = AnchorStyles.Top Or AnchorStyles.Left)
+        Dim boton As New Button With {.Text = texto, .Location = New Point(x, y), .Size = New Size(ancho, 28), .Anchor = anclaje}
         If color.HasValue Then boton.ForeColor = color.Value
         AddHandler boton.Click, manejador
         contenedor.Controls.Add(boton)

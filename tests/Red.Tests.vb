@@ -254,6 +254,12 @@ Public Class RedTests
             Boton(ventana, "Crear topología estándar").PerformClick()
             Assert.StartsWith("Topología de Loma: 4 equipo(s) nuevo(s)", estado.Text)
             Assert.Equal("127.0.40", Texto("SELECT prefijo FROM comunidad_red WHERE comunidad_id = @c", "@c", loma))
+            ' Con la ventana más grande, los botones de abajo siguen a la vista, no bajo la rejilla de clientes.
+            ventana.Height += 200
+            Application.DoEvents()
+            For Each b In {"Guardar equipos", "Eliminar equipo", "Guardar clientes"}.Select(Function(t) Boton(ventana, t))
+                Assert.Same(b, b.Parent.GetChildAtPoint(New Point(b.Left + b.Width \ 2, b.Top + b.Height \ 2)))
+            Next
             pestanas.SelectedIndex = 0
 
             Boton(ventana, "Diagnosticar").PerformClick()
