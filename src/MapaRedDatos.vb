@@ -95,7 +95,7 @@ Public Module MapaRedDatos
         Dim tabla As DataTable = Datos.Consultar(conn,
             "SELECT id, rol, COALESCE(nombre,'') AS nombre, ip, orden, en_trazo, COALESCE(modelo,'') AS modelo
              FROM comunidad_dispositivo
-             WHERE comunidad_id = @comunidad AND activo = 1
+             WHERE comunidad_id = @comunidad AND activo = 1 AND rol <> 'cpe_cliente'
              ORDER BY orden, id",
             Datos.Parametros("@comunidad", comunidadId))
 

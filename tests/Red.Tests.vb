@@ -123,6 +123,23 @@ Public Class RedTests
         Assert.Equal("FALLA", Texto("SELECT resultado FROM diagnostico_red WHERE cliente_id = @c", "@c", beto))
     End Sub
 
+    ''' <summary>El equipo propio del cliente (rol cpe_cliente) sale con su cliente, no otra vez entre los de la comunidad.</summary>
+    <Fact>
+    Public Sub MapaNoCuentaDosVecesElEquipoDelCliente()
+        BaseDeCero()
+        Dim norte = Insertar("INSERT INTO comunidad (descripcion, estatus) VALUES ('Norte', 1)")
+        Dim emisor = Insertar("INSERT INTO comunidad_dispositivo (comunidad_id, rol, nombre, ip, orden) VALUES (@c, 'emisor_cliente', 'Emisor clientes', '127.0.37.4', 3)", "@c", norte)
+        Dim ana = Insertar("INSERT INTO cliente (nombre, id_comunidad, estatus, ip, emisor_id) VALUES ('Ana', @c, 1, '127.0.37.50', @e)", "@c", norte, "@e", emisor)
+        Insertar("INSERT INTO comunidad_dispositivo (comunidad_id, rol, nombre, ip, cliente_id) VALUES (@c, 'cpe_cliente', 'CPE Ana', '127.0.37.50', @a)", "@c", norte, "@a", ana)
+
+        Using avisos As New Avisos(DialogResult.OK), mapa As New mapaRed()
+            mapa.Show()
+            Application.DoEvents()
+            ' Los dos routers y el emisor; Ana sale una vez, como cliente.
+            Assert.StartsWith("3 equipo(s) de red · 1 cliente(s)", Campo(Of Label)(mapa, "lblResumen").Text)
+        End Using
+    End Sub
+
     ' ---------------------------------------------------------------- job 38
 
     <Fact>
