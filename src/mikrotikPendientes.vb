@@ -149,6 +149,8 @@ Public Class mikrotikPendientes
         btnReintentar.Enabled = False
         Try
             Dim resultado = MikrotikReintentos.Procesar()
+            ' The list is reloaded first: Cargar blanks the status line, which would hide the outcome.
+            Cargar()
             If Not resultado.HuboTrabajo Then
                 MostrarEstado("No había nada pendiente.", False)
             Else
@@ -158,7 +160,6 @@ Public Class mikrotikPendientes
                                  "Reintento terminado.", resultado.Mensaje),
                               resultado.Fallidos > 0)
             End If
-            Cargar()
         Catch ex As Exception
             MostrarEstado("Error al reintentar: " & ex.Message, True)
         Finally
@@ -196,8 +197,8 @@ Public Class mikrotikPendientes
             ' The reason records who discarded the row, since it will never be retried.
             MikrotikReintentos.Cancelar(Convert.ToInt32(fila("Id")),
                                         String.Format("Descartado a mano por {0}.", Sesion.NombreUsuarioActual))
-            MostrarEstado("Pendiente descartado.", False)
             Cargar()
+            MostrarEstado("Pendiente descartado.", False)
         Catch ex As Exception
             MostrarEstado("No se pudo descartar: " & ex.Message, True)
         End Try

@@ -340,9 +340,11 @@ Public Class RouterTests
             Seleccionar(rejilla, "ClienteId", b)
             Pulsar(f, "Descartar el seleccionado")
             Assert.Equal("CANCELADO", Entorno.Valor("SELECT estado FROM mikrotik_pendiente WHERE cliente_id = @c", "@c", b))
+            Assert.Equal("Pendiente descartado.", Campo(Of Label)(f, "lblEstado").Text)
 
             Pulsar(f, "Reintentar ahora")
             Assert.Equal("RESUELTO", Entorno.Valor("SELECT estado FROM mikrotik_pendiente WHERE cliente_id = @c", "@c", a))
+            Assert.Equal("Operaciones pendientes del router: 1 aplicada(s).", Campo(Of Label)(f, "lblEstado").Text)
             Assert.True(Cortado(macA), Campo(Of Label)(f, "lblEstado").Text)
             Assert.False(Cortado(macB))
             Assert.Equal(0, rejilla.Rows.Count)
