@@ -123,6 +123,23 @@ Public Class RedTests
         Assert.Equal("FALLA", Texto("SELECT resultado FROM diagnostico_red WHERE cliente_id = @c", "@c", beto))
     End Sub
 
+    ''' <summary>El equipo propio del cliente (rol cpe_cliente) sale con su cliente, no otra vez entre los de la comunidad.</summary>
+    <Fact>
+    Public Sub MapaNoCuentaDosVecesElEquipoDelCliente()
+        BaseDeCero()
+        Dim norte = Insertar("INSERT INTO comunidad (descripcion, estatus) VALUES ('Norte', 1)")
+        Dim emisor = Insertar("INSERT INTO comunidad_dispositivo (comunidad_id, rol, nombre, ip, orden) VALUES (@c, 'emisor_cliente', 'Emisor clientes', '127.0.37.4', 3)", "@c", norte)
+        Dim ana = Insertar("INSERT INTO cliente (nombre, id_comunidad, estatus, ip, emisor_id) VALUES ('Ana', @c, 1, '127.0.37.50', @e)", "@c", norte, "@e", emisor)
+        Insertar("INSERT INTO comunidad_dispositivo (comunidad_id, rol, nombre, ip, cliente_id) VALUES (@c, 'cpe_cliente', 'CPE Ana', '127.0.37.50', @a)", "@c", norte, "@a", ana)
+
+        Using avisos As New Avisos(DialogResult.OK), mapa As New mapaRed()
+            mapa.Show()
+            Application.DoEvents()
+            ' Los dos routers y el emisor; Ana sale una vez, como cliente.
+            Assert.StartsWith("3 equipo(s) de red · 1 cliente(s)", Campo(Of Label)(mapa, "lblResumen").Text)
+        End Using
+    End Sub
+
     ' ---------------------------------------------------------------- job 38
 
     <Fact>
@@ -254,6 +271,12 @@ Public Class RedTests
             Boton(ventana, "Crear topología estándar").PerformClick()
             Assert.StartsWith("Topología de Loma: 4 equipo(s) nuevo(s)", estado.Text)
             Assert.Equal("127.0.40", Texto("SELECT prefijo FROM comunidad_red WHERE comunidad_id = @c", "@c", loma))
+            ' Con la ventana más grande, los botones de abajo siguen a la vista, no bajo la rejilla de clientes.
+            ventana.Height += 200
+            Application.DoEvents()
+            For Each b In {"Guardar equipos", "Eliminar equipo", "Guardar clientes"}.Select(Function(t) Boton(ventana, t))
+                Assert.Same(b, b.Parent.GetChildAtPoint(New Point(b.Left + b.Width \ 2, b.Top + b.Height \ 2)))
+            Next
             pestanas.SelectedIndex = 0
 
             Boton(ventana, "Diagnosticar").PerformClick()

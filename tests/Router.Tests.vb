@@ -340,9 +340,11 @@ Public Class RouterTests
             Seleccionar(rejilla, "ClienteId", b)
             Pulsar(f, "Descartar el seleccionado")
             Assert.Equal("CANCELADO", Entorno.Valor("SELECT estado FROM mikrotik_pendiente WHERE cliente_id = @c", "@c", b))
+            Assert.Equal("Pendiente descartado.", Campo(Of Label)(f, "lblEstado").Text)
 
             Pulsar(f, "Reintentar ahora")
             Assert.Equal("RESUELTO", Entorno.Valor("SELECT estado FROM mikrotik_pendiente WHERE cliente_id = @c", "@c", a))
+            Assert.Equal("Operaciones pendientes del router: 1 aplicada(s).", Campo(Of Label)(f, "lblEstado").Text)
             Assert.True(Cortado(macA), Campo(Of Label)(f, "lblEstado").Text)
             Assert.False(Cortado(macB))
             Assert.Equal(0, rejilla.Rows.Count)
@@ -433,6 +435,8 @@ Public Class RouterTests
             f.Show()
             Application.DoEvents()
             Dim estado = Campo(Of Label)(f, "lblEstado")
+            ' Los botones de abajo caen dentro de la ventana: se pueden pulsar.
+            Assert.All({"Probar conexión", "Guardar", "Cerrar"}, Sub(t) Assert.True(f.ClientRectangle.Contains(Boton(f, t).Bounds), t))
             Assert.Equal("2222", Campo(Of TextBox)(f, "txtPuerto").Text)
 
             Pulsar(f, "Probar conexión")
