@@ -55,12 +55,13 @@ Public Module BitacoraCosto
     Public Function CambiosDesdeElAccesoAnterior(conn As MySql.Data.MySqlClient.MySqlConnection) As DataTable
         Asegurar(conn)
 
-        ' OFFSET 1 skips the newest successful login and takes the one before it. With fewer than
-        ' two successful logins there is no row, and the result is Nothing.
+        ' The current login is written only after the main window's Load has run this (the login
+        ' screen logs it after MDIParent1.Show), so the newest successful login is the previous
+        ' one. With no successful login yet there is no row, and the result is Nothing.
         Dim anterior = Datos.Escalar(conn,
             "SELECT fecha FROM log_login
              WHERE usuario_nombre = @usuario AND exito = 1
-             ORDER BY fecha DESC LIMIT 1 OFFSET 1",
+             ORDER BY fecha DESC LIMIT 1",
             Datos.Parametros("@usuario", variables.userOnline))
 
         If anterior Is Nothing Then Return New DataTable()

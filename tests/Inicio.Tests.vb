@@ -186,6 +186,30 @@ Public Class InicioTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub LosCambiosDeCostoSeAvisanUnaSolaVezDesdeElAccesoAnterior()
+        Entorno.BaseNueva()
+        Dim cliente = NuevoCliente("Cliente de costo", 350D)
+        Try
+            Using avisos As New Avisos(DialogResult.Yes)
+                Assert.NotNull(Entrar("admin", "admin"))
+                ' Otro usuario cambia una cuota después de ese acceso.
+                Datos.Ejecutar("UPDATE log_login SET fecha = fecha - INTERVAL 2 MINUTE")
+                Datos.Ejecutar("INSERT INTO bitacora_costo (fecha, usuario, cliente_id, cliente_nombre, costo_anterior, costo_nuevo, motivo)
+                                VALUES (NOW() - INTERVAL 1 MINUTE, 'cobrador', @c, 'Cliente de costo', 350, 400, 'cambio de paquete')",
+                               Datos.Parametros("@c", cliente))
+                avisos.Textos.Clear()
+                Assert.NotNull(Entrar("admin", "admin"))
+                Assert.Single(avisos.Textos.Where(Function(t) t.StartsWith("Cambios de costo mensual") AndAlso t.Contains("Cliente de costo")))
+                avisos.Textos.Clear()
+                Assert.NotNull(Entrar("admin", "admin"))
+                Assert.DoesNotContain(avisos.Textos, Function(t) t.StartsWith("Cambios de costo mensual"))
+            End Using
+        Finally
+            SoltarPrincipal()
+        End Try
+    End Sub
+
     ' -------------------------------------------- 4. menús por permiso y perfil
 
     <Fact>
