@@ -301,7 +301,7 @@ Public Class MDIParent1
     ''' </summary>
     Private Sub MarcarBaseEnUso()
         ' La versión y la base en uso, en el título.
-        Me.Text = $"Wisp 16.5  —  {variables.DescripcionBase}"
+        Me.Text = $"Wisp {ModVersionApp.VersionApp}  —  {variables.DescripcionBase}"
 
         ' In read-only mode the status label keeps this warning. Load exits before any step that
         ' writes to the status bar, and the timer is never armed.

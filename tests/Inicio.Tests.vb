@@ -86,6 +86,7 @@ Public Class InicioTests
                 login.contraseña.Text = "admin"
                 login.OK.PerformClick()
                 Assert.True(SistemaAdministrativo.My.MyProject.Forms.MDIParent1.Visible, avisos.Todo)
+                Assert.StartsWith("Wisp " & ModVersionApp.VersionApp & " ", SistemaAdministrativo.My.MyProject.Forms.MDIParent1.Text)
                 Assert.False(login.Visible)
                 Assert.Equal(1, Sesion.UsuarioActualID)
                 Assert.Equal(1, Numero("SELECT COUNT(*) FROM log_login WHERE exito = 1 AND usuario_nombre = 'admin'"))
