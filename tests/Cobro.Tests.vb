@@ -169,6 +169,10 @@ Public Class CobroTests
                 Assert.True(ventanas.Todo = "", ventanas.Todo)
                 Assert.Contains("Paquete ajustado", avisos.Todo)
                 Assert.Equal(400D, CDec(pago.DataGridView1.Rows(0).Cells("cantidad").Value))
+                ' Read again from the router, whose queue now says "3M/20M" (upload/download): no warning.
+                Dim lblPlan = Campo(Of Label)(pago, "lblPlan")
+                Esperar(Function() lblPlan.Text.Contains("el router le da"), 20, Function() lblPlan.Text)
+                Assert.Contains("coinciden", lblPlan.Text)
             Finally
                 pago.Close()
             End Try
