@@ -86,6 +86,7 @@ Public Class InicioTests
                 login.contraseña.Text = "admin"
                 login.OK.PerformClick()
                 Assert.True(SistemaAdministrativo.My.MyProject.Forms.MDIParent1.Visible, avisos.Todo)
+                Assert.StartsWith("Wisp " & ModVersionApp.VersionApp & " ", SistemaAdministrativo.My.MyProject.Forms.MDIParent1.Text)
                 Assert.False(login.Visible)
                 Assert.Equal(1, Sesion.UsuarioActualID)
                 Assert.Equal(1, Numero("SELECT COUNT(*) FROM log_login WHERE exito = 1 AND usuario_nombre = 'admin'"))
@@ -180,6 +181,30 @@ Public Class InicioTests
                 ' La cola del router, vuelta a intentar contra el router.
                 Assert.True(Esperar(Function() Numero("SELECT COUNT(*) FROM mikrotik_bitacora WHERE cliente_id = @c AND operacion = 'REINTENTO_ACTIVACION'", "@c", cliente) > 0, 20),
                             avisos.Todo)
+            End Using
+        Finally
+            SoltarPrincipal()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub LosCambiosDeCostoSeAvisanUnaSolaVezDesdeElAccesoAnterior()
+        Entorno.BaseNueva()
+        Dim cliente = NuevoCliente("Cliente de costo", 350D)
+        Try
+            Using avisos As New Avisos(DialogResult.Yes)
+                Assert.NotNull(Entrar("admin", "admin"))
+                ' Otro usuario cambia una cuota después de ese acceso.
+                Datos.Ejecutar("UPDATE log_login SET fecha = fecha - INTERVAL 2 MINUTE")
+                Datos.Ejecutar("INSERT INTO bitacora_costo (fecha, usuario, cliente_id, cliente_nombre, costo_anterior, costo_nuevo, motivo)
+                                VALUES (NOW() - INTERVAL 1 MINUTE, 'cobrador', @c, 'Cliente de costo', 350, 400, 'cambio de paquete')",
+                               Datos.Parametros("@c", cliente))
+                avisos.Textos.Clear()
+                Assert.NotNull(Entrar("admin", "admin"))
+                Assert.Single(avisos.Textos.Where(Function(t) t.StartsWith("Cambios de costo mensual") AndAlso t.Contains("Cliente de costo")))
+                avisos.Textos.Clear()
+                Assert.NotNull(Entrar("admin", "admin"))
+                Assert.DoesNotContain(avisos.Textos, Function(t) t.StartsWith("Cambios de costo mensual"))
             End Using
         Finally
             SoltarPrincipal()
