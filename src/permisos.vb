@@ -149,14 +149,18 @@ Public Class permisos
                      ORDER BY f.nombre_formulario",
                      Parametros("@idUsuario", idUsuario))
 
+            ' La casilla se liga a una columna Boolean: con el 1/0 de la consulta Mono la pinta sin marcar
+            dt.Columns.Add("permiso", GetType(Boolean))
             For Each row As DataRow In dt.Rows
                 ' conversión segura, en caso de que sea TinyInt o Boolean
-                row("tiene_permiso") = (Convert.ToInt32(row("tiene_permiso")) = 1)
+                row("permiso") = (Convert.ToInt32(row("tiene_permiso")) = 1)
             Next
 
             With DataGridView1
                 ' Without clearing the columns and turning off auto-generation, each reload would
-                ' add the columns again or duplicate them from the table.
+                ' add the columns again or duplicate them from the table. The current cell goes first:
+                ' Mono's Columns.Clear leaves it on a row that no longer exists (Index was out of range).
+                .CurrentCell = Nothing
                 .Columns.Clear()
                 .AutoGenerateColumns = False
                 .DataSource = dt
@@ -167,7 +171,7 @@ Public Class permisos
                 ' breaks saving.
                 chkCol.Name = "chkPermiso"
                 chkCol.HeaderText = "✔ Permiso"
-                chkCol.DataPropertyName = "tiene_permiso"
+                chkCol.DataPropertyName = "permiso"
                 chkCol.Width = 80
                 .Columns.Add(chkCol)
 
@@ -247,6 +251,14 @@ Public Class permisos
         End If
     End Sub
 
+    ''' <summary>
+    ''' Mono never raises CurrentCellDirtyStateChanged: there the tick is ended here, when the
+    ''' checkbox is clicked, so it is saved at once as well and not only on leaving the cell.
+    ''' </summary>
+    Private Sub DataGridView1_CellContentClick(sender As Object, e As DataGridViewCellEventArgs) Handles DataGridView1.CellContentClick
+        DataGridView1.EndEdit()
+    End Sub
+
     Private Sub GuardarPermiso(ByVal idUsuario As Integer, ByVal idFormulario As Integer, ByVal tienePermiso As Boolean)
         Try
             Dim sql As String
@@ -269,8 +281,9 @@ Public Class permisos
         End Try
 
         ' Reloading from the database after every write, even a failed one, makes the grid show
-        ' what is actually stored rather than the clicked value.
-        CargarFormulariosConPermisos(idUsuario)
+        ' what is actually stored rather than the clicked value. BeginInvoke: the reload runs once
+        ' the grid has finished its own CellValueChanged, not from inside it.
+        BeginInvoke(Sub() CargarFormulariosConPermisos(idUsuario))
     End Sub
 
 

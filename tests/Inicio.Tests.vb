@@ -331,6 +331,42 @@ Public Class InicioTests
         End Try
     End Sub
 
+    ''' <summary>Las casillas muestran los permisos guardados; cada clic quita o da uno, uno tras otro.</summary>
+    <Fact>
+    Public Sub LasCasillasDePermisosSeVenYSeQuitanUnaTrasOtra()
+        Entorno.BaseNueva()
+        Try
+            Using avisos As New Avisos(DialogResult.Yes)
+                Dim principal = Entrar("admin", "admin")
+                principal.GestionPermisosToolStripMenuItem.PerformClick()
+                Dim rejilla = principal.MdiChildren.OfType(Of permisos)().Single().DataGridView1
+                Dim pantallas = {rejilla.Rows(0).Cells("id").Value, rejilla.Rows(1).Cells("id").Value}
+                Dim tiene = Function(fila As Integer) Numero("SELECT COUNT(*) FROM permisos WHERE usuario_id = 1 AND formulario_id = @f", "@f", pantallas(fila))
+                Dim marcada = Function(fila As Integer) rejilla.Rows(fila).Cells("chkPermiso").FormattedValue
+                ' Un clic del ratón sobre la casilla, y los mensajes que deja pendientes.
+                Dim clic = Sub(fila As Integer)
+                               Dim r = rejilla.GetCellDisplayRectangle(rejilla.Columns("chkPermiso").Index, fila, False)
+                               Dim raton As New MouseEventArgs(MouseButtons.Left, 1, r.X + r.Width \ 2, r.Y + r.Height \ 2, 0)
+                               For Each evento In {"OnMouseDown", "OnMouseUp", "OnMouseClick"}
+                                   GetType(DataGridView).GetMethod(evento, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(rejilla, {raton})
+                               Next
+                               Application.DoEvents()
+                           End Sub
+                Assert.Equal(True, marcada(0))
+                clic(0)
+                Assert.Equal({0, 1}, {tiene(0), tiene(1)})
+                clic(1)
+                Assert.Equal({0, 0}, {tiene(0), tiene(1)})
+                clic(0)
+                Assert.Equal({1, 0}, {tiene(0), tiene(1)})
+                Assert.Equal({True, False}, {marcada(0), marcada(1)})
+                Assert.DoesNotContain("Error al", avisos.Todo)
+            End Using
+        Finally
+            SoltarPrincipal()
+        End Try
+    End Sub
+
     ' ------------------------------------------------------------- 17. API
 
     <Fact>
