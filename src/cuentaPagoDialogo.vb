@@ -143,12 +143,16 @@ Public Class cuentaPagoDialogo
         cboTipo.SelectedItem = If(cuenta.Tipo = "", "CUENTA", cuenta.Tipo)
         If cboTipo.SelectedIndex < 0 Then cboTipo.SelectedIndex = 0
 
+        lblTermina.Text = "termina en ···" & CuentasCasa.TerminacionDe(txtNumero.Text)
+    End Sub
+
+    ' La forma de pago se elige al cargar: elegida en el constructor, Mono la pierde al mostrar
+    ' el diálogo y el combo se queda en su primera forma.
+    Private Sub cuentaPagoDialogo_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Try
             If cuenta.FormaPagoId > 0 Then cboForma.SelectedValue = cuenta.FormaPagoId
         Catch
         End Try
-
-        lblTermina.Text = "termina en ···" & CuentasCasa.TerminacionDe(txtNumero.Text)
     End Sub
 
     Private Sub Guardar()

@@ -408,6 +408,47 @@ Public Class CajaTests
         End Using
     End Sub
 
+    ''' <summary>Editar sólo las notas de una cuenta le deja su forma de pago.</summary>
+    <Fact>
+    Public Sub EditarLasNotasDeUnaCuentaLeDejaSuFormaDePago()
+        Entorno.BaseNueva()
+        Dim dialogo = New Ventanas.Regla(
+            Function(f) TypeOf f Is cuentaPagoDialogo,
+            Sub(f)
+                Try
+                    Campo(Of TextBox)(f, "txtNotas").Text = "la de las transferencias"
+                    Boton(f, "Guardar").PerformClick()
+                Finally
+                    If Not f.IsDisposed Then f.Close()
+                End Try
+            End Sub)
+        Dim lista = New Ventanas.Regla(
+            Function(f) TypeOf f Is cuentasPago,
+            Sub(f)
+                Try
+                    Senalar(Campo(Of DataGridView)(f, "rejilla"), "CLABE de la casa", "Alias")
+                    Boton(f, "Editar…").PerformClick()
+                Finally
+                    f.Close()
+                End Try
+            End Sub)
+        Using avisos As New Avisos(DialogResult.Yes), ventanas As New Ventanas(dialogo, lista)
+            Dim principal = VentanaPrincipal()
+            Using cnn = Datos.AbrirConexion()
+                CuentasCasa.Asegurar(cnn, True)
+            End Using
+            CuentasCasa.Guardar(New CuentaCasa With {.Alias_ = "CLABE de la casa", .Banco = "BBVA", .Tipo = "CLABE",
+                                                     .Numero = "012215009988776655", .FormaPagoId = 2})
+            Sesion.Permisos("cuentasPago") = True
+            Renglon(principal, "cuentasPago").PerformClick()
+
+            Dim cuenta = Datos.Consultar("SELECT notas, forma_pago_id FROM cuenta_casa WHERE alias = 'CLABE de la casa'", Nothing)
+            Assert.Equal("la de las transferencias", CStr(cuenta.Rows(0)("notas")))
+            Assert.Equal(2, CInt(cuenta.Rows(0)("forma_pago_id")))
+            Assert.Empty(ventanas.Fallas)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub AcercaDeMuestraLaVersion()
         Entorno.BaseNueva()
