@@ -1,7 +1,8 @@
 #!/bin/bash
 # Starts the stand-ins for what is outside the program (router, balancer, antennas, rack server, receipt
-# reader, update portal) on 127.0.0.0/8 and builds the winspool stand-in; used when running/testing here,
-# not part of the program. Settings by environment variables (defaults below); see README.md. Stop: stop.sh
+# reader, update portal, network monitor) on 127.0.0.0/8 and builds the winspool stand-in; used when
+# running/testing here, not part of the program. Settings by environment variables (defaults below); see
+# README.md. Stop: stop.sh
 # (OMP_THREAD_LIMIT=1: tesseract reads a receipt in a fraction of a second instead of tens on a busy machine.)
 set -u
 AQUI=$(cd "$(dirname "$0")" && pwd)
@@ -63,6 +64,9 @@ for antena in $ANTENAS; do
 done
 
 arrancar rack "$PY" "$AQUI/rack.py"
+# El monitor de la red escribe en la base WISP_BD por el router: si aún no existe, reintenta en cada ronda.
+export MIKROTIK_HOST MIKROTIK_PUERTO MIKROTIK_USUARIO MIKROTIK_CLAVE
+arrancar monitor "$PY" "$AQUI/monitor.py"
 
 # El instalador que publica el portal: un ejecutable de .NET chico (corre con mono).
 if [ -z "${ACTUALIZACION_ARCHIVO:-}" ]; then
