@@ -131,6 +131,7 @@ Public Class IngresosEgresos
             ' this form and shows Principal.
             If result = DialogResult.OK OrElse result = DialogResult.Cancel Then
                 Me.Close()
+                Principal.MdiParent = MDIParent1
                 Principal.Show()
             End If
 

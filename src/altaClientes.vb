@@ -150,6 +150,7 @@ Public Class altaClientes
         End If
 
         Me.Close()
+        Principal.MdiParent = MDIParent1
         Principal.Show()
     End Sub
 

@@ -5,6 +5,7 @@
 Public Class altaReportesn
 
     Private Sub altaReportesn_Leave(sender As Object, e As EventArgs) Handles Me.Leave
+        Principal.MdiParent = MDIParent1
         Principal.Show()
     End Sub
 

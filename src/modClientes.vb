@@ -808,7 +808,10 @@ Public Class modClientes
 
             Me.Close()
             'si no se abrió como diálogo, reaparece el menú principal
-            If Not fuiModal Then Principal.Show()
+            If Not fuiModal Then
+                Principal.MdiParent = MDIParent1
+                Principal.Show()
+            End If
         Catch ex As Exception
             MsgBox("Error al actualizar: " & ex.Message)
         End Try
@@ -992,7 +995,10 @@ Public Class modClientes
 
     Private Sub Clientes_Leave(sender As Object, e As EventArgs) Handles MyBase.Leave
         ' A record that is not a dialog brings back the main menu when focus leaves it.
-        If Not Me.Modal Then Principal.Show()
+        If Not Me.Modal Then
+            Principal.MdiParent = MDIParent1
+            Principal.Show()
+        End If
     End Sub
 
 End Class

@@ -60,6 +60,7 @@ Public Class modClientesn
 
     Private Sub modClientesn_Leave(sender As Object, e As EventArgs) Handles MyBase.Leave
         ' Como la ficha de clientes: al dejarla reaparece la pantalla principal.
+        Principal.MdiParent = MDIParent1
         Principal.Show()
     End Sub
 

@@ -114,6 +114,7 @@ Public Class ordenes
                 ' This is reached only after a successful commit, since an exception jumps
                 ' straight to the Catch.
                 Me.Close()
+                Principal.MdiParent = MDIParent1
                 Principal.Show()
             Catch ex As Exception
                 MessageBox.Show(Me, "No se pudo registrar la orden: " & ex.Message, "Orden de trabajo", MessageBoxButtons.OK, MessageBoxIcon.Error)

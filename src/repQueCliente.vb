@@ -7,6 +7,7 @@ Public Class repQueCliente
     ''' </summary>
     Private Sub repQueCliente_Leave(sender As Object, e As EventArgs) Handles Me.Leave
         If cerrar = 0 Then
+            Principal.MdiParent = MDIParent1
             Principal.Show()
         End If
     End Sub

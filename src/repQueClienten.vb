@@ -17,6 +17,7 @@ Public Class repQueClienten
     ''' </summary>
     Private Sub repQueClienten_Leave(sender As Object, e As EventArgs) Handles Me.Leave
         If cerrar = 0 Then
+            Principal.MdiParent = MDIParent1
             Principal.Show()
         End If
     End Sub

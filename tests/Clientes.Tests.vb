@@ -619,4 +619,53 @@ Public Class ClientesTests
         Assert.Equal($"{p10}|{p10}|300.00|350.00", Convert.ToString(Entorno.Valor("SELECT CONCAT_WS('|', plan_antes, plan_despues, cuota_antes, cuota_despues) FROM plan_ajuste WHERE cliente_id = 1")))
     End Sub
 
+
+End Class
+
+''' <summary>
+''' Job 8 en la ventana principal, como la usa el programa: en un proceso propio, porque las pruebas de
+''' arriba abren pantallas fuera de ella y Mono les deja ventanas ya desechadas que luego se repintan.
+''' </summary>
+Public Class VueltaALaListaTests
+
+    ''' <summary>
+    ''' Desde el menú: Clientes Alta guarda y la lista de clientes vuelve dentro de la ventana principal;
+    ''' el puntero pasa sobre ella y el menú sigue abriendo pantallas (en Mono, sin ventana desechada).
+    ''' </summary>
+    <Fact>
+    Public Sub AltaDeClienteVuelveALaListaYElMenuSigueAndando()
+        Entorno.BaseNueva()
+        Using cn = Datos.AbrirConexion()
+            Sesion.SincronizarCatalogoFormularios(cn)
+            PerfilesUsuario.AplicarPermisos(cn, Sesion.UsuarioActualID, Sesion.PerfilActual)
+            Sesion.cargarPerfiles(cn)
+        End Using
+        ' Como en el programa, que termina: un error en un mensaje de ventana sale de DoEvents y tumba la prueba.
+        Dim terminar As ThreadExceptionEventHandler = Sub(o, e) Throw New InvalidOperationException("Error en un mensaje de ventana", e.Exception)
+        AddHandler Application.ThreadException, terminar
+        Dim mdi = SistemaAdministrativo.My.MyProject.Forms.MDIParent1
+        Try
+            Using New Avisos(DialogResult.Yes)
+                mdi.Show()
+                Application.DoEvents()
+                mdi.ClientesAltaToolStripMenuItem.PerformClick()
+                Dim alta = mdi.MdiChildren.OfType(Of altaClientes)().Single()
+                alta.TextBox1.Text = "Ana Paz"
+                alta.Button1.PerformClick()
+                Dim lista = mdi.MdiChildren.OfType(Of Principal)().Single()
+                Dim punto = lista.PointToScreen(New Point(40, 40))
+                ' El menú cierra la lista y abre la otra pantalla; el puntero sigue pasando por ahí.
+                mdi.PlanesToolStripMenuItem.PerformClick()
+                For i = 1 To 20
+                    Cursor.Position = punto + New Size(i * 10, i * 5)
+                    Application.DoEvents()
+                    Thread.Sleep(20)
+                Next
+                Assert.Contains(mdi.MdiChildren, Function(f) TypeOf f Is planes AndAlso f.Visible)
+            End Using
+        Finally
+            RemoveHandler Application.ThreadException, terminar
+        End Try
+    End Sub
+
 End Class
