@@ -635,11 +635,7 @@ Public Class VueltaALaListaTests
     <Fact>
     Public Sub AltaDeClienteVuelveALaListaYElMenuSigueAndando()
         Entorno.BaseNueva()
-        Using cn = Datos.AbrirConexion()
-            Sesion.SincronizarCatalogoFormularios(cn)
-            PerfilesUsuario.AplicarPermisos(cn, Sesion.UsuarioActualID, Sesion.PerfilActual)
-            Sesion.cargarPerfiles(cn)
-        End Using
+        Entorno.PermisosDelLogin()
         ' Como en el programa, que termina: un error en un mensaje de ventana sale de DoEvents y tumba la prueba.
         Dim terminar As ThreadExceptionEventHandler = Sub(o, e) Throw New InvalidOperationException("Error en un mensaje de ventana", e.Exception)
         AddHandler Application.ThreadException, terminar

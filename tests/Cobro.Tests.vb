@@ -497,11 +497,7 @@ Public Class CobroTests
                                                         End SyncLock
                                                     End Sub
         End If
-        Using conn = Datos.AbrirConexion()
-            Sesion.SincronizarCatalogoFormularios(conn)
-            PerfilesUsuario.AplicarPermisos(conn, Sesion.UsuarioActualID, Sesion.PerfilActual)
-            Sesion.cargarPerfiles(conn)
-        End Using
+        Entorno.PermisosDelLogin()
         Dim mdi = SistemaAdministrativo.My.MyProject.Forms.MDIParent1
         If Not mdi.Visible Then
             Using New Avisos(DialogResult.Yes)

@@ -53,6 +53,15 @@ Public Module Entorno
         Return nombre
     End Function
 
+    ''' <summary>The screens' catalogue and the user's permissions and profiles, as the login leaves them.</summary>
+    Public Sub PermisosDelLogin()
+        Using cn = Datos.AbrirConexion()
+            Sesion.SincronizarCatalogoFormularios(cn)
+            PerfilesUsuario.AplicarPermisos(cn, Sesion.UsuarioActualID, Sesion.PerfilActual)
+            Sesion.cargarPerfiles(cn)
+        End Using
+    End Sub
+
     ''' <summary>A field of a screen (its private controls too), looked up in its type and its bases.</summary>
     Public Function Campo(Of T)(objeto As Object, nombre As String) As T
         Dim tipo = objeto.GetType()

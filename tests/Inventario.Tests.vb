@@ -305,11 +305,7 @@ Public Class InventarioTests
     ''' <summary>Base nueva y la sesión de admin como la deja el login (catálogo de formularios y permisos).</summary>
     Private Shared Sub Entrar()
         Entorno.BaseNueva()
-        Using cn = Datos.AbrirConexion()
-            Sesion.SincronizarCatalogoFormularios(cn)
-            PerfilesUsuario.AplicarPermisos(cn, Sesion.UsuarioActualID, Sesion.PerfilActual)
-            Sesion.cargarPerfiles(cn)
-        End Using
+        Entorno.PermisosDelLogin()
         Sesion.UsuarioWeb = "admin"
         Sesion.ClaveWeb = "admin"
     End Sub

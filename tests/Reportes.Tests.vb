@@ -339,11 +339,7 @@ Public Class ReportesTests
     ''' sin mostrarla, no se cargan en Mono. Su Load (el arranque) corre aquí, antes de los datos.</summary>
     Private Shared Sub Entrar()
         Entorno.BaseNueva()
-        Using cn = Datos.AbrirConexion()
-            Sesion.SincronizarCatalogoFormularios(cn)
-            PerfilesUsuario.AplicarPermisos(cn, Sesion.UsuarioActualID, Sesion.PerfilActual)
-            Sesion.cargarPerfiles(cn)
-        End Using
+        Entorno.PermisosDelLogin()
         Dim mdi = SistemaAdministrativo.My.MyProject.Forms.MDIParent1
         If Not mdi.Visible Then
             Using avisos As New Avisos(DialogResult.Yes)

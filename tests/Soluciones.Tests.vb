@@ -72,11 +72,7 @@ Public Class SolucionesTests
     ''' <summary>Base nueva y la sesión de admin como la deja el login (catálogo de formularios y permisos).</summary>
     Private Shared Sub Entrar()
         Entorno.BaseNueva()
-        Using cn = Datos.AbrirConexion()
-            Sesion.SincronizarCatalogoFormularios(cn)
-            PerfilesUsuario.AplicarPermisos(cn, Sesion.UsuarioActualID, Sesion.PerfilActual)
-            Sesion.cargarPerfiles(cn)
-        End Using
+        Entorno.PermisosDelLogin()
     End Sub
 
     ''' <summary>
