@@ -181,22 +181,18 @@ Public Module AjustePlan
 
     ' "20000000/20000000"  ->  "20M/20M";  "1M/5M" (as the program writes it)  ->  "5M/1M"
     Private Function EnMegas(limite As String) As String
-        Try
-            Dim partes = (If(limite, "")).Split("/"c)
-            ' Anything that is not two parts comes back as the raw text and is compared with the
-            ' ficha as it stands.
-            If partes.Length <> 2 Then Return If(limite, "")
-            ' The router text holds upload first and download second, so partes(0) is the upload;
-            ' the result is turned round to download/upload to match VelocidadFicha. A plain bit
-            ' count is put in megas, a side already in k/M/G stays as written. Example:
-            ' "20000000/10000000" gives "10M/20M".
-            Dim bits As Long
-            Dim subida = If(Long.TryParse(partes(0), bits), (bits / 1000000).ToString() & "M", partes(0))
-            Dim bajada = If(Long.TryParse(partes(1), bits), (bits / 1000000).ToString() & "M", partes(1))
-            Return bajada & "/" & subida
-        Catch
-            Return If(limite, "")
-        End Try
+        Dim partes = (If(limite, "")).Split("/"c)
+        ' Anything that is not two parts comes back as the raw text and is compared with the
+        ' ficha as it stands.
+        If partes.Length <> 2 Then Return If(limite, "")
+        ' The router text holds upload first and download second, so partes(0) is the upload;
+        ' the result is turned round to download/upload to match VelocidadFicha. A plain bit
+        ' count is put in megas, a side already in k/M/G stays as written. Example:
+        ' "20000000/10000000" gives "10M/20M".
+        Dim bits As Long
+        Dim subida = If(Long.TryParse(partes(0), bits), (bits / 1000000).ToString() & "M", partes(0))
+        Dim bajada = If(Long.TryParse(partes(1), bits), (bits / 1000000).ToString() & "M", partes(1))
+        Return bajada & "/" & subida
     End Function
 
     ''' <summary>
