@@ -546,13 +546,6 @@ Public Class CajaTests
         End Try
     End Function
 
-    Private Shared Function Insertar(sql As String, ParamArray parametros() As Object) As Integer
-        Using cnn = Datos.AbrirConexion()
-            Datos.Ejecutar(cnn, sql, Datos.Parametros(parametros))
-            Return Datos.EscalarEntero(cnn, "SELECT LAST_INSERT_ID()", Nothing, 0)
-        End Using
-    End Function
-
     Private Shared Function NuevoCliente(nombre As String, Optional comunidad As Object = Nothing) As Integer
         Return Insertar("INSERT INTO cliente (nombre, id_comunidad, estatus, cantidad, fecha_alta)
                          VALUES (@n, @c, 1, 350, CURDATE())", "@n", nombre, "@c", comunidad)
@@ -595,20 +588,6 @@ Public Class CajaTests
         Return {filas.Sum(Function(r) CDec(r.Cells("Total").Value)), filas.Sum(Function(r) CDec(r.Cells("Recibos").Value))}
     End Function
 
-    ''' <summary>Calls a non-public method, e.g. a control's OnCellDoubleClick (what a double click raises).</summary>
-    Private Shared Sub Hacer(objeto As Object, metodo As String, ParamArray argumentos() As Object)
-        Dim tipo = objeto.GetType()
-        Do While tipo IsNot Nothing
-            Dim m = tipo.GetMethod(metodo, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.DeclaredOnly)
-            If m IsNot Nothing Then
-                m.Invoke(objeto, argumentos)
-                Return
-            End If
-            tipo = tipo.BaseType
-        Loop
-        Throw New MissingMethodException(objeto.GetType().Name, metodo)
-    End Sub
-
     Private Shared Function Boton(raiz As Control, texto As String) As Button
         Return raiz.Controls.OfType(Of Button)().Single(Function(b) b.Text = texto)
     End Function
@@ -639,17 +618,6 @@ Public Class CajaTests
             End Sub)
     End Function
 
-    ''' <summary>Mono's SaveFileDialog is a form (CommonDialog.DialogForm): types the path and saves.</summary>
-    Private Shared Function GuardarComo(ruta As String) As Ventanas.Regla
-        Return New Ventanas.Regla(
-            Function(f) f.GetType().Name = "DialogForm" AndAlso TypeOf Campo(Of Object)(f, "owner") Is SaveFileDialog,
-            Sub(f)
-                Dim dialogo = Campo(Of SaveFileDialog)(f, "owner")
-                Campo(Of ComboBox)(dialogo, "fileNameComboBox").Text = ruta
-                Hacer(dialogo, "OnClickOpenSaveButton", Nothing, EventArgs.Empty)
-            End Sub)
-    End Function
-
     ''' <summary>Microsoft.VisualBasic's InputBox under Mono: a plain Form with a TextBox and OK.</summary>
     Private Shared Function Responder(texto As String) As Ventanas.Regla
         Return New Ventanas.Regla(
@@ -660,80 +628,6 @@ Public Class CajaTests
                 f.DialogResult = DialogResult.OK
             End Sub)
     End Function
-
-    ''' <summary>
-    ''' Like Avisos, for the other windows a screen opens modally (print preview, save dialog,
-    ''' input box, the screen's own dialogs): the first rule that matches a new window acts on it,
-    ''' on its thread. A rule that fails is recorded in Fallas and its window closed, and so is a
-    ''' modal window that no rule answers.
-    ''' </summary>
-    Private NotInheritable Class Ventanas
-        Implements IDisposable
-
-        Public Class Regla
-            Public ReadOnly Cuando As Func(Of Form, Boolean)
-            Public ReadOnly Hacer As Action(Of Form)
-            Public Sub New(cuando As Func(Of Form, Boolean), hacer As Action(Of Form))
-                Me.Cuando = cuando
-                Me.Hacer = hacer
-            End Sub
-        End Class
-
-        Public ReadOnly Fallas As New List(Of String)
-        Private ReadOnly _reglas As List(Of Regla)
-        Private ReadOnly _vistas As New HashSet(Of Form)
-        Private ReadOnly _desde As New Dictionary(Of Form, Date)
-        Private ReadOnly _hilo As Thread
-        Private _fin As Boolean
-
-        Public Sub New(ParamArray reglas() As Regla)
-            _reglas = reglas.ToList()
-            _hilo = New Thread(AddressOf Vigilar) With {.IsBackground = True}
-            _hilo.Start()
-        End Sub
-
-        Private Sub Vigilar()
-            Do Until _fin
-                Thread.Sleep(50)
-                Try
-                    For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
-                        If _vistas.Contains(f) OrElse Not f.IsHandleCreated OrElse f.GetType().Name = "MessageBoxForm" Then Continue For
-                        Dim visto = CType(f.Invoke(New Func(Of Object())(
-                            Function() {_reglas.FirstOrDefault(Function(r) f.Visible AndAlso r.Cuando(f)), f.Visible AndAlso f.Modal, f.Text})), Object())
-                        Dim regla = TryCast(visto(0), Regla)
-                        If regla Is Nothing Then
-                            ' A modal window no rule answers would hang the test: closed after 5 s.
-                            If CBool(visto(1)) Then
-                                If Not _desde.ContainsKey(f) Then _desde(f) = Date.Now
-                                If Date.Now - _desde(f) > TimeSpan.FromSeconds(5) Then
-                                    _vistas.Add(f)
-                                    Fallas.Add("Ventana sin respuesta: " & CStr(visto(2)))
-                                    f.BeginInvoke(New Action(AddressOf f.Close))
-                                End If
-                            End If
-                            Continue For
-                        End If
-                        _vistas.Add(f)
-                        ' BeginInvoke: the rule may open another modal window that this thread must see.
-                        f.BeginInvoke(Sub()
-                                          Try
-                                              regla.Hacer(f)
-                                          Catch ex As Exception
-                                              Fallas.Add(ex.ToString())
-                                              f.Close()
-                                          End Try
-                                      End Sub)
-                    Next
-                Catch
-                    ' A window closing while it is looked at.
-                End Try
-            Loop
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            _fin = True
-        End Sub
-    End Class
 
 #End Region
 

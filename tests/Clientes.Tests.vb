@@ -10,20 +10,6 @@ Public Class ClientesTests
 
     ' ---------------------------------------------------------------- ayudas
 
-    Private Shared Function Hallar(Of T As Control)(raiz As Control, condicion As Func(Of T, Boolean)) As T
-        For Each c As Control In raiz.Controls
-            Dim x = TryCast(c, T)
-            If x IsNot Nothing AndAlso condicion(x) Then Return x
-            Dim hijo = Hallar(c, condicion)
-            If hijo IsNot Nothing Then Return hijo
-        Next
-        Return Nothing
-    End Function
-
-    Private Shared Function Boton(raiz As Control, texto As String) As Button
-        Return Hallar(Of Button)(raiz, Function(b) b.Text.StartsWith(texto))
-    End Function
-
     ''' <summary>
     ''' Un clic en el botón aunque su ventana sea hija de un MDIParent1 oculto (PerformClick no hace
     ''' nada si el botón no se ve).
@@ -42,13 +28,6 @@ Public Class ClientesTests
         SistemaAdministrativo.My.MyProject.Forms.Principal.Close()
         Application.DoEvents()
     End Sub
-
-    Private Shared Function Insertar(sql As String, ParamArray parametros() As Object) As Integer
-        Using cn = Datos.AbrirConexion()
-            Datos.Ejecutar(cn, sql, Datos.Parametros(parametros))
-            Return Datos.EscalarEntero(cn, "SELECT LAST_INSERT_ID()", Nothing, 0)
-        End Using
-    End Function
 
     Private Shared Function Columna(rejilla As DataGridView, nombre As String) As List(Of String)
         Return rejilla.Rows.Cast(Of DataGridViewRow)().Select(Function(r) Convert.ToString(r.Cells(nombre).Value)).ToList()
@@ -618,7 +597,6 @@ Public Class ClientesTests
         ' Queda como ajuste del mismo paquete, no como cambio de paquete.
         Assert.Equal($"{p10}|{p10}|300.00|350.00", Convert.ToString(Entorno.Valor("SELECT CONCAT_WS('|', plan_antes, plan_despues, cuota_antes, cuota_despues) FROM plan_ajuste WHERE cliente_id = 1")))
     End Sub
-
 
 End Class
 

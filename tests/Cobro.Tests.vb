@@ -693,19 +693,6 @@ Public Class CobroTests
         Return lista
     End Function
 
-    Private Shared Sub Hacer(objeto As Object, metodo As String, ParamArray argumentos() As Object)
-        Dim tipo = objeto.GetType()
-        Do While tipo IsNot Nothing
-            Dim m = tipo.GetMethod(metodo, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.DeclaredOnly)
-            If m IsNot Nothing Then
-                m.Invoke(objeto, argumentos)
-                Return
-            End If
-            tipo = tipo.BaseType
-        Loop
-        Throw New MissingMethodException(objeto.GetType().Name, metodo)
-    End Sub
-
     Private Shared Sub EnUI(c As Control, accion As Action)
         c.Invoke(accion)
     End Sub

@@ -310,34 +310,11 @@ Public Class InventarioTests
         Sesion.ClaveWeb = "admin"
     End Sub
 
-    ''' <summary>
-    ''' La ventana principal como la deja el login (su Load es el arranque del programa). Las pantallas del
-    ''' menú son sus hijas y Mono sólo las carga si está a la vista.
-    ''' </summary>
-    Private Shared Function VentanaPrincipal() As MDIParent1
-        Dim ventana = SistemaAdministrativo.My.MyProject.Forms.MDIParent1
-        If Not ventana.Visible Then
-            ventana.Show()
-            Application.DoEvents()
-        End If
-        ' Lo que abrió al entrar (el monitoreo) se cierra: cada prueba abre su pantalla.
-        For Each abierta In ventana.MdiChildren
-            abierta.Close()
-        Next
-        Application.DoEvents()
-        Return ventana
-    End Function
-
     ''' <summary>Los pasos de esquema que MDIParent1 aplica al arrancar (entre ellos InventarioEsquema).</summary>
     Private Shared Sub AplicarEsquemaDeInicio()
         Using cn = Datos.AbrirConexion()
             MigracionesBD.AplicarPendientes(cn, Nothing)
         End Using
-    End Sub
-
-    ''' <summary>El clic del usuario (OnClick: PerformClick pide que el botón se pueda enfocar).</summary>
-    Private Shared Sub Pulsar(boton As Button)
-        GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(boton, {EventArgs.Empty})
     End Sub
 
     Private Shared Function Lugar(combo As ComboBox, ruta As String) As UbicacionInventario

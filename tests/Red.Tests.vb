@@ -18,31 +18,10 @@ Public Class RedTests
         Return Entorno.BaseNueva()
     End Function
 
-    Private Shared Function Hallar(Of T As Control)(raiz As Control, condicion As Func(Of T, Boolean)) As T
-        For Each c As Control In raiz.Controls
-            Dim x = TryCast(c, T)
-            If x IsNot Nothing AndAlso condicion(x) Then Return x
-            Dim hijo = Hallar(c, condicion)
-            If hijo IsNot Nothing Then Return hijo
-        Next
-        Return Nothing
-    End Function
-
-    Private Shared Function Boton(raiz As Control, texto As String) As Button
-        Return Hallar(Of Button)(raiz, Function(b) b.Text.StartsWith(texto))
-    End Function
-
     ''' <summary>Lo que hace el clic del usuario en un botón de una ventana hija del MDI, que aquí no se muestra.</summary>
     Private Shared Sub Pulsar(ventana As Form, manejador As String)
         ventana.GetType().GetMethod(manejador, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(ventana, {Nothing, EventArgs.Empty})
     End Sub
-
-    Private Shared Function Insertar(sql As String, ParamArray parametros() As Object) As Integer
-        Using cn = Datos.AbrirConexion()
-            Datos.Ejecutar(cn, sql, Datos.Parametros(parametros))
-            Return Datos.EscalarEntero(cn, "SELECT LAST_INSERT_ID()", Nothing, 0)
-        End Using
-    End Function
 
     Private Shared Function Numero(sql As String, ParamArray parametros() As Object) As Integer
         Return Convert.ToInt32(Entorno.Valor(sql, parametros))

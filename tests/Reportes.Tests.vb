@@ -474,19 +474,6 @@ Public Class ReportesTests
         Application.DoEvents()
     End Sub
 
-    Private Shared Sub Hacer(objeto As Object, metodo As String, ParamArray argumentos() As Object)
-        Dim tipo = objeto.GetType()
-        Do While tipo IsNot Nothing
-            Dim m = tipo.GetMethod(metodo, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.DeclaredOnly)
-            If m IsNot Nothing Then
-                m.Invoke(objeto, argumentos)
-                Return
-            End If
-            tipo = tipo.BaseType
-        Loop
-        Throw New MissingMethodException(objeto.GetType().Name, metodo)
-    End Sub
-
     Private Shared Sub Esperar(condicion As Func(Of Boolean))
         Dim limite = Date.Now.AddSeconds(10)
         Do Until condicion() OrElse Date.Now > limite
@@ -514,70 +501,6 @@ Public Class ReportesTests
             f.Close()
         Next
     End Sub
-
-    ''' <summary>Mono's SaveFileDialog is a form (CommonDialog.DialogForm): types the path and saves.</summary>
-    Private Shared Function GuardarComo(ruta As String) As Ventanas.Regla
-        Return New Ventanas.Regla(
-            Function(f) f.GetType().Name = "DialogForm" AndAlso TypeOf Campo(Of Object)(f, "owner") Is SaveFileDialog,
-            Sub(f)
-                Dim dialogo = Campo(Of SaveFileDialog)(f, "owner")
-                Campo(Of ComboBox)(dialogo, "fileNameComboBox").Text = ruta
-                Hacer(dialogo, "OnClickOpenSaveButton", Nothing, EventArgs.Empty)
-            End Sub)
-    End Function
-
-    ''' <summary>Como Avisos, para las ventanas modales que no son avisos (aquí, guardar como).</summary>
-    Private NotInheritable Class Ventanas
-        Implements IDisposable
-
-        Public Class Regla
-            Public ReadOnly Cuando As Func(Of Form, Boolean)
-            Public ReadOnly Hacer As Action(Of Form)
-            Public Sub New(cuando As Func(Of Form, Boolean), hacer As Action(Of Form))
-                Me.Cuando = cuando
-                Me.Hacer = hacer
-            End Sub
-        End Class
-
-        Public ReadOnly Fallas As New List(Of String)
-        Private ReadOnly _reglas As List(Of Regla)
-        Private ReadOnly _vistas As New HashSet(Of Form)
-        Private ReadOnly _hilo As Thread
-        Private _fin As Boolean
-
-        Public Sub New(ParamArray reglas() As Regla)
-            _reglas = reglas.ToList()
-            _hilo = New Thread(AddressOf Vigilar) With {.IsBackground = True}
-            _hilo.Start()
-        End Sub
-
-        Private Sub Vigilar()
-            Do Until _fin
-                Thread.Sleep(50)
-                Try
-                    For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
-                        If _vistas.Contains(f) OrElse Not f.IsHandleCreated OrElse f.GetType().Name = "MessageBoxForm" Then Continue For
-                        Dim regla = CType(f.Invoke(New Func(Of Regla)(Function() _reglas.FirstOrDefault(Function(r) f.Visible AndAlso r.Cuando(f)))), Regla)
-                        If regla Is Nothing Then Continue For
-                        _vistas.Add(f)
-                        f.BeginInvoke(Sub()
-                                          Try
-                                              regla.Hacer(f)
-                                          Catch ex As Exception
-                                              Fallas.Add(ex.ToString())
-                                              f.Close()
-                                          End Try
-                                      End Sub)
-                    Next
-                Catch
-                End Try
-            Loop
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            _fin = True
-        End Sub
-    End Class
 
 #End Region
 

@@ -137,16 +137,6 @@ Public Class RouterTests
         Return fila.Table.Columns.Contains("banderas") AndAlso Convert.ToString(fila("banderas")).Contains("X")
     End Function
 
-    Private Shared Function Boton(raiz As Control, texto As String) As Button
-        For Each c As Control In raiz.Controls
-            Dim b = TryCast(c, Button)
-            If b IsNot Nothing AndAlso b.Text.StartsWith(texto) Then Return b
-            Dim hijo = Boton(c, texto)
-            If hijo IsNot Nothing Then Return hijo
-        Next
-        Return Nothing
-    End Function
-
     Private Shared Sub Pulsar(raiz As Control, texto As String)
         Dim b = Boton(raiz, texto)
         Assert.True(b IsNot Nothing, "No hay botón " & texto)

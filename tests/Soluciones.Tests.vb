@@ -75,24 +75,6 @@ Public Class SolucionesTests
         Entorno.PermisosDelLogin()
     End Sub
 
-    ''' <summary>
-    ''' La ventana principal como la deja el login (su Load es el arranque del programa). Las pantallas son
-    ''' sus hijas y Mono sólo las carga si está a la vista.
-    ''' </summary>
-    Private Shared Function VentanaPrincipal() As MDIParent1
-        Dim ventana = SistemaAdministrativo.My.MyProject.Forms.MDIParent1
-        If Not ventana.Visible Then
-            ventana.Show()
-            Application.DoEvents()
-        End If
-        ' Lo que abrió al entrar (el monitoreo) se cierra: cada prueba abre su pantalla.
-        For Each abierta In ventana.MdiChildren
-            abierta.Close()
-        Next
-        Application.DoEvents()
-        Return ventana
-    End Function
-
     Private Shared Function Hija(Of T As Form)(ventana As MDIParent1) As T
         Application.DoEvents()
         Return ventana.MdiChildren.OfType(Of T)().Where(Function(f) Not f.IsDisposed).Single()
@@ -117,11 +99,6 @@ Public Class SolucionesTests
         Dim fila = quejas.DataGridView1.Rows.Cast(Of DataGridViewRow)().Single(Function(f) Not f.IsNewRow AndAlso Convert.ToInt32(f.Cells("idreporte").Value) = reporte)
         quejas.DataGridView1.CurrentCell = fila.Cells(1)
         Llamar(quejas, "DataGridView1_CellContentDoubleClick", quejas.DataGridView1, New DataGridViewCellEventArgs(1, fila.Index))
-    End Sub
-
-    ''' <summary>El clic del usuario (OnClick: PerformClick pide que el botón se pueda enfocar).</summary>
-    Private Shared Sub Pulsar(boton As Button)
-        GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(boton, {EventArgs.Empty})
     End Sub
 
     ''' <summary>Lo que hace el doble clic del usuario: llama al manejador del evento de la forma.</summary>
