@@ -315,6 +315,8 @@ Public Class mikrotikDiagnostico
             End Using
         End Using
 
+        ' A cell still in edit would be left behind by Columns.Clear (Mono: index out of range).
+        dgvClientesRed.CurrentCell = Nothing
         dgvClientesRed.DataSource = Nothing
         dgvClientesRed.Columns.Clear()
         dgvClientesRed.AutoGenerateColumns = False
@@ -325,14 +327,22 @@ Public Class mikrotikDiagnostico
         dgvClientesRed.Columns.Add(New DataGridViewTextBoxColumn With {.DataPropertyName = "ip",
             .HeaderText = "IP", .ReadOnly = True, .FillWeight = 60})
 
-        Dim emisores As DataTable = DiagnosticoRed.ObtenerEmisores(conn, comunidadId, txtPrefijo.Text)
+        emisores = DiagnosticoRed.ObtenerEmisores(conn, comunidadId, txtPrefijo.Text)
         ' Clients with no emitter come back as emisor_id 0 through COALESCE. This id 0 row
         ' lets the combo cell show them as "(sin asignar)". Choosing it saves 0 through
         ' AsignarEmisor.
         AgregarVacio(emisores, "(sin asignar)")
-        dgvClientesRed.Columns.Add(New DataGridViewComboBoxColumn With {.DataPropertyName = "emisor_id",
-            .HeaderText = "Cuelga del emisor", .DataSource = emisores, .DisplayMember = "etiqueta",
-            .ValueMember = "id", .FillWeight = 110, .DisplayStyle = DataGridViewComboBoxDisplayStyle.Nothing})
+        ' Mono's combo cell neither shows a value's DisplayMember nor turns the chosen label back
+        ' into its ValueMember, so the cell holds the emitter's label and the save looks up its id.
+        clientesRed.Columns.Add("emisor", GetType(String))
+        For Each fila As DataRow In clientesRed.Rows
+            fila("emisor") = emisores.Rows.Cast(Of DataRow)().Where(Function(d) d("id").Equals(fila("emisor_id"))).Select(Function(d) d("etiqueta")).FirstOrDefault()
+        Next
+        clientesRed.AcceptChanges()
+        Dim columna As New DataGridViewComboBoxColumn With {.DataPropertyName = "emisor",
+            .HeaderText = "Cuelga del emisor", .FillWeight = 110, .DisplayStyle = DataGridViewComboBoxDisplayStyle.Nothing}
+        columna.Items.AddRange(emisores.Rows.Cast(Of DataRow)().Select(Function(d) d("etiqueta")).ToArray())
+        dgvClientesRed.Columns.Add(columna)
     End Sub
 
     Private Sub ConvertirAuditoriaEnCombo()
@@ -368,8 +378,10 @@ Public Class mikrotikDiagnostico
         If Sesion.BloqueadoPorSoloConsulta(Me, "cambiar los datos de red de los clientes") Then Exit Sub
         ' clientesRed stays Nothing until a community has been loaded.
         If ComunidadSeleccionada() Is Nothing OrElse clientesRed Is Nothing Then Exit Sub
-        ' EndEdit commits the cell still being edited, so its change shows up as Modified.
+        ' EndEdit commits the cell still being edited and EndCurrentEdit its row, so its change
+        ' shows up as Modified.
         dgvClientesRed.EndEdit()
+        BindingContext(clientesRed).EndCurrentEdit()
 
         Try
             Dim actualizados As Integer = 0
@@ -378,8 +390,9 @@ Public Class mikrotikDiagnostico
                 For Each row As DataRow In clientesRed.Rows
                     ' Only rows edited since the last AcceptChanges are written.
                     If row.RowState <> DataRowState.Modified Then Continue For
+                    Dim elegido As DataRow = emisores.Rows.Cast(Of DataRow)().FirstOrDefault(Function(d) d("etiqueta").Equals(row("emisor")))
                     DiagnosticoRed.AsignarEmisor(conn, Convert.ToInt32(row("id")),
-                                                 Convert.ToInt32(row("emisor_id")))
+                                                 Convert.ToInt32(If(elegido Is Nothing, row("emisor_id"), elegido("id"))))
                     actualizados += 1
                 Next
                 ' AcceptChanges is reached only if every row saved. If a write throws partway,
@@ -868,6 +881,7 @@ Public Class mikrotikDiagnostico
 #Region "Estado del formulario"
     Private dispositivos As DataTable
     Private clientesRed As DataTable
+    Private emisores As DataTable
 
     Private botones As New List(Of Button)
     Private ultimoResultado As ResultadoDiagnostico

@@ -501,3 +501,50 @@ Public Class RedTests
     End Sub
 
 End Class
+
+''' <summary>
+''' Job 40 desde el menú de la ventana principal, en un proceso propio: con ella a la vista, las
+''' ventanas sueltas de RedTests reciben al cerrarse mensajes de Mono.
+''' </summary>
+Public Class TopologiaDesdeElMenuTests
+
+    ''' <summary>
+    ''' Desde el menú, Topología: el emisor que se elige en la celda del cliente se guarda, y sin emisor
+    ''' la celda dice «(sin asignar)». Con la celda abierta se puede cambiar de comunidad.
+    ''' </summary>
+    <Fact>
+    Public Sub DiagnosticoDeEnlaceGuardaDeQueEmisorCuelgaElCliente()
+        Entorno.BaseNueva()
+        Entorno.PermisosDelLogin()
+        Dim loma = Insertar("INSERT INTO comunidad (descripcion, estatus) VALUES ('Loma', 1)")
+        Insertar("INSERT INTO comunidad (descripcion, estatus) VALUES ('Norte', 1)")
+        Dim emisor = Insertar("INSERT INTO comunidad_dispositivo (comunidad_id, rol, nombre, ip, orden) VALUES (@c, 'emisor_cliente', 'LiteBeam', '127.0.0.3', 9)", "@c", loma)
+        Dim ana = Insertar("INSERT INTO cliente (nombre, id_comunidad, estatus, ip) VALUES ('Ana', @c, 1, '127.0.0.50')", "@c", loma)
+
+        Using New Avisos(DialogResult.OK)
+            Dim principal = VentanaPrincipal()
+            principal.MikrotikDiagnosticoToolStripMenuItem.PerformClick()
+            Dim ventana = principal.MdiChildren.OfType(Of mikrotikDiagnostico)().Single()
+            Try
+                Campo(Of TabControl)(ventana, "pestanas").SelectedIndex = 1
+                Dim clientes = Campo(Of DataGridView)(ventana, "dgvClientesRed")
+                Dim celda = clientes.Rows(0).Cells(2)
+                Assert.Equal("(sin asignar)", celda.FormattedValue)
+                clientes.CurrentCell = celda
+                clientes.BeginEdit(True)
+                CType(clientes.EditingControl, ComboBox).SelectedIndex = 1
+                Entorno.Pulsar(Boton(ventana, "Guardar clientes"))
+                Assert.Equal("1 cliente(s) actualizados.", Campo(Of Label)(ventana, "lblEstado").Text)
+                Assert.Equal(emisor, CInt(Entorno.Valor("SELECT emisor_id FROM cliente WHERE id = @c", "@c", ana)))
+
+                clientes.CurrentCell = clientes.Rows(0).Cells(2)
+                clientes.BeginEdit(True)
+                Campo(Of ComboBox)(ventana, "cboComunidad").SelectedIndex = 1
+                Assert.Equal(0, clientes.Rows.Count)
+            Finally
+                ventana.Close()
+            End Try
+        End Using
+    End Sub
+
+End Class
