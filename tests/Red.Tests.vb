@@ -408,55 +408,29 @@ Public Class RedTests
 
     ' ---------------------------------------------------------------- job 44
 
-    ''' <summary>Cierra la ventana que ofrece la versión nueva sin instalar, y guarda lo que decía.</summary>
-    Private Class Oferta
-        Implements IDisposable
-        Private ReadOnly _hilo As Thread
-        Private _fin As Boolean
-        Public Textos As String
-
-        Public Sub New()
-            _hilo = New Thread(AddressOf Vigilar) With {.IsBackground = True}
-            _hilo.Start()
-        End Sub
-
-        Private Sub Vigilar()
-            Do Until _fin
-                Thread.Sleep(60)
-                Try
-                    For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
-                        If Not f.Text.StartsWith("Hay una versión nueva de") OrElse Not f.IsHandleCreated OrElse Not f.Visible Then Continue For
-                        f.Invoke(Sub()
-                                     Textos = f.Text & vbLf & String.Join(vbLf, f.Controls.Cast(Of Control).Select(Function(c) c.Text))
-                                     f.DialogResult = DialogResult.Cancel
-                                     f.Close()
-                                 End Sub)
-                    Next
-                Catch
-                End Try
-            Loop
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            _fin = True
-        End Sub
-    End Class
-
     <Fact>
     Public Sub BuscarActualizacionOfreceLaVersionPublicadaSinInstalarla()
         BaseDeCero()
         Dim bitacora = If(Environment.GetEnvironmentVariable("WISP_INSTALADOR_BITACORA"), "/tmp/wisp-instalador.log")
         Dim antes = If(IO.File.Exists(bitacora), IO.File.ReadAllText(bitacora), "")
 
-        Using avisos As New Avisos(DialogResult.OK), oferta As New Oferta(), duenio As New Form()
+        ' La ventana que ofrece la versión nueva se cierra sin instalar, y se guarda lo que decía.
+        Dim oferta As String = Nothing
+        Using avisos As New Avisos(DialogResult.OK), duenio As New Form(),
+              ventanas As New Ventanas(New Ventanas.Regla(Function(f) f.Text.StartsWith("Hay una versión nueva de"),
+                  Sub(f)
+                      oferta = f.Text & vbLf & String.Join(vbLf, f.Controls.Cast(Of Control).Select(Function(c) c.Text))
+                      f.DialogResult = DialogResult.Cancel
+                      f.Close()
+                  End Sub))
             duenio.Show()
             ActualizadorApp.BuscarADemanda(duenio)
-            Esperar(Function() oferta.Textos IsNot Nothing)
+            Esperar(Function() oferta IsNot Nothing)
             Esperar(Function() duenio.Cursor Is Cursors.Default, 5)
-            Assert.NotNull(oferta.Textos)
-            Assert.Contains("Wisp 16.9", oferta.Textos)
-            Assert.Contains("Versión 16.9", oferta.Textos)
-            Assert.Contains("Instalador publicado por el portal de prueba.", oferta.Textos)
+            Assert.NotNull(oferta)
+            Assert.Contains("Wisp 16.9", oferta)
+            Assert.Contains("Versión 16.9", oferta)
+            Assert.Contains("Instalador publicado por el portal de prueba.", oferta)
             Assert.Equal("", avisos.Todo)
 
             ' Un producto que el portal no tiene: se avisa que no hay nada publicado, sin error.

@@ -180,48 +180,6 @@ Public Class RouterTests
         Return p
     End Function
 
-    ''' <summary>Llena un diálogo modal (ShowDialog) en cuanto aparece, desde el hilo de la pantalla.</summary>
-    Private NotInheritable Class AlAbrir(Of T As Form)
-        Implements IDisposable
-        Private ReadOnly _accion As Action(Of T)
-        Private _fin As Boolean
-        Public Hecho As Boolean
-        Public Falla As Exception
-
-        Public Sub New(accion As Action(Of T))
-            _accion = accion
-            Dim hilo As New Thread(AddressOf Vigilar) With {.IsBackground = True}
-            hilo.Start()
-        End Sub
-
-        Private Sub Vigilar()
-            Do Until _fin OrElse Hecho
-                Thread.Sleep(50)
-                Try
-                    For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
-                        If TypeOf f Is T AndAlso f.IsHandleCreated AndAlso f.Visible Then
-                            Hecho = True
-                            f.Invoke(Sub()
-                                         Try
-                                             _accion(CType(f, T))
-                                         Catch ex As Exception
-                                             Falla = ex
-                                             f.Close()
-                                         End Try
-                                     End Sub)
-                            Exit For
-                        End If
-                    Next
-                Catch
-                End Try
-            Loop
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            _fin = True
-        End Sub
-    End Class
-
     ' ---------------------------------------------------------------- trabajos
 
     ''' <summary>Job 6: Pruebas Conexión lee los leases y los usuarios de hotspot deshabilitados.</summary>
@@ -384,18 +342,20 @@ Public Class RouterTests
             Seleccionar(Campo(Of DataGridView)(f, "dgvClientes"), "id", id)
 
             Dim motivoVacio As String = Nothing
-            Using dialogo As New AlAbrir(Of prorrogaDialogo)(
+            Dim hecho As Boolean
+            Using dialogo As New Ventanas(New Ventanas.Regla(Function(v) TypeOf v Is prorrogaDialogo,
                     Sub(d)
+                        hecho = True
                         ' Sin motivo no se otorga nada.
                         CType(Boton(d, "Otorgar"), Button).PerformClick()
                         motivoVacio = Campo(Of Label)(d, "lblEstado").Text
                         Campo(Of NumericUpDown)(d, "nudDias").Value = 3
                         Campo(Of TextBox)(d, "txtMotivo").Text = "Cobra el viernes"
                         CType(Boton(d, "Otorgar"), Button).PerformClick()
-                    End Sub)
+                    End Sub))
                 Pulsar(f, "Otorgar prórroga")
-                Assert.True(dialogo.Hecho, avisos.Todo & Campo(Of Label)(f, "lblEstado").Text)
-                Assert.Null(dialogo.Falla)
+                Assert.True(hecho, avisos.Todo & Campo(Of Label)(f, "lblEstado").Text)
+                Assert.Empty(dialogo.Fallas)
             End Using
             Assert.Contains("Escribe el motivo", motivoVacio)
 
