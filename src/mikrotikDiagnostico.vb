@@ -259,6 +259,16 @@ Public Class mikrotikDiagnostico
             End Using
         End Using
 
+        ' Mono's combo cell neither shows a value's DisplayMember nor turns the chosen label back
+        ' into its ValueMember, so the "Qué se le revisa" cell holds the label (auditoria_etiqueta,
+        ' in auditoria's place) and each choice is carried back to auditoria, kept out of the grid.
+        dispositivos.Columns.Add("auditoria_etiqueta", GetType(String)).SetOrdinal(dispositivos.Columns("auditoria").Ordinal)
+        dispositivos.Columns("auditoria").ColumnMapping = MappingType.Hidden
+        For Each fila As DataRow In dispositivos.Rows
+            fila("auditoria_etiqueta") = Auditoria.Descripcion(Convert.ToString(fila("auditoria")))
+        Next
+        dispositivos.AcceptChanges()
+        AddHandler dispositivos.ColumnChanged, Sub(s, e) If e.Column.ColumnName = "auditoria_etiqueta" Then e.Row("auditoria") = Auditoria.Opciones().FirstOrDefault(Function(o) o.Value.Equals(e.ProposedValue)).Key
         dgvDispositivos.DataSource = dispositivos
 
         ' Each column is adjusted only if the query returned it, so a missing column does not
@@ -346,23 +356,17 @@ Public Class mikrotikDiagnostico
     End Sub
 
     Private Sub ConvertirAuditoriaEnCombo()
-        If dgvDispositivos.Columns.Contains("auditoria") Then
-            Dim indice As Integer = dgvDispositivos.Columns("auditoria").Index
-            dgvDispositivos.Columns.Remove("auditoria")
+        If dgvDispositivos.Columns.Contains("auditoria_etiqueta") Then
+            Dim indice As Integer = dgvDispositivos.Columns("auditoria_etiqueta").Index
+            dgvDispositivos.Columns.Remove("auditoria_etiqueta")
 
-            Dim tabla As New DataTable()
-            tabla.Columns.Add("valor", GetType(String))
-            tabla.Columns.Add("etiqueta", GetType(String))
             ' Each option's Key is the value stored in the row, and its Value is the label
             ' shown.
-            For Each opcion As KeyValuePair(Of String, String) In Auditoria.Opciones()
-                tabla.Rows.Add(opcion.Key, opcion.Value)
-            Next
-
-            dgvDispositivos.Columns.Insert(indice, New DataGridViewComboBoxColumn With {
-                .Name = "auditoria", .DataPropertyName = "auditoria", .HeaderText = "Qué se le revisa",
-                .DataSource = tabla, .DisplayMember = "etiqueta", .ValueMember = "valor",
-                .FillWeight = 110, .DisplayStyle = DataGridViewComboBoxDisplayStyle.Nothing})
+            Dim columna As New DataGridViewComboBoxColumn With {
+                .Name = "auditoria", .DataPropertyName = "auditoria_etiqueta", .HeaderText = "Qué se le revisa",
+                .FillWeight = 110, .DisplayStyle = DataGridViewComboBoxDisplayStyle.Nothing}
+            columna.Items.AddRange(Auditoria.Opciones().Select(Function(o) o.Value).ToArray())
+            dgvDispositivos.Columns.Insert(indice, columna)
         End If
     End Sub
 
@@ -506,8 +510,10 @@ Public Class mikrotikDiagnostico
         If Sesion.BloqueadoPorSoloConsulta(Me, "cambiar la topología") Then Exit Sub
         Dim comunidad As variables.Comunidad = ComunidadSeleccionada()
         If comunidad Is Nothing OrElse dispositivos Is Nothing Then Exit Sub
-        ' EndEdit commits the cell still being edited, so its row counts as Added or Modified.
+        ' EndEdit commits the cell still being edited and EndCurrentEdit its row, so its row
+        ' counts as Added or Modified.
         dgvDispositivos.EndEdit()
+        BindingContext(dispositivos).EndCurrentEdit()
 
         Try
             Using conn As New MySqlConnection(variables.CadenaConexion())

@@ -354,11 +354,14 @@ Public Class pagoClientes
         ' obliga a llevar la forma correcta mes por mes. Precargada desde que se
         ' llenan los recibos (el último de contado, los anteriores en Baja) y
         ' editable en el grid.
+        ' Mono's combo cell neither shows a value's DisplayMember nor turns the chosen label back
+        ' into its ValueMember, so the cell holds the form's description (forma_pago, as in
+        ' vista_recibos) and CellValueChanged carries the choice back to forma_pago_id.
         Dim colForma As New DataGridViewComboBoxColumn With {
-            .Name = "forma_pago_id", .DataPropertyName = "forma_pago_id",
-            .HeaderText = "Forma de pago", .DataSource = formasParaRejilla,
-            .ValueMember = "id", .DisplayMember = "descripcion",
+            .Name = "forma_pago", .DataPropertyName = "forma_pago",
+            .HeaderText = "Forma de pago",
             .Width = 215, .DisplayStyle = DataGridViewComboBoxDisplayStyle.DropDownButton}
+        colForma.Items.AddRange(formasParaRejilla.Rows.Cast(Of DataRow)().Select(Function(f) f("descripcion")).ToArray())
 
         DataGridView1.Columns.Add(colPagar)
         DataGridView1.Columns.Add(colId)
@@ -399,6 +402,7 @@ Public Class pagoClientes
             ' Columnas propias de la captura, pobladas en memoria antes de mostrar.
             dt.Columns.Add("pagar", GetType(Boolean))
             dt.Columns.Add("forma_pago_id", GetType(Integer))
+            dt.Columns.Add("forma_pago", GetType(String))
 
             ' Regla del negocio: quien viene a pagar trae el dinero contado
             ' (efectivo). El adeudo más reciente se liquida de contado; los
@@ -434,6 +438,7 @@ Public Class pagoClientes
             ' efectivo. If the catalog has no "efectiv" or no "baja" entry, that form falls back
             ' to the first catalog id.
             dt.Rows(i)("forma_pago_id") = If(i = ultimo, CObj(idFormaEfectivo), CObj(idFormaBaja))
+            dt.Rows(i)("forma_pago") = DescripcionForma(CInt(dt.Rows(i)("forma_pago_id")))
         Next
     End Sub
     ' Propaga la selección de la columna "pagar". Marcar un adeudo marca también
@@ -481,7 +486,12 @@ Public Class pagoClientes
                                                  ActualizarResumen()
                                              End Sub))
         Else
-            ' Cambió la forma de pago de un renglón: solo refleja el resumen.
+            ' Cambió la forma de pago de un renglón: su id sigue a la descripción elegida y se
+            ' refleja el resumen.
+            If DataGridView1.Columns(e.ColumnIndex).Name = "forma_pago" Then
+                Dim fila As DataRowView = CType(DataGridView1.Rows(e.RowIndex).DataBoundItem, DataRowView)
+                fila("forma_pago_id") = formasParaRejilla.Rows.Cast(Of DataRow)().First(Function(f) f("descripcion").Equals(fila("forma_pago")))("id")
+            End If
             ActualizarResumen()
         End If
     End Sub
@@ -546,6 +556,7 @@ Public Class pagoClientes
         ' suggested Baja/efectivo split.
         For Each fila As DataRow In tablaRecibos.Rows
             fila("forma_pago_id") = idForma
+            fila("forma_pago") = DescripcionForma(idForma)
         Next
         DataGridView1.Refresh()
         ActualizarResumen()

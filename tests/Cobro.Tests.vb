@@ -44,7 +44,7 @@ Public Class CobroTests
                 Dim filas = pago.DataGridView1.Rows
                 Assert.Equal(2, filas.Count)
                 For Each fila As DataGridViewRow In filas
-                    fila.Cells("forma_pago_id").Value = 2 ' TRANSFERENCIA
+                    fila.Cells("forma_pago").Value = "TRANSFERENCIA"
                 Next
                 filas(1).Cells("pagar").Value = True
                 Application.DoEvents()
@@ -99,6 +99,38 @@ Public Class CobroTests
             End Try
             Assert.True(ventanas.Todo = "", ventanas.Todo)
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' The form picked in a row's own cell is the one its receipt is charged with: the older month,
+    ''' proposed in BAJA, goes in EFECTIVO.
+    ''' </summary>
+    <Fact>
+    Public Sub CobraCadaMesConLaFormaElegidaEnSuRenglon()
+        BaseNueva()
+        Dim id = NuevoCliente("Cliente Forma 46", 300D)
+        Dim cargo = CorteAdeudo.FechaCargoDelMes(Date.Today)
+        Dim viejo = NuevoCargo(id, cargo.AddMonths(-2), 300D)
+        Dim nuevo = NuevoCargo(id, cargo.AddMonths(-1), 300D)
+        Using avisos As New Avisos(DialogResult.Yes), ventanas As New Ventanas()
+            ventanas.Cuando(Of PrintPreviewDialog)(Sub(vista) Imprimir(vista))
+            Dim pago = Abrir(New pagoClientes(), id)
+            Try
+                Dim rejilla = pago.DataGridView1
+                Assert.Equal("BAJA", rejilla.Rows(0).Cells("forma_pago").FormattedValue)
+                rejilla.CurrentCell = rejilla.Rows(0).Cells("forma_pago")
+                rejilla.BeginEdit(True)
+                CType(rejilla.EditingControl, ComboBox).SelectedItem = "EFECTIVO"
+                rejilla.Rows(1).Cells("pagar").Value = True
+                Application.DoEvents()
+                pago.Button1.PerformClick()
+            Finally
+                pago.Close()
+            End Try
+            Assert.True(ventanas.Todo = "", ventanas.Todo)
+        End Using
+        Assert.Equal({1, 1}, {CInt(Entorno.Valor("SELECT forma_pago FROM pagos WHERE id = @id", "@id", viejo)),
+                              CInt(Entorno.Valor("SELECT forma_pago FROM pagos WHERE id = @id", "@id", nuevo))})
     End Sub
 
     <Fact>

@@ -521,4 +521,36 @@ Public Class TopologiaDesdeElMenuTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Topología: «Qué se le revisa» muestra la etiqueta de lo que se le revisa al equipo, y lo que se
+    ''' elige en su celda es lo que se guarda.
+    ''' </summary>
+    <Fact>
+    Public Sub DiagnosticoDeEnlaceGuardaQueSeLeRevisaAlEquipo()
+        Entorno.BaseNueva()
+        Entorno.PermisosDelLogin()
+        Dim loma = Insertar("INSERT INTO comunidad (descripcion, estatus) VALUES ('Loma', 1)")
+        Dim equipo = Insertar("INSERT INTO comunidad_dispositivo (comunidad_id, rol, nombre, ip, orden) VALUES (@c, 'emisor_cliente', 'LiteBeam', '127.0.0.3', 9)", "@c", loma)
+
+        Using New Avisos(DialogResult.OK)
+            Dim principal = VentanaPrincipal()
+            principal.MikrotikDiagnosticoToolStripMenuItem.PerformClick()
+            Dim ventana = principal.MdiChildren.OfType(Of mikrotikDiagnostico)().Single()
+            Try
+                Campo(Of TabControl)(ventana, "pestanas").SelectedIndex = 1
+                Dim equipos = Campo(Of DataGridView)(ventana, "dgvDispositivos")
+                Assert.Equal("Enlace (responde y su latencia)", equipos.Rows(0).Cells("auditoria").FormattedValue)
+                equipos.CurrentCell = equipos.Rows(0).Cells("auditoria")
+                equipos.BeginEdit(True)
+                CType(equipos.EditingControl, ComboBox).SelectedItem = "No se audita"
+                Entorno.Pulsar(Boton(ventana, "Guardar equipos"))
+                Assert.Equal("1 equipo(s) guardados.", Campo(Of Label)(ventana, "lblEstado").Text)
+                Assert.Equal("ninguna", CStr(Entorno.Valor("SELECT auditoria FROM comunidad_dispositivo WHERE id = @d", "@d", equipo)))
+                Assert.Equal("No se audita", equipos.Rows(0).Cells("auditoria").FormattedValue)
+            Finally
+                ventana.Close()
+            End Try
+        End Using
+    End Sub
+
 End Class
