@@ -482,6 +482,15 @@ End Class
 ''' </summary>
 Public Class TopologiaDesdeElMenuTests
 
+    ''' <summary>Red › Diagnóstico de enlace from the main window's menu, on its Topología tab.</summary>
+    Private Shared Function AbrirTopologia() As mikrotikDiagnostico
+        Dim principal = VentanaPrincipal()
+        principal.MikrotikDiagnosticoToolStripMenuItem.PerformClick()
+        Dim ventana = principal.MdiChildren.OfType(Of mikrotikDiagnostico)().Single()
+        Campo(Of TabControl)(ventana, "pestanas").SelectedIndex = 1
+        Return ventana
+    End Function
+
     ''' <summary>
     ''' Desde el menú, Topología: el emisor que se elige en la celda del cliente se guarda, y sin emisor
     ''' la celda dice «(sin asignar)». Con la celda abierta se puede cambiar de comunidad.
@@ -496,11 +505,8 @@ Public Class TopologiaDesdeElMenuTests
         Dim ana = Insertar("INSERT INTO cliente (nombre, id_comunidad, estatus, ip) VALUES ('Ana', @c, 1, '127.0.0.50')", "@c", loma)
 
         Using New Avisos(DialogResult.OK)
-            Dim principal = VentanaPrincipal()
-            principal.MikrotikDiagnosticoToolStripMenuItem.PerformClick()
-            Dim ventana = principal.MdiChildren.OfType(Of mikrotikDiagnostico)().Single()
+            Dim ventana = AbrirTopologia()
             Try
-                Campo(Of TabControl)(ventana, "pestanas").SelectedIndex = 1
                 Dim clientes = Campo(Of DataGridView)(ventana, "dgvClientesRed")
                 Dim celda = clientes.Rows(0).Cells(2)
                 Assert.Equal("(sin asignar)", celda.FormattedValue)
@@ -533,11 +539,8 @@ Public Class TopologiaDesdeElMenuTests
         Dim equipo = Insertar("INSERT INTO comunidad_dispositivo (comunidad_id, rol, nombre, ip, orden) VALUES (@c, 'emisor_cliente', 'LiteBeam', '127.0.0.3', 9)", "@c", loma)
 
         Using New Avisos(DialogResult.OK)
-            Dim principal = VentanaPrincipal()
-            principal.MikrotikDiagnosticoToolStripMenuItem.PerformClick()
-            Dim ventana = principal.MdiChildren.OfType(Of mikrotikDiagnostico)().Single()
+            Dim ventana = AbrirTopologia()
             Try
-                Campo(Of TabControl)(ventana, "pestanas").SelectedIndex = 1
                 Dim equipos = Campo(Of DataGridView)(ventana, "dgvDispositivos")
                 Assert.Equal("Enlace (responde y su latencia)", equipos.Rows(0).Cells("auditoria").FormattedValue)
                 equipos.CurrentCell = equipos.Rows(0).Cells("auditoria")
