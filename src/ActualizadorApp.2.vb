@@ -324,7 +324,16 @@ Public Module ActualizadorApp
         ventana.ClientSize = New Size(ventana.ClientSize.Width, actualizar.Bottom + 24)
         ' Blocks until the dialog closes. The caller's Finally restores the cursor only after
         ' that.
-        ventana.ShowDialog(duenio)
+        Try
+            ventana.ShowDialog(duenio)
+        Finally
+            ' While a download still runs, InstalarLaNueva keeps using the window and its controls.
+            If actualizar.Enabled Then
+                Dim fuenteTitulo = titulo.Font
+                ventana.Dispose()
+                fuenteTitulo.Dispose()
+            End If
+        End Try
     End Sub
 
     Private Async Sub InstalarLaNueva(ByVal ventana As Form, ByVal nueva As VersionPublicada,
