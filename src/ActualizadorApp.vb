@@ -556,7 +556,13 @@ Public Module ActualizadorApp
             AddHandler ventana.Shown, Sub() actualizar.PerformClick()
         End If
 
+        Dim fuenteTitulo = titulo.Font
         ventana.ShowDialog(duenio)
+        ' While a download still runs, InstalarLaNueva keeps using the window and its controls.
+        If actualizar.Enabled Then
+            ventana.Dispose()
+            fuenteTitulo.Dispose()
+        End If
     End Sub
 
 #End Region
