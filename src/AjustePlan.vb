@@ -375,8 +375,8 @@ Public Module AjustePlan
 
                 ' 3. y se anota AHÍ MISMO, en la misma transacción.
                 Dim baja As Boolean = EsBajada(d, nuevo)
-                ' The notice text is built here, before the router step, so it carries the initial
-                ' detalle text.
+                ' The notice text is built here with the initial detalle text and built again once
+                ' the router step has set detalle.
                 Dim mensaje = AvisoTelegram.DeBajadaDePlan(
                    d.Nombre, d.ClienteId, "", d.CuotaFicha, nuevo.Tarifa,
                    d.BajadaFicha, nuevo.Bajada, d.SubidaFicha, nuevo.Subida,
@@ -431,11 +431,17 @@ Public Module AjustePlan
                             Return res
                         End If
                         detalle = "router: " & nuevo.Bajada & "/" & nuevo.Subida & " aplicado"
+                        mensaje = AvisoTelegram.DeBajadaDePlan(
+                           d.Nombre, d.ClienteId, "", d.CuotaFicha, nuevo.Tarifa,
+                           d.BajadaFicha, nuevo.Bajada, d.SubidaFicha, nuevo.Subida,
+                           If(d.Plan Is Nothing, "(sin plan)", d.Plan.Nombre), nuevo.Nombre,
+                           res.CargosTocados, detalle, motivo, Sesion.NombreUsuarioActual, DateTime.Now)
                     End Using
                 End If
 
-                Datos.Ejecutar(conn, tx, "UPDATE plan_ajuste SET detalle = @det WHERE id = @id",
-                   Datos.Parametros("@det", Recortar(detalle, 255), "@id", ajusteId))
+                Datos.Ejecutar(conn, tx, "UPDATE plan_ajuste SET detalle = @det, mensaje = @msg WHERE id = @id",
+                   Datos.Parametros("@det", Recortar(detalle, 255),
+                                    "@msg", If(baja, CObj(mensaje), Nothing), "@id", ajusteId))
 
                 tx.Commit()
                 res.Bien = True
@@ -487,7 +493,7 @@ Public Module AjustePlan
         Return Datos.Consultar(conn,
            "SELECT id, fecha, usuario, cliente_id, nombre, cuota_antes, cuota_despues,
                     bajada_antes, subida_antes, bajada_despues, subida_despues, motivo,
-                    estado, cargos_tocados, detalle
+                    estado, cargos_tocados, detalle, mensaje
                FROM plan_ajuste WHERE es_bajada = 1 AND avisado = 0 ORDER BY fecha", Nothing)
     End Function
 
