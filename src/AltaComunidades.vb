@@ -10,6 +10,8 @@ Public Class altaComunidades
     Private idEditando As Integer = 0
     ' estatus original al cargar, para detectar cuándo lo cambian.
     Private estatusOriginal As Integer = 1
+    ' True while the grid is being rebound, so the automatic selection does not load a row.
+    Private cargandoGrid As Boolean = False
 
     Public Sub New()
         InitializeComponent()
@@ -25,6 +27,7 @@ Public Class altaComunidades
     ''' blocks deactivation. A NULL status counts as active for both communities and customers.
     ''' </summary>
     Private Sub CargarComunidades()
+        cargandoGrid = True
         Try
             Dim dt As New DataTable()
             Using con As New MySql.Data.MySqlClient.MySqlConnection(cadenaConexion)
@@ -56,9 +59,12 @@ Public Class altaComunidades
                 dgvComunidades.Columns("estatus").HeaderText = "Activa"
                 dgvComunidades.Columns("estatus").FillWeight = 45
             End If
+            ' No row is left current, so a click on any row, the first too, loads it.
+            dgvComunidades.CurrentCell = Nothing
         Catch ex As Exception
             MessageBox.Show(Me, "Error al cargar comunidades: " & ex.Message, "Comunidades", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
+        cargandoGrid = False
     End Sub
 
     Private Sub btnGuardar_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
@@ -139,7 +145,7 @@ Public Class altaComunidades
 
     Private Sub dgvComunidades_SelectionChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
         ' Moving the selection loads the row right away, so double-click is not required.
-        If dgvComunidades.CurrentRow IsNot Nothing Then Seleccionar(dgvComunidades.CurrentRow)
+        If Not cargandoGrid AndAlso dgvComunidades.CurrentRow IsNot Nothing Then Seleccionar(dgvComunidades.CurrentRow)
     End Sub
 
     ''' <summary>
