@@ -103,13 +103,24 @@ Public Module ArchivoClientes
             ' the live table's keys. The only index on the copy is the one on archivo_id added
             ' next.
             Datos.Ejecutar(conn, $"CREATE TABLE `{archivo}` AS SELECT * FROM `{tabla}` WHERE 1 = 0")
-            ' archivo_id goes first because MudarHistorial copies with INSERT ... SELECT @archivo,
-            ' t.*, which fills columns by position. The copy must keep the live table's columns in
-            ' the same order after archivo_id. Asegurar never adds later columns to a copy that
-            ' already exists, so a column added to the live table breaks the positional insert.
+            ' archivo_id goes first; MudarHistorial names the columns it copies, so their order
+            ' after archivo_id does not matter. Columns added later to the live table are added
+            ' to an existing copy below.
             Datos.Ejecutar(conn, $"ALTER TABLE `{archivo}` ADD COLUMN `archivo_id` int NOT NULL FIRST, ADD KEY `idx_{archivo}` (`archivo_id`)")
+        ElseIf ExisteTabla(conn, tabla) Then
+            For Each f As DataRow In ColumnasDe(conn, tabla).Rows
+                Dim col As String = Convert.ToString(f("COLUMN_NAME"))
+                AsegurarColumna(conn, archivo, col, $"`{col}` {Convert.ToString(f("COLUMN_TYPE"))} NULL")
+            Next
         End If
     End Sub
+
+    Private Function ColumnasDe(conn As MySqlConnection, tabla As String) As DataTable
+        Return Datos.Consultar(conn,
+            "SELECT COLUMN_NAME, COLUMN_TYPE FROM information_schema.COLUMNS
+              WHERE TABLE_SCHEMA = DATABASE() AND TABLE_NAME = @t ORDER BY ORDINAL_POSITION",
+            Datos.Parametros("@t", tabla))
+    End Function
 
     Private Sub AsegurarColumna(conn As MySqlConnection, tabla As String, columna As String, definicion As String)
         Dim existe As Integer = Datos.EscalarEntero(conn,
@@ -182,6 +193,7 @@ Public Module ArchivoClientes
         Dim diasSinPagar As Object = Dias(referencia, ahora)
 
         Using tx As MySqlTransaction = conn.BeginTransaction()
+            Dim confirmada As Boolean = False
             Try
                 Dim archivoId As Long
                 Using c As New MySqlCommand("INSERT INTO cliente_archivo
@@ -269,12 +281,17 @@ Public Module ArchivoClientes
                 End If
 
                 tx.Commit()
+                confirmada = True
 
                 ' Rastro en la bitácora de equipos, con la MAC y la IP que traía.
-                EquipoBitacora.Anotar(conn, mac, "NO_RECUPERADO", clienteId,
-                                      Convert.ToString(Valor(r, "nombre")),
-                                      Convert.ToString(Valor(r, "comunidad_nombre")),
-                                      ip, "", "", "Baja del cliente. Motivo: " & motivo)
+                ' Un fallo al anotar no detiene la baja ya comprometida.
+                Try
+                    EquipoBitacora.Anotar(conn, mac, "NO_RECUPERADO", clienteId,
+                                          Convert.ToString(Valor(r, "nombre")),
+                                          Convert.ToString(Valor(r, "comunidad_nombre")),
+                                          ip, "", "", "Baja del cliente. Motivo: " & motivo)
+                Catch
+                End Try
 
                 ' Se lo quita del router ya con la base comprometida: si el router
                 ' estaba caído no tumba la baja; queda el aviso para quitarlo a mano.
@@ -291,7 +308,7 @@ Public Module ArchivoClientes
                 End If
                 Return resumen
             Catch
-                tx.Rollback()
+                If Not confirmada Then tx.Rollback()
                 Throw
             End Try
         End Using
@@ -379,9 +396,19 @@ Public Module ArchivoClientes
         If Not ExisteTabla(conn, archivo) Then Return 0
 
         Dim movidas As Integer
-        ' No column list is given, so @archivo lands in the first column (archivo_id) and the live
-        ' columns follow in table order. Any error here makes Archivar roll back the whole baja.
-        Using c1 As New MySqlCommand($"INSERT INTO `{archivo}` SELECT @archivo, t.* FROM `{tabla}` t WHERE t.cliente_id = @id", conn, transaccion)
+        Dim enArchivo As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        For Each f As DataRow In ColumnasDe(conn, archivo).Rows
+            enArchivo.Add(Convert.ToString(f("COLUMN_NAME")))
+        Next
+        Dim columnas As New List(Of String)
+        For Each f As DataRow In ColumnasDe(conn, tabla).Rows
+            Dim col As String = Convert.ToString(f("COLUMN_NAME"))
+            If enArchivo.Contains(col) Then columnas.Add($"`{col}`")
+        Next
+        Dim lista As String = String.Join(", ", columnas)
+        ' The columns are named, so @archivo lands in archivo_id and each live column in the copy's
+        ' column of the same name. Any error here makes Archivar roll back the whole baja.
+        Using c1 As New MySqlCommand($"INSERT INTO `{archivo}` (`archivo_id`, {lista}) SELECT @archivo, {lista} FROM `{tabla}` t WHERE t.cliente_id = @id", conn, transaccion)
             c1.Parameters.AddWithValue("@archivo", archivoId)
             c1.Parameters.AddWithValue("@id", clienteId)
             movidas = c1.ExecuteNonQuery()
@@ -475,7 +502,7 @@ Public Module ArchivoClientes
                  ORDER BY fecha_baja DESC",
                 Datos.Parametros("@filtro", filtro.Trim(),
                                  "@like", "%" & filtro.Trim() & "%",
-                                 "@idExacto", If(IsNumeric(filtro.Trim()), CInt(filtro.Trim()), -1)))
+                                 "@idExacto", If(IsNumeric(filtro.Trim()) AndAlso Math.Abs(CDbl(filtro.Trim())) < Integer.MaxValue, CInt(filtro.Trim()), -1)))
         End Using
     End Function
 
