@@ -97,14 +97,18 @@ Public Module BitacoraAcceso
                               usuario As String, soloFallidos As Boolean) As DataTable
         Using conn = Datos.AbrirConexion()
             Asegurar(conn)
+            Dim colVersion = ColumnaLog(conn, "version_app")
+            Dim colEsquema = ColumnaLog(conn, "esquema_bd")
+            Dim colRequerido = ColumnaLog(conn, "esquema_requerido")
+            Dim colBase = ColumnaLog(conn, "base_datos")
             ' Calls Asegurar first, because the SELECT reads the added columns too.
             Return Datos.Consultar(conn,
-                      "SELECT l.fecha, l.usuario_nombre AS usuario,
+                      $"SELECT l.fecha, l.usuario_nombre AS usuario,
                         IF(l.exito = 1, 'Entró', 'FALLÓ') AS resultado,
                         COALESCE(l.motivo_fallo,'') AS motivo,
-                        COALESCE(l.version_app,'') AS version_app,
-                        CONCAT(COALESCE(l.esquema_bd, '?'), ' / ', COALESCE(l.esquema_requerido, '?')) AS esquema,
-                        COALESCE(l.base_datos,'') AS base_datos,
+                        COALESCE({colVersion},'') AS version_app,
+                        CONCAT(COALESCE({colEsquema}, '?'), ' / ', COALESCE({colRequerido}, '?')) AS esquema,
+                        COALESCE({colBase},'') AS base_datos,
                         l.ip_origen, l.dispositivo
                    FROM log_login l
                   WHERE l.fecha >= @desde AND l.fecha < @hasta
@@ -118,6 +122,11 @@ Public Module BitacoraAcceso
                           "@like", "%" & usuario.Trim() & "%",
                           "@soloFallidos", If(soloFallidos, 1, 0)))
         End Using
+    End Function
+
+    Private Function ColumnaLog(conn As MySql.Data.MySqlClient.MySqlConnection, nombre As String) As String
+        If MigracionesBD.ExisteColumna(conn, "log_login", nombre) Then Return "l." & nombre
+        Return "NULL"
     End Function
 
     ''' <summary>
