@@ -52,10 +52,10 @@ Public Module BitacoraRed
             "INSERT INTO bitacora_red
                 (cliente_id, cliente, fecha, usuario, ip_anterior, ip_nueva, mac_anterior, mac_nueva, motivo)
              VALUES (@cliente, @nombre, @ahora, @usuario, @ipVieja, @ipNueva, @macVieja, @macNueva, @motivo)",
-            Datos.Parametros("@cliente", clienteId, "@nombre", nombre, "@ahora", Date.Now,
+            Datos.Parametros("@cliente", clienteId, "@nombre", Recortar(nombre, 60), "@ahora", Date.Now,
                              "@usuario", Sesion.NombreUsuarioActual,
                              "@ipVieja", ipAnterior, "@ipNueva", ipNueva,
-                             "@macVieja", macAnterior, "@macNueva", macNueva, "@motivo", motivo))
+                             "@macVieja", macAnterior, "@macNueva", macNueva, "@motivo", Recortar(motivo, 255)))
         ' LAST_INSERT_ID is per connection, so it must run on the same conn as the insert. A 0
         ' here makes AnotarResultado do nothing, and the folio stays pending.
         Return Datos.EscalarEntero(conn, "SELECT LAST_INSERT_ID()", Nothing, 0)
