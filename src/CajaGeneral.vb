@@ -490,9 +490,9 @@ Public Class CajaGeneral
             Next
             lblTotales.Text = $"{movimientos.Rows.Count} movimiento(s): entradas {entradas:C2}," _
                 & $" salidas {salidas:C2}, neto {entradas - salidas:C2}."
-            ' Clears the editor after every reload so nothing from a previous row stays in it. The
-            ' date and concept pickers are not reset here.
-            LimpiarEdicion()
+            ' Refills the editor from the row left current after every reload (or clears it when
+            ' there is none), so nothing from a previous row stays in it.
+            dgvMovimientos_SelectionChanged(dgvMovimientos, EventArgs.Empty)
         Catch ex As Exception
             MostrarEstado("No se pudieron cargar los movimientos: " & ex.Message, True)
         End Try
