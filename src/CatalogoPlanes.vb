@@ -34,9 +34,9 @@ Public Module CatalogoPlanes
             Datos.Ejecutar(conn, "ALTER TABLE `cliente` ADD COLUMN `plan_id` int DEFAULT NULL COMMENT 'Plan contratado'", Nothing)
         End If
 
-        ' INSERT IGNORE skips on uq_plan_nombre, so edited prices survive. A seed plan that was
-        ' renamed or deleted, though, is inserted again on the next start of the program.
-        Sembrar(conn)
+        ' INSERT IGNORE skips on uq_plan_nombre, so edited prices survive. Seeding runs only while
+        ' the catalogue is empty, so a seed plan that was renamed or deleted stays so.
+        If EscalarEntero(conn, "SELECT COUNT(*) FROM plan_servicio", Nothing, 0) = 0 Then Sembrar(conn)
         _verificado = True
     End Sub
 
