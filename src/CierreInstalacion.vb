@@ -666,10 +666,10 @@ Partial Public Class CierreInstalacion
 
         Dim ipCapturada = txtIp.Text.Trim()
         ' NormalizarMac returns an empty string both for empty text and for text it cannot use, so
-        ' either case fails the check below.
+        ' either case fails one of the checks below.
         Dim macCapturada = MikrotikServicio.NormalizarMac(txtMac.Text)
 
-        If ipCapturada = "" OrElse macCapturada = "" Then
+        If ipCapturada = "" OrElse txtMac.Text.Trim() = "" Then
             Dim opcionLista =
                 If(chkYaCapturado.Visible,
                    "Si el equipo no aparece en la lista, marca la casilla para usar " &
