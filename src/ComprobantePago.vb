@@ -181,8 +181,9 @@ Public NotInheritable Class ComprobantePago
             ' En memoria y suelto, para que el archivo del disco local no quede
             ' bloqueado mientras se está viendo.
             Dim bytes = File.ReadAllBytes(ubicacion)
-            Using memoria = New MemoryStream(bytes)
-                Return Image.FromStream(memoria)
+            Using memoria = New MemoryStream(bytes),
+                  original = Image.FromStream(memoria)
+                Return New Bitmap(original)
             End Using
         Catch
             Return Nothing
