@@ -147,8 +147,8 @@ Public Module ConfiguracionSistema
                 `secreto` tinyint(1) NOT NULL DEFAULT 0 COMMENT 'El valor está cifrado',
                 PRIMARY KEY (`clave`)
             ) ENGINE=InnoDB DEFAULT CHARSET=utf8mb3", Nothing)
-        ' Any failure while checking or adding the column is ignored, and the flag below is still
-        ' set. It is not tried again in this process unless forzar is passed.
+        ' A failure while checking or adding the column leaves the flag unset, so the next call
+        ' tries again.
         Try
             If Not MigracionesBD.ExisteColumna(conn, "configuracion", "secreto") Then
                 Datos.Ejecutar(conn,
@@ -156,9 +156,10 @@ Public Module ConfiguracionSistema
                                Nothing)
             End If
         Catch
+            Return
         End Try
-        ' This is reached only if the CREATE did not throw. If it threw, the next call tries
-        ' again.
+        ' This is reached only if the CREATE and the column step did not fail. If either failed,
+        ' the next call tries again.
         _verificado = True
     End Sub
 
