@@ -204,9 +204,9 @@ Partial Class ConsultaInventario
         Me.Controls.Add(Me.LabelMover)
         Me.Controls.Add(Me.ComboDestino)
         Me.Controls.Add(Me.BtnMover)
-        Me.Controls.Add(Me.PanelEtiquetas)
         Me.Controls.Add(Me.BtnTamanos)
         Me.Controls.Add(Me.BtnLugares)
+        Me.Controls.Add(Me.PanelEtiquetas)
         Me.Name = "ConsultaInventario"
         Me.Text = "Inventario"
         CType(Me.DataGridView1, System.ComponentModel.ISupportInitialize).EndInit()
