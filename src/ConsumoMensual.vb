@@ -94,8 +94,8 @@ Public Module ConsumoMensual
                             ' Solo se pone en cero lo que quedo a salvo en la base
                             If mk.ReiniciarContadorHotspot(lectura.Cuenta) Then
                                 resultado.Reiniciadas += 1
-                                ' Errors here are swallowed. The router counter is then already at
-                                ' zero while the row keeps reiniciado = 0.
+                                ' Errors here end the capture with Exito false. The router counter is
+                                ' then already at zero while the row keeps reiniciado = 0.
                                 MarcarReiniciado(conn, lectura.Cuenta, periodo)
                             End If
                         End If
@@ -212,6 +212,7 @@ Public Module ConsumoMensual
             Datos.Ejecutar(conn, "UPDATE consumo_mensual SET reiniciado = 1 WHERE cuenta = @cuenta AND periodo = @periodo",
                 Datos.Parametros("@cuenta", cuenta, "@periodo", periodo))
         Catch
+            Throw
         End Try
     End Sub
 
