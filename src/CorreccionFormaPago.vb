@@ -179,7 +179,7 @@ Public Module CorreccionFormaPago
         Return Datos.Consultar(conn,
             "SELECT id, fecha, usuario, cliente_id, nombre, pagos_ids, importe,
                     forma_antes, forma_antes_txt, forma_despues, forma_despues_txt,
-                    folio, tiene_comprobante, motivo
+                    folio, banco, tiene_comprobante, motivo, mensaje
                FROM forma_correccion WHERE avisado = 0 ORDER BY fecha", Nothing)
     End Function
 
