@@ -26,6 +26,15 @@ Public Module CorteAdeudo
     ''' <summary>Fecha de corte del mes de <paramref name="referencia"/>; si cae en
     ''' sábado o domingo se recorre al lunes siguiente.</summary>
     Public Function FechaCorteDelMes(referencia As Date) As Date
+        ' Last month's cut that the weekend shift pushed into this month rules until this
+        ' month's own cut, so it still becomes due.
+        Dim anterior = CorteRecorrido(referencia.AddMonths(-1))
+        Dim propia = CorteRecorrido(referencia)
+        If anterior.Month = referencia.Month AndAlso referencia.Date < propia Then Return anterior
+        Return propia
+    End Function
+
+    Private Function CorteRecorrido(referencia As Date) As Date
         ' The configured day is clamped to 1 through the month length, so a cut day of 31 lands on
         ' the 28th in a 28-day month. The weekend shift can push the result into the next month.
         Dim dia = Math.Min(Math.Max(MikrotikConfiguracion.DiaCorte, 1), Date.DaysInMonth(referencia.Year, referencia.Month))
@@ -218,6 +227,7 @@ Public Module CorteAdeudo
                     Else MikrotikReintentos.Encolar(conn, clienteId, "ACTIVACION", identificador, nombre, resultado.Mensaje)
                 End Using
             Catch
+                If Not resultado.Exito Then MikrotikReintentos.EncolarSeguro(clienteId, "ACTIVACION", identificador, nombre, resultado.Mensaje)
             End Try
             If resultado.Exito Then Return resultado
             Return AvisarPendiente(resultado)
@@ -271,6 +281,7 @@ Public Module CorteAdeudo
                     Else MikrotikReintentos.Encolar(conn, clienteId, "ACTIVACION", identificador, nombre, resultado.Mensaje)
                 End Using
             Catch
+                If Not resultado.Exito Then MikrotikReintentos.EncolarSeguro(clienteId, "ACTIVACION", identificador, nombre, resultado.Mensaje)
             End Try
             If resultado.Exito Then Return resultado
             Return AvisarPendiente(resultado)
