@@ -208,7 +208,8 @@ Public Module CuentasCasa
         Dim coinciden = cuentas.Where(Function(c) c.Terminacion = term).ToList()
         If coinciden.Count = 0 Then Return (Veredicto.Desconocida, Nothing)
 
-        Dim cuenta = coinciden.FirstOrDefault(Function(c) c.Activa)
+        Dim cuenta = If(coinciden.FirstOrDefault(Function(c) c.Activa AndAlso (c.FormaPagoId = formaPagoId OrElse c.FormaPagoId = 0)),
+                        coinciden.FirstOrDefault(Function(c) c.Activa))
         If cuenta Is Nothing Then Return (Veredicto.DadaDeBaja, coinciden.First())
         ' An account with no payment method assigned is accepted for any method.
         If cuenta.FormaPagoId = formaPagoId OrElse cuenta.FormaPagoId = 0 Then
