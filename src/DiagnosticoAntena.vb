@@ -636,8 +636,8 @@ Public Module DiagnosticoAntena
             Dim d As New Generic.Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
             ' The first value written for a key wins in FusionarLineas, so command order decides
             ' which value a key repeated across commands keeps.
-            FusionarLineas(d, ssh.ExecuteCommand("/interface wireless monitor wlan1 once without-paging"))
             FusionarLineas(d, ssh.ExecuteCommand("/interface ethernet monitor ether1 once without-paging"))
+            FusionarLineas(d, ssh.ExecuteCommand("/interface wireless monitor wlan1 once without-paging"))
             FusionarLineas(d, ssh.ExecuteCommand("/system resource print without-paging"))
 
             r.Alcanzada = True
@@ -672,7 +672,7 @@ Public Module DiagnosticoAntena
     Private Sub AnalizarMk(d As Generic.Dictionary(Of String, String), r As Resultado)
         'Lee la lectura del radio y el cable, saca la señal y el SNR,
         'arma los renglones con las acotaciones y decide qué se debe atender primero.
-        Dim sig = Num(d, "signal-strength"), ruido = Num(d, "noise-floor"), snr = Num(d, "signal-to-noise")
+        Dim sig = NumMk(d, "signal-strength"), ruido = NumMk(d, "noise-floor"), snr = NumMk(d, "signal-to-noise")
         If sig.HasValue Then
             r.Renglones.Add($"Señal {CInt(sig.Value)} dBm ({AcotaSenal(sig.Value)})" & If(ruido.HasValue, $" · ruido {CInt(ruido.Value)} dBm ({AcotaRuido(ruido.Value)})", ""))
         End If
@@ -685,16 +685,16 @@ Public Module DiagnosticoAntena
             End If
         End If
 
-        Dim c0 = Num(d, "signal-strength-ch0"), c1 = Num(d, "signal-strength-ch1")
+        Dim c0 = NumMk(d, "signal-strength-ch0"), c1 = NumMk(d, "signal-strength-ch1")
         If c0.HasValue AndAlso c1.HasValue Then
             Dim des = CInt(Math.Abs(c0.Value - c1.Value))
             r.Renglones.Add($"Cadenas {CInt(c0.Value)} / {CInt(c1.Value)} dBm")
             If des > 6 Then r.Problemas.Add(New Problema With {.Peso = 30, .Texto = $"cadenas desparejas {des} dB: apuntamiento"})
         End If
 
-        Dim ccq = Num(d, "tx-ccq")
+        Dim ccq = NumMk(d, "tx-ccq")
         ' Used as the fallback when tx-ccq is absent.
-        If Not ccq.HasValue Then ccq = Num(d, "overall-tx-ccq")
+        If Not ccq.HasValue Then ccq = NumMk(d, "overall-tx-ccq")
         If ccq.HasValue Then
             r.Renglones.Add($"CCQ {CInt(ccq.Value)}% ({AcotaCcq(ccq.Value)})")
             If ccq.Value < 70 Then
@@ -722,7 +722,7 @@ Public Module DiagnosticoAntena
             End If
         End If
 
-        Dim cpu = Num(d, "cpu-load")
+        Dim cpu = NumMk(d, "cpu-load")
         If cpu.HasValue Then
             r.Renglones.Add($"CPU {CInt(cpu.Value)}%")
             If cpu.Value >= 95 Then
@@ -740,6 +740,14 @@ Public Module DiagnosticoAntena
         Dim m = Text.RegularExpressions.Regex.Match(If(s, ""), "[\d.]+")
         Dim x As Double
         Return If(m.Success AndAlso Double.TryParse(m.Value, Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture, x), x, 0)
+    End Function
+
+    Private Function NumMk(d As Generic.Dictionary(Of String, String), k As String) As Double?
+        ' Takes the leading number and ignores a unit suffix such as dBm, dB or %.
+        Dim m = Text.RegularExpressions.Regex.Match(Valor(d, k), "^\s*-?\d+(\.\d+)?")
+        Dim x As Double
+        If m.Success AndAlso Double.TryParse(m.Value, Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture, x) Then Return x
+        Return Nothing
     End Function
 
 
