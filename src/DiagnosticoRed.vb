@@ -15,7 +15,7 @@ Public Module DiagnosticoRed
     Private ReadOnly RegexEnviados As New Regex("sent=(\d+)", RegexOptions.Compiled)
     Private ReadOnly RegexRecibidos As New Regex("received=(\d+)", RegexOptions.Compiled)
     Private ReadOnly RegexPerdida As New Regex("packet-loss=(\d+)%", RegexOptions.Compiled)
-    Private ReadOnly RegexLatencia As New Regex("avg-rtt=(\d+(?:\.\d+)?)(ms|s)?", RegexOptions.Compiled)
+    Private ReadOnly RegexLatencia As New Regex("avg-rtt=(\d+(?:\.\d+)?)(us|ms|s)?", RegexOptions.Compiled)
 
     ' ---- Topología (tabla comunidad_dispositivo) ----
 
@@ -486,13 +486,14 @@ Public Module DiagnosticoRed
         If coincidencia.Success Then resultado.PerdidaPorcentaje = Int32.Parse(coincidencia.Groups(1).Value)
 
         coincidencia = RegexLatencia.Match(salida)
-        ' Group 2 is empty or "ms" for milliseconds and "s" for seconds. For example,
+        ' Group 2 is empty or "ms" for milliseconds, "us" for microseconds and "s" for seconds. For example,
         ' "avg-rtt=1.25s" is stored as 1250 ms and "avg-rtt=3.4ms" as 3.4.
         If coincidencia.Success Then
             ' InvariantCulture makes "12.5" parse with a decimal point even when Windows uses a
             ' comma-decimal culture.
             Dim latencia = Double.Parse(coincidencia.Groups(1).Value, System.Globalization.CultureInfo.InvariantCulture)
             If coincidencia.Groups(2).Value = "s" Then latencia *= 1000
+            If coincidencia.Groups(2).Value = "us" Then latencia /= 1000
             resultado.LatenciaMs = latencia
         End If
 
