@@ -526,16 +526,25 @@ Public Class EntregaEfectivo
         ' Print sits left of Excel with an 8-pixel gap, both measured from the page's right edge
         ' minus a margin of 14.
         btnPrt.Location = New Point(pagina.Width - 14 - 90 - 8 - 90, y)
-        ' Printing and export use the "since" line from the pending page as their subtitle.
-        AddHandler btnPrt.Click, Sub() ExportarRejilla.Imprimir(Me, rejilla(), titulo(), lblDesde.Text)
+        ' On the pending page the subtitle is the "since" line; on the history page it is the
+        ' date of the selected closing.
+        AddHandler btnPrt.Click, Sub() ExportarRejilla.Imprimir(Me, rejilla(), titulo(), Subtitulo(pagina))
         pagina.Controls.Add(btnPrt)
 
         Dim btnExcel = New Button With {.Text = "Excel", .Size = New Size(90, 26),
             .Anchor = AnchorStyles.Top Or AnchorStyles.Right}
         btnExcel.Location = New Point(pagina.Width - 14 - 90, y)
-        AddHandler btnExcel.Click, Sub() ExportarRejilla.ACsv(Me, rejilla(), titulo(), lblDesde.Text)
+        AddHandler btnExcel.Click, Sub() ExportarRejilla.ACsv(Me, rejilla(), titulo(), Subtitulo(pagina))
         pagina.Controls.Add(btnExcel)
     End Sub
+
+    Private Function Subtitulo(pagina As TabPage) As String
+        If pagina Is lblDesde.Parent Then Return lblDesde.Text
+        If dgvCortes.CurrentRow Is Nothing Then Return ""
+        Dim v = dgvCortes.CurrentRow.Cells("fecha").Value
+        If v Is Nothing OrElse IsDBNull(v) Then Return ""
+        Return String.Format("Corte del {0:dd/MM/yyyy HH:mm}", CDate(v))
+    End Function
 
     ' El papel del corte. Sale a vista previa; al hacerse el corte aparece
     ' solo, y ahí se imprime o se guarda, y quien entregó firma.
