@@ -310,9 +310,14 @@ Public Class EquiposCliente
         If cambioElEquipoDelServicio Then
             ' The router step runs after the save's connection is disposed and opens its own. It
             ' is reached only when the database update above completed without throwing.
-            Using conn = Datos.AbrirConexion()
-                AplicarCambioEnElRouter(conn, dialogo.Ip, dialogo.Mac, macViejaDelServicio)
-            End Using
+            Try
+                Using conn = Datos.AbrirConexion()
+                    AplicarCambioEnElRouter(conn, dialogo.Ip, dialogo.Mac, macViejaDelServicio)
+                End Using
+            Catch ex As Exception
+                MessageBox.Show(Me, "El equipo quedó guardado en el sistema, pero falló al aplicarlo en el router: " & ex.Message,
+                                "Cambio de equipo", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            End Try
         End If
         ' The saved device is reselected by the id returned from the save.
         Cargar(nuevoId)
