@@ -43,6 +43,9 @@ Public NotInheritable Class EtiquetaInventario
     ''' </summary>
     Private Shared _cargada As Boolean = False
 
+    ''' <summary>Si el archivo existe pero no se pudo leer, no se escribe encima.</summary>
+    Private Shared _lecturaFallida As Boolean = False
+
     Private Sub New()
     End Sub
 
@@ -120,7 +123,7 @@ Public NotInheritable Class EtiquetaInventario
         z.AppendLine("^MTD")  ' térmica directa
 
         ' ===== El código QR, arrimado a la orilla de arriba =====
-        z.AppendLine($"^FO{margen},{margen}^BQN,2,{modulo}^FDLA,{LigaDe(codigo)}^FS")
+        z.AppendLine($"^FO{margen},{margen}^BQN,2,{modulo}^FDLA,{LigaDe(Uri.EscapeDataString(If(codigo, "")).Replace("~", "%7E"))}^FS")
 
         ' Here the label carries only the QR and the code, and the function ends without
         ' description or location.
@@ -277,6 +280,7 @@ Public NotInheritable Class EtiquetaInventario
     Public Shared Sub Cargar(Optional forzar As Boolean = False)
         If _cargada AndAlso Not forzar Then Exit Sub
         _cargada = True
+        _lecturaFallida = False
 
         Try
             Dim ruta As String = RutaArchivo()
@@ -308,7 +312,7 @@ Public NotInheritable Class EtiquetaInventario
                 End If
             Next
         Catch
-
+            _lecturaFallida = True
         End Try
     End Sub
 
@@ -320,6 +324,7 @@ Public NotInheritable Class EtiquetaInventario
     End Function
 
     Public Shared Sub Guardar()
+        If _lecturaFallida Then Exit Sub
         Try
             If Not IO.Directory.Exists(CarpetaConfiguracion) Then IO.Directory.CreateDirectory(CarpetaConfiguracion)
 
