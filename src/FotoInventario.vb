@@ -152,9 +152,8 @@ Public NotInheritable Class FotoInventario
             ' Se lee a memoria y no directo del archivo, para no dejar bloqueado
             ' el archivo del cache.
             Dim bytes() As Byte = File.ReadAllBytes(ruta)
-            Using fotos As New MemoryStream(bytes)
-                Return Drawing.Image.FromStream(fotos)
-            End Using
+            Dim fotos As New MemoryStream(bytes)
+            Return Drawing.Image.FromStream(fotos)
         Catch
             ' no hay foto: se trata como artículo sin foto
             Return Nothing
