@@ -210,9 +210,9 @@ Public Class ImpresionContrato
         y = Seccion(g, "SERVICIO DE INTERNET FIJO", x, y, ancho)
         y = Dato(g, "Paquete / oferta:", Texto("plan"), x, y)
         y = Dato(g, "Velocidad:", $"{Texto("bajada")} de bajada / {Texto("subida")} de subida", x, y)
-        ' This reads the client's cantidad column. Because the string always has content, a zero
-        ' prints as $0.00, not as the blank line.
-        y = Dato(g, "Total mensualidad:", $"{Numero("cantidad"):C2} M.N.", x, y)
+        ' This uses the contract tariff, or the client's cantidad column when there is none. Because
+        ' the string always has content, a zero prints as $0.00, not as the blank line.
+        y = Dato(g, "Total mensualidad:", $"{If(contrato.Tarifa > 0, contrato.Tarifa, Numero("cantidad")):C2} M.N.", x, y)
         y = Dato(g, "Folio CRT:", contrato.FolioCrt, x, y)
         y = Dato(g, "Fecha de firma:", contrato.FechaFirma.ToString("dd/MM/yyyy"), x, y)
         y = Dato(g, "Fecha de pago:", $"Día {MikrotikConfiguracion.DiaCargo} de cada mes", x, y)
@@ -291,7 +291,7 @@ Public Class ImpresionContrato
     Private Function DibujarTexto(g As Graphics, contenido As String, x As Single, y As Single,
                                   ancho As Single, alto As Single) As String
         If contenido.Trim() = "" Then Return ""
-        Dim formato As New StringFormat(StringFormatFlags.LineLimit)
+        Using formato As New StringFormat(StringFormatFlags.LineLimit)
         Dim chars As Integer, lines As Integer
         ' LineLimit counts only whole lines that fit, so chars stops at a line boundary and no
         ' line is cut in half between pages.
@@ -300,6 +300,7 @@ Public Class ImpresionContrato
         ' The text is split at exactly the measured count, and the rest is returned for the next
         ' page. When everything fits, "" is returned, which ends the document.
         Return If(chars >= contenido.Length, "", contenido.Substring(chars))
+        End Using
     End Function
 
     Private Function Texto(columna As String) As String
