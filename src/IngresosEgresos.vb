@@ -117,11 +117,11 @@ Public Class IngresosEgresos
 
                 MessageBox.Show(Me, "Registro insertado correctamente.", "Éxito", MessageBoxButtons.OK, MessageBoxIcon.Information)
                 ' This runs after the commit on the same connection. It takes the entradassalidas
-                ' row with the highest id, and that row is the only data PrintPage draws.
+                ' row inserted by this connection, and that row is the only data PrintPage draws.
                 ultimoMovimiento = Datos.Consultar(cn, "SELECT e.*, g.descripcion AS concepto
                      FROM entradassalidas e
                      INNER JOIN gastos_concepto g ON e.concepto_id = g.id
-                     ORDER BY e.id DESC LIMIT 1", Nothing)
+                     WHERE e.id = LAST_INSERT_ID()", Nothing)
             End Using
 
 
@@ -163,6 +163,7 @@ Public Class IngresosEgresos
         ' Centers the title across the page. With a page 850 wide and a title 250 wide, it starts
         ' at x = 300.
         gfx.DrawString(title, fuenteTitulo, Brushes.Black, (e.PageBounds.Width - anchoTitulo) / 2, yPos)
+        fuenteTitulo.Dispose()
         yPos += 40
 
         gfx.DrawString("Fecha de impresión: " & DateTime.Now.ToString("dd/MM/yyyy"), fuente, Brushes.Black, 50, yPos)
@@ -188,7 +189,9 @@ Public Class IngresosEgresos
 
         ' Math.Abs undoes the sign applied for expenses, so -150 prints as "$150.00", the same as
         ' an income of 150.
-        gfx.DrawString("Cantidad: $" & Math.Abs(CDec(row("cantidad"))).ToString("N2"), New Font("Arial", 11, FontStyle.Bold), Brushes.Black, 50, yPos)
+        Using fuenteCantidad As New Font("Arial", 11, FontStyle.Bold)
+            gfx.DrawString("Cantidad: $" & Math.Abs(CDec(row("cantidad"))).ToString("N2"), fuenteCantidad, Brushes.Black, 50, yPos)
+        End Using
         yPos += 40
         Dim dtFestivos As DataTable
         Try
@@ -210,6 +213,7 @@ Public Class IngresosEgresos
         Catch ex As Exception
             gfx.DrawString("Error al cargar días festivos: " & ex.Message, fuente, Brushes.Red, 50, yPos)
         End Try
+        fuente.Dispose()
 
     End Sub
 
