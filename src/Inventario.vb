@@ -118,11 +118,18 @@ Public NotInheritable Class Inventario
         End If
 
         ' padreId of 0 or less becomes NULL, matching the root convention read in Ubicaciones.
-        Datos.Ejecutar("INSERT INTO inventario_ubicacion (padre_id, nombre, tipo) VALUES (@p, @n, @t)",
-                       Datos.Parametros("@p", If(padreId > 0, CObj(padreId), DBNull.Value),
-                                        "@n", limpio, "@t", tipo))
+        Using cn = Datos.AbrirConexion()
+            Using trans = cn.BeginTransaction()
+                Datos.Ejecutar(cn, trans, "INSERT INTO inventario_ubicacion (padre_id, nombre, tipo) VALUES (@p, @n, @t)",
+                               Datos.Parametros("@p", If(padreId > 0, CObj(padreId), DBNull.Value),
+                                                "@n", limpio, "@t", tipo))
 
-        Return Datos.EscalarEntero("SELECT LAST_INSERT_ID()", Nothing, 0)
+                ' Read on the same connection as the insert, because LAST_INSERT_ID is per connection.
+                Dim id = Datos.EscalarEntero(cn, trans, "SELECT LAST_INSERT_ID()", Nothing, 0)
+                trans.Commit()
+                Return id
+            End Using
+        End Using
     End Function
 
     ' -----------------------------------------------------------------
