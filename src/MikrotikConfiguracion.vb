@@ -95,15 +95,17 @@ Public NotInheritable Class MikrotikConfiguracion
         _cargada = True
         Try
             Dim ruta As String = RutaArchivo()
-            ' With no file yet, Guardar writes the current defaults to the file and to the base.
-            ' Then the method returns without reading the base.
+            ' With no file yet, the base is read first, then Guardar writes the resulting values
+            ' to the file and to the base. Then the method returns.
             If Not IO.File.Exists(ruta) Then
+                CargarDeLaBase()
                 Guardar()
                 Return
             End If
             Dim contenido As String = IO.File.ReadAllText(ruta).Trim()
             ' A blank file is treated the same as a missing one.
             If String.IsNullOrWhiteSpace(contenido) Then
+                CargarDeLaBase()
                 Guardar()
                 Return
             End If
