@@ -59,7 +59,14 @@ Public Module MikrotikParser
                 If indiceActual <> "" Then registros.Add(CerrarRegistro(indiceActual, acumulado))
                 indiceActual = coincidencia.Groups(1).Value
                 acumulado.Clear()
-                acumulado.Append(coincidencia.Groups(2).Value)
+                Dim resto = coincidencia.Groups(2).Value
+                Dim posComentario = resto.IndexOf(";;;")
+                If posComentario >= 0 AndAlso resto.Substring(0, posComentario).IndexOf("="c) < 0 Then
+                    acumulado.Append(resto.Substring(0, posComentario))
+                    acumulado.Append(" comment=""").Append(resto.Substring(posComentario + 3).Trim()).Append(""""c)
+                Else
+                    acumulado.Append(resto)
+                End If
             ElseIf indiceActual <> "" Then
                 ' Continuation lines join the current record with a space. Lines before the first
                 ' header are ignored.
