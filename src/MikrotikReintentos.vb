@@ -255,6 +255,9 @@ Public Module MikrotikReintentos
                         ' pudo quedar al corriente, tener una prórroga vigente o haberse dado de
                         ' baja. En esos casos no se hace nada en el router y el pendiente se cierra
                         ' como cancelado con el motivo, para que el administrador vea la razón.
+                        ' El pendiente pudo cancelarse o reemplazarse después de leer la lista.
+                        If Datos.EscalarEntero(conn, "SELECT COUNT(*) FROM mikrotik_pendiente WHERE id = @id AND estado = 'PENDIENTE'",
+                                               Datos.Parametros("@id", pendiente.Id), 0) = 0 Then Continue For
                         Dim motivoCancelacion As String = MotivoParaCancelar(conn, pendiente)
                         ' An empty string means the operation still applies and goes to the
                         ' router.
@@ -376,13 +379,13 @@ Public Module MikrotikReintentos
     End Function
 
     ''' <summary>
-    ''' Matches by id only; the row is closed whatever its current state.
+    ''' Matches by id; only a row still PENDIENTE is closed.
     ''' </summary>
     Private Sub Cerrar(conn As MySqlConnection, id As Integer, estado As String, mensaje As String)
         Datos.Ejecutar(conn, "UPDATE mikrotik_pendiente
                 SET estado = @estado, fecha_cierre = @ahora, ultimo_intento = @ahora,
                     intentos = intentos + 1, ultimo_mensaje = @mensaje
-              WHERE id = @id",
+              WHERE id = @id AND estado = 'PENDIENTE'",
             Datos.Parametros("@estado", estado, "@ahora", DateTime.Now, "@mensaje", Recortar(mensaje, 255),
                              "@id", id))
     End Sub
@@ -393,7 +396,7 @@ Public Module MikrotikReintentos
     Private Sub AnotarIntento(conn As MySqlConnection, id As Integer, mensaje As String)
         Datos.Ejecutar(conn, "UPDATE mikrotik_pendiente
                 SET intentos = intentos + 1, ultimo_intento = @ahora, ultimo_mensaje = @mensaje
-              WHERE id = @id",
+              WHERE id = @id AND estado = 'PENDIENTE'",
             Datos.Parametros("@ahora", DateTime.Now, "@mensaje", Recortar(mensaje, 255), "@id", id))
     End Sub
 
