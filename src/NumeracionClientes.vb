@@ -22,9 +22,10 @@ Public Module NumeracionClientes
             "SELECT MIN(candidato.id)
                FROM (SELECT 1 AS id
                      UNION ALL
-                     SELECT id + 1 FROM cliente) candidato
+                     (SELECT id + 1 FROM cliente FOR UPDATE)) candidato
                LEFT JOIN cliente c ON c.id = candidato.id
-              WHERE c.id IS NULL", conn, transaccion)
+              WHERE c.id IS NULL
+                FOR UPDATE", conn, transaccion)
             ' Zero means no time limit.
             cmd.CommandTimeout = 0
             Dim hueco = cmd.ExecuteScalar()
