@@ -180,7 +180,11 @@ Partial Public Class PLoginForm1
                 FirstOrDefault(Function(r) r.EndsWith("wisp-clientes.jpg", StringComparison.OrdinalIgnoreCase))
             If nombreRecurso IsNot Nothing Then
                 Using flujo As System.IO.Stream = recursos.GetManifestResourceStream(nombreRecurso)
-                    If flujo IsNot Nothing Then Return Image.FromStream(flujo)
+                    If flujo IsNot Nothing Then
+                        Using original As Image = Image.FromStream(flujo)
+                            Return New Bitmap(original)
+                        End Using
+                    End If
                 End Using
             End If
         Catch
