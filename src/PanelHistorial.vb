@@ -62,6 +62,7 @@ Friend Class PanelHistorial
     ' Vacía el panel y avisa por qué.
     Public Sub Limpiar(ByVal porQue As String)
         cubos.Clear()
+        cuboBajoElRaton = -1
         titulo = ""
         aviso = porQue
         Resumen = ""
@@ -131,6 +132,8 @@ Friend Class PanelHistorial
         modoActual = m
         rango = rangoPedido
         titulo = nombre
+        cuboBajoElRaton = -1
+        globo.SetToolTip(Me, "")
 
         Try
             ' The buckets must be built before llenar runs, because the fill methods read
