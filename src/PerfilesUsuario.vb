@@ -201,13 +201,18 @@ Public Module PerfilesUsuario
                 Datos.Parametros("@nombre", item.Item1), 0)
             If formularioId <= 0 Then Continue For   ' el formulario aún no está dado de alta
             If p = Administrador OrElse Not EsVedadaParaColaborador(item.Item1) Then
-                ' A row is inserted only when none exists. An existing row is left as it is,
-                ' whatever its puede_abrir value, and then adds 0 to the count.
+                ' A row is inserted only when none exists. An existing row that does not allow
+                ' opening is set to allow it and counts as moved; otherwise it adds 0 to the count.
                 movidas += Datos.Ejecutar(conn,
                     "INSERT INTO permisos (usuario_id, formulario_id, puede_abrir)
                      SELECT @usuario, @formulario, 1 FROM DUAL
                       WHERE NOT EXISTS (SELECT 1 FROM permisos
                                          WHERE usuario_id = @usuario AND formulario_id = @formulario)",
+                    Datos.Parametros("@usuario", usuarioId, "@formulario", formularioId))
+                movidas += Datos.Ejecutar(conn,
+                    "UPDATE permisos SET puede_abrir = 1
+                      WHERE usuario_id = @usuario AND formulario_id = @formulario
+                        AND COALESCE(puede_abrir, 0) <> 1",
                     Datos.Parametros("@usuario", usuarioId, "@formulario", formularioId))
             Else
                 ' Revoking removes the row. The count adds one for each row removed, or 0 when
@@ -217,7 +222,7 @@ Public Module PerfilesUsuario
                     Datos.Parametros("@usuario", usuarioId, "@formulario", formularioId))
             End If
         Next
-        ' Rows created plus rows removed. 0 means every listed form was already registered in
+        ' Rows created, reopened or removed. 0 means every listed form was already registered in
         ' formularios matched the profile.
         Return movidas
     End Function
