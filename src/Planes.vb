@@ -283,6 +283,8 @@ Public Class planes
     End Function
 
     Private Sub btnEliminar_Click(sender As Object, e As EventArgs)
+        If Sesion.BloqueadoPorSoloConsulta(Me, "eliminar planes") Then Exit Sub
+
         If planSeleccionado = 0 Then
             MostrarEstado("Selecciona un plan de la lista.", True)
             Exit Sub
