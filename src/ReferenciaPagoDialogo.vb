@@ -257,17 +257,19 @@ Public Class referenciaPagoDialogo
                 Avisar("No hay ninguna imagen copiada. Abre la captura, cópiala con Ctrl+C y vuelve a intentar.")
                 Return
             End If
-            Dim imagen As Image = Clipboard.GetImage()
-            If imagen Is Nothing Then
-                Avisar("No se pudo leer la imagen del portapapeles.")
-                Return
-            End If
-            ' The Guid makes every paste its own file, so pastes never overwrite each other. The
-            ' file has to outlive the dialog because its path is handed back in RutaComprobante.
-            Dim rutaTemporal As String = IO.Path.Combine(
-                IO.Path.GetTempPath(), $"comprobante-{Guid.NewGuid():N}.png")
-            ' The image is saved as PNG whatever its original format.
-            imagen.Save(rutaTemporal, ImageFormat.Png)
+            Dim rutaTemporal As String
+            Using imagen As Image = Clipboard.GetImage()
+                If imagen Is Nothing Then
+                    Avisar("No se pudo leer la imagen del portapapeles.")
+                    Return
+                End If
+                ' The Guid makes every paste its own file, so pastes never overwrite each other. The
+                ' file has to outlive the dialog because its path is handed back in RutaComprobante.
+                rutaTemporal = IO.Path.Combine(
+                    IO.Path.GetTempPath(), $"comprobante-{Guid.NewGuid():N}.png")
+                ' The image is saved as PNG whatever its original format.
+                imagen.Save(rutaTemporal, ImageFormat.Png)
+            End Using
             UsarImagen(rutaTemporal, "pegada del portapapeles")
         Catch ex As Exception
             Avisar("No se pudo pegar la imagen: " & ex.Message)
@@ -289,7 +291,10 @@ Public Class referenciaPagoDialogo
                     ' that case, and the empty Catch absorbs a close that happens between the
                     ' check and BeginInvoke.
                     If IsHandleCreated AndAlso Not IsDisposed Then
-                        BeginInvoke(Sub() PintarLectura(lectura, avisoPrevio))
+                        BeginInvoke(Sub()
+                                        ' Only the reading of the image still chosen is painted.
+                                        If ruta = rutaComprobante Then PintarLectura(lectura, avisoPrevio)
+                                    End Sub)
                     End If
                 Catch
                 End Try
@@ -398,12 +403,12 @@ Public Class referenciaPagoDialogo
         ' dejarlo tomado.
         Try
             Dim bytes = File.ReadAllBytes(ruta)
-            Using ms As New MemoryStream(bytes)
-                ' The previous preview is disposed before it is replaced, so repeated pastes don't
-                ' pile up images.
-                If vistaComprobante.Image IsNot Nothing Then vistaComprobante.Image.Dispose()
-                vistaComprobante.Image = Image.FromStream(ms)
-            End Using
+            ' The stream stays open for as long as the image that reads from it.
+            Dim ms As New MemoryStream(bytes)
+            ' The previous preview is disposed before it is replaced, so repeated pastes don't
+            ' pile up images.
+            If vistaComprobante.Image IsNot Nothing Then vistaComprobante.Image.Dispose()
+            vistaComprobante.Image = Image.FromStream(ms)
         Catch
             vistaComprobante.Image = Nothing
         End Try
@@ -447,8 +452,8 @@ Public Class referenciaPagoDialogo
     End Function
 
     Private Sub Aceptar()
-        ' Checks run in order: folio, image, date, amount > 0, amount ≥ this charge, then the
-        ' shared-deposit question. The first failure stops with the dialog still open.
+        ' Checks run in order: folio, image, date, amount > 0, amount ≥ this charge, the account,
+        ' then the shared-deposit question. The first failure stops with the dialog still open.
         Dim folio As String = txtFolio.Text.Trim()
         If folio = "" Then
             Avisar(If(esOxxo,
@@ -487,6 +492,10 @@ Public Class referenciaPagoDialogo
             Avisar($"El deposito dice ${importeDeposito:N2} y a este cobro se le estan aplicando " &
                    $"${importeDeEsteCobro:N2}. Revisa el comprobante.")
             txtImporte.Focus()
+            Return
+        End If
+        If Not CuentaCorrecta() Then
+            txtCuenta.Focus()
             Return
         End If
 
