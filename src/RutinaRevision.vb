@@ -120,7 +120,8 @@ Public Module RutinaRevision
 
     ''' <summary>
     ''' Un conjunto de todas las direcciones IP actualmente ocupadas por
-    ''' clientes o dispositivos de comunidades, para evitar duplicados en el
+    ''' clientes, dispositivos de comunidades o enlaces a internet ya
+    ''' registrados, para evitar duplicados en el
     ''' descubrimiento automático.
     ''' </summary>
     Private Function DireccionesOcupadas() As HashSet(Of String)
@@ -132,7 +133,9 @@ Public Module RutinaRevision
                 For Each fila As DataRow In Datos.Consultar(
                         conn, "SELECT ip FROM cliente WHERE ip IS NOT NULL AND ip <> ''
                      UNION
-                     SELECT ip FROM comunidad_dispositivo WHERE activo = 1", Nothing).Rows
+                     SELECT ip FROM comunidad_dispositivo WHERE activo = 1
+                     UNION
+                     SELECT ip FROM enlace_internet WHERE ip IS NOT NULL AND ip <> ''", Nothing).Rows
                     ips.Add(CStr(fila("ip")).Trim())
                 Next
             End Using
@@ -398,13 +401,15 @@ Public Module RutinaRevision
         End If
 
         ' Blocks with no result are neither counted as failing nor listed.
+        Dim comunidades As List(Of BloqueRevision) =
+            rutina.Bloques.Where(Function(b) b.ComunidadId <> 0).ToList()
         Dim bloquesCaidos As List(Of BloqueRevision) =
-            rutina.Bloques.Where(Function(b) b.Resultado IsNot Nothing AndAlso Not b.Resultado.Exito).ToList()
+            comunidades.Where(Function(b) b.Resultado IsNot Nothing AndAlso Not b.Resultado.Exito).ToList()
 
         If bloquesCaidos.Count = 0 Then
-            texto.AppendLine($"Comunidades: {rutina.Bloques.Count} bloque(s) revisados, todo responde.")
+            texto.AppendLine($"Comunidades: {comunidades.Count} bloque(s) revisados, todo responde.")
         Else
-            texto.AppendLine($"Comunidades: {bloquesCaidos.Count} de {rutina.Bloques.Count} bloque(s) con problema.")
+            texto.AppendLine($"Comunidades: {bloquesCaidos.Count} de {comunidades.Count} bloque(s) con problema.")
             For Each bloque As BloqueRevision In bloquesCaidos
                 texto.AppendLine($"  · {bloque.Titulo}: {bloque.Resultado.PuntoFalla}")
             Next
