@@ -123,7 +123,8 @@ Public Module ServicioCliente
         ' With a single device, its result is returned untouched, without the per-device header.
         If equipos.Count = 1 Then Return principal
 
-        Dim salida As New StringBuilder(principal.Salida)
+        Dim salida As New StringBuilder()
+        salida.AppendLine(principal.Salida)
         Dim detalle As New List(Of String) From {Renglon(equipos(0), principal)}
         Dim hayFalla = Not principal.Exito
         For i = 1 To equipos.Count - 1
