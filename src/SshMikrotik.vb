@@ -30,7 +30,7 @@ Public Class SshMikrotik : Implements IDisposable
         Catch ex As Exception
             UltimoError = ex.Message
             ' Clearing the client makes Conectado report False after a failed attempt.
-            sshClient = Nothing
+            Disconnect()
             Return False
         End Try
     End Function
