@@ -22,6 +22,9 @@ Public Module TemaVisual
     Public Alerta As Color = Color.FromArgb(217, 119, 6)
     Public FondoMdi As Color = Color.FromArgb(220, 230, 241)   ' Azul agrisado — se ve el "papel"
 
+    ' Color de texto del tema anterior, para reconocer etiquetas ya estilizadas.
+    Private TextoPrincipalPrevio As Color = TextoPrincipal
+
     ''' <summary>
     ''' These two fonts are shared by every styled control and are never replaced, so they must not
     ''' be disposed while any form is open.
@@ -72,12 +75,12 @@ Public Module TemaVisual
             ElseIf TypeOf ctrl Is GroupBox Then
                 ctrl.ForeColor = Primario
                 ctrl.BackColor = FondoClaro
+            ElseIf TypeOf ctrl Is TabPage Then
+                ctrl.BackColor = FondoClaro
             ElseIf TypeOf ctrl Is Panel Then
                 ' Only panels still on the default system colour are recoloured, so panels given a
                 ' colour in the designer keep it.
                 If ctrl.BackColor = SystemColors.Control Then ctrl.BackColor = FondoClaro
-            ElseIf TypeOf ctrl Is TabPage Then
-                ctrl.BackColor = FondoClaro
             End If
             ' Children are styled after their parent, and this runs for every control type, not
             ' only containers.
@@ -185,7 +188,7 @@ Public Module TemaVisual
         ' Label colours change only while they are still at the system defaults, so colours set in
         ' the designer survive.
         If lbl.BackColor = SystemColors.Control Then lbl.BackColor = Color.Transparent
-        If lbl.ForeColor = SystemColors.ControlText Then lbl.ForeColor = TextoPrincipal
+        If lbl.ForeColor = SystemColors.ControlText OrElse lbl.ForeColor = TextoPrincipalPrevio Then lbl.ForeColor = TextoPrincipal
     End Sub
 
     Public Sub EstilarCheckBox(chk As CheckBox)
@@ -236,9 +239,13 @@ Public Module TemaVisual
         End Sub
         Protected Overrides Sub OnRenderMenuItemBackground(e As ToolStripItemRenderEventArgs)
             If e.Item.Selected OrElse e.Item.Pressed Then
-                e.Graphics.FillRectangle(New SolidBrush(Secundario), New Rectangle(0, 0, e.Item.Width, e.Item.Height))
+                Using b As New SolidBrush(Secundario)
+                    e.Graphics.FillRectangle(b, New Rectangle(0, 0, e.Item.Width, e.Item.Height))
+                End Using
             Else
-                e.Graphics.FillRectangle(New SolidBrush(Primario), New Rectangle(0, 0, e.Item.Width, e.Item.Height))
+                Using b As New SolidBrush(Primario)
+                    e.Graphics.FillRectangle(b, New Rectangle(0, 0, e.Item.Width, e.Item.Height))
+                End Using
             End If
         End Sub
         Protected Overrides Sub OnRenderItemText(e As ToolStripItemTextRenderEventArgs)
@@ -247,7 +254,9 @@ Public Module TemaVisual
             MyBase.OnRenderItemText(e)
         End Sub
         Protected Overrides Sub OnRenderToolStripBackground(e As ToolStripRenderEventArgs)
-            e.Graphics.FillRectangle(New SolidBrush(Primario), e.AffectedBounds)
+            Using b As New SolidBrush(Primario)
+                e.Graphics.FillRectangle(b, e.AffectedBounds)
+            End Using
         End Sub
         ''' <summary>
         ''' Left empty so that no border is drawn around the strip.
@@ -371,6 +380,7 @@ Public Module TemaVisual
     ''' </summary>
     Public Sub CargarTema(t As TemaConfig)
         Primario = t.Primario : Secundario = t.Secundario : Acento = t.Acento
+        TextoPrincipalPrevio = TextoPrincipal
         FondoClaro = t.FondoClaro : TextoPrincipal = t.TextoPrincipal
         Borde = t.Borde : FilaAlterna = t.FilaAlterna
         Peligro = t.Peligro : Alerta = t.Alerta : FondoMdi = t.FondoMdi
