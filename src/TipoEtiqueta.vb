@@ -85,7 +85,7 @@ Public Class TipoEtiqueta
         End If
 
         Datos.Ejecutar(
-            "INSERT INTO etiqueta_tipo (nombre, ancho_mm, alto_mm, orden) VALUES (@n, @a, @h, (SELECT COALESCE(MAX(orden), 0) + 1 FROM etiqueta_tipo t))",
+            "INSERT INTO etiqueta_tipo (nombre, ancho_mm, alto_mm, orden) SELECT @n, @a, @h, COALESCE(MAX(orden), 0) + 1 FROM etiqueta_tipo",
             Datos.Parametros("@n", limpio, "@a", anchoMm, "@h", altoMm))
 
         Return Datos.EscalarEntero("SELECT LAST_INSERT_ID()", Nothing, 0)
