@@ -367,28 +367,28 @@ Public Class altaContrato
 
         Try
             Using conn As MySqlConnection = Datos.AbrirConexion()
+                Dim reporte As Integer = 0
                 Using tx As MySqlTransaction = conn.BeginTransaction()
                     Try
-                        ' Only the customer insert is inside the transaction. It is committed
-                        ' before the fiscal data, contract and report are written on the same
-                        ' connection, so clienteNuevo already holds a committed id when those
-                        ' steps run.
+                        ' The customer insert, the fiscal data, the contract and the report are
+                        ' written on the same connection inside one transaction, and committed
+                        ' together once all of them have succeeded.
                         clienteNuevo = InsertarCliente(conn, tx, plan)
                         contrato.ClienteId = clienteNuevo
+
+                        ' The person type is saved as the selected item text, either "FISICA" or "MORAL".
+                        Contratos.GuardarDatosFiscales(conn, clienteNuevo,
+                                                       Convert.ToString(cboTipoPersona.SelectedItem),
+                                                       txtRfc.Text, txtRepresentante.Text)
+                        Contratos.Guardar(conn, contrato)
+                        reporte = ReporteTipos.AbrirInstalacionPendiente(conn, clienteNuevo,
+                                                                         DetalleDelReporte(plan))
                         tx.Commit()
                     Catch
                         tx.Rollback()
                         Throw
                     End Try
                 End Using
-
-                ' The person type is saved as the selected item text, either "FISICA" or "MORAL".
-                Contratos.GuardarDatosFiscales(conn, clienteNuevo,
-                                               Convert.ToString(cboTipoPersona.SelectedItem),
-                                               txtRfc.Text, txtRepresentante.Text)
-                Contratos.Guardar(conn, contrato)
-                Dim reporte As Integer = ReporteTipos.AbrirInstalacionPendiente(conn, clienteNuevo,
-                                                                                DetalleDelReporte(plan))
                 ' A cost of 0 skips the charge entirely, including the payment-method prompt, even
                 ' when the box is checked.
                 If chkCobrar.Checked AndAlso costoInstalacion > 0 Then
