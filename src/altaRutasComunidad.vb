@@ -14,6 +14,7 @@ Public Class altaRutasComunidad
         ' The handler is attached only after the combo is bound, so the selection events raised
         ' while DataSource and ValueMember are being set never reach it.
         AddHandler ComboBox1.SelectedIndexChanged, AddressOf ComboBox1_SelectedIndexChanged
+        ComboBox1_SelectedIndexChanged(ComboBox1, EventArgs.Empty)
     End Sub
 
     Private Sub CargarComunidades()
@@ -65,7 +66,7 @@ Public Class altaRutasComunidad
     End Sub
 
     Private Function IpValida(ip As String) As Boolean
-        Dim regex As New Regex("^192\.168\.(1[3-9]|2[0-9]|3[0-9]|4[01])\.(\d{1,3})$")
+        Dim regex As New Regex("^192\.168\.(1[3-9]|2[0-9]|3[0-9]|4[01])\.(25[0-5]|2[0-4]\d|[01]?\d{1,2})$")
         Return regex.IsMatch(ip)
     End Function
 
