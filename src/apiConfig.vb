@@ -6,6 +6,9 @@ Partial Public Class apiConfig
     ''' <summary>Tope de filas de la bitácora que se traen de una vez.</summary>
     Private Const TopeBitacora As Integer = 1000
 
+    ''' <summary>Fuente tachada de las llaves revocadas; se crea una vez y se libera con la ventana.</summary>
+    Private fuenteTachada As Font
+
     ''' <summary>
     ''' The whole interface is built in code here. The control fields declared in the designer part
     ''' are only assigned inside ConstruirInterfaz and the methods it calls.
@@ -96,6 +99,7 @@ Partial Public Class apiConfig
             .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill,
             .Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right}
         AddHandler dgvTokens.CellFormatting, AddressOf dgvTokens_CellFormatting
+        AddHandler Disposed, Sub() fuenteTachada?.Dispose()
         tab.Controls.Add(dgvTokens)
 
         btnRevocar = New Button() With {.Text = "Revocar la seleccionada", .Location = New Point(12, 552),
@@ -142,7 +146,8 @@ Partial Public Class apiConfig
         ' column is not used for this check.
         If Convert.ToString(dgvTokens.Rows(e.RowIndex).Cells("Estado").Value) = "Revocado" Then
             e.CellStyle.ForeColor = Color.Gray
-            e.CellStyle.Font = New Font(dgvTokens.Font, FontStyle.Strikeout)
+            If fuenteTachada Is Nothing Then fuenteTachada = New Font(dgvTokens.Font, FontStyle.Strikeout)
+            e.CellStyle.Font = fuenteTachada
         End If
     End Sub
 
