@@ -46,6 +46,7 @@ Public Class baul
         ' The communities are loaded before the candidates because CargarCandidatos reads the
         ' selected community. Setting the combo's DataSource may already raise
         ' SelectedIndexChanged and load the candidates once before the explicit call.
+        AddHandler FormClosing, Sub(s, e) If Not btnArchivar.Enabled Then e.Cancel = True
         AddHandler Load, Sub()
                              MdiParent = MDIParent1
                              CargarComunidades()
@@ -438,6 +439,8 @@ Public Class baul
                            "Confirmar baja permanente", MessageBoxButtons.YesNo, MessageBoxIcon.Warning,
                            MessageBoxDefaultButton.Button2) <> DialogResult.Yes Then Return
 
+        Dim motivo = txtMotivo.Text.Trim()
+        Dim eliminarRegistro = chkEliminarRegistro.Checked
         EstablecerEnEjecucion(True, marcados.Count)
         Dim archivados = 0
         Dim errores As New List(Of String)
@@ -451,9 +454,8 @@ Public Class baul
                     Dim fila = marcados(indice)
                     Dim idCliente = Convert.ToInt32(fila("id"))
                     Try
-                        ' The reason and the checkbox are read for each client on every pass of
-                        ' the loop.
-                        ArchivoClientes.Archivar(conexion, idCliente, txtMotivo.Text.Trim(), chkEliminarRegistro.Checked)
+                        ' The reason and the checkbox were read once, before the loop.
+                        ArchivoClientes.Archivar(conexion, idCliente, motivo, eliminarRegistro)
                         archivados += 1
                     Catch ex As Exception
                         errores.Add($"{Convert.ToString(fila("Cliente"))}: {ex.Message}")
@@ -565,7 +567,7 @@ Public Class baul
             Return
         End If
 
-        Dim dialogo As New ReintegroDialogo(folio)
+        Using dialogo As New ReintegroDialogo(folio)
         ' Cancelling the dialog returns before any database work.
         If dialogo.ShowDialog(Me) <> DialogResult.OK Then Return
 
@@ -594,6 +596,7 @@ Public Class baul
             MostrarEstado("No se pudo reintegrar: " & ex.Message, True)
             MessageBox.Show(Me, ex.Message, "Reintegrar del baúl", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         End Try
+        End Using
     End Sub
 
 #End Region
