@@ -147,6 +147,8 @@ Public Class conciliacionBancaria
         ' tab's grid, not the grid that raised the event.
         AddHandler dgv.SelectionChanged, Sub() btnConciliar.Enabled = FolioSeleccionado() <> ""
         AddHandler dgv.CellDoubleClick, Sub() VerComprobante()
+        ' Las filas se regeneran al mostrarse por primera vez o al ordenar; se repinta cada vez.
+        AddHandler dgv.DataBindingComplete, Sub() PintarVeredicto(dgv)
         Return dgv
     End Function
 
