@@ -12,8 +12,10 @@ Public Module InicializadorBase
     Private Function CadenaAlServidor(servidor As String, puerto As String, usuario As String, clave As String) As String
         ' The string has no Database key, so the login works against a missing schema. The connect
         ' timeout is 10 seconds.
-        Return $"Server={servidor};Port={puerto};Uid={usuario};Pwd={clave};" &
-               "SslMode=None;AllowPublicKeyRetrieval=True;Connection Timeout=10;"
+        Dim cadena As New MySqlConnectionStringBuilder($"Server={servidor};Port={puerto};Uid={usuario};" &
+               "SslMode=None;AllowPublicKeyRetrieval=True;Connection Timeout=10;")
+        cadena.Password = clave
+        Return cadena.ConnectionString
     End Function
 
     ''' Si el nombre coincide con una base que ya existe. Si no hay conexión, deja

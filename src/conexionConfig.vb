@@ -69,10 +69,13 @@ Partial Public Class conexionConfig
     Private Function CadenaDePrueba() As String
         ' The password is the only field not trimmed, since spaces can be part of it. The same
         ' rule applies when saving.
-        Return $"Server={txtServidor.Text.Trim()};Port={txtPuerto.Text.Trim()};" &
+        Dim cadena As New MySqlConnectionStringBuilder(
+               $"Server={txtServidor.Text.Trim()};Port={txtPuerto.Text.Trim()};" &
                $"Database={txtBase.Text.Trim()};" &
-               $"Uid={txtUsuario.Text.Trim()};Pwd={txtClave.Text};" &
-               "SslMode=None;AllowPublicKeyRetrieval=True;Connection Timeout=8;"
+               $"Uid={txtUsuario.Text.Trim()};" &
+               "SslMode=None;AllowPublicKeyRetrieval=True;Connection Timeout=8;")
+        cadena.Password = txtClave.Text
+        Return cadena.ConnectionString
     End Function
 
     Private Function Validar() As Boolean
