@@ -182,14 +182,17 @@ Public Class correccionFormaDialogo : Inherits Form
         Dim antesAFectivo = señal.Any(
             Function(f) Not ReferenciaPago.RequiereReferencia(CInt(f("forma_id"))))
         Dim despuesAFectivo = Not ReferenciaPago.RequiereReferencia(nueva)
-        ' Cash drops when any ticked receipt was cash and the new method needs a reference. It
-        ' rises only when none of them was cash and the new method is.
+        Dim efectivoAntes = señal.Where(
+            Function(f) Not ReferenciaPago.RequiereReferencia(CInt(f("forma_id")))).Sum(
+            Function(f) Convert.ToDecimal(f("cantidad")))
+        ' Cash drops by the cash portion when any ticked receipt was cash and the new method
+        ' needs a reference. It rises by the non-cash portion when the new method is cash.
         If antesAFectivo AndAlso Not despuesAFectivo Then
-            texto &= vbCrLf & "El efectivo de ese día BAJA " & total.ToString("C2") &
+            texto &= vbCrLf & "El efectivo de ese día BAJA " & efectivoAntes.ToString("C2") &
                 ": ese dinero no está en el cajón, está en el banco."
-        ElseIf Not antesAFectivo Then
-            If despuesAFectivo Then texto &= vbCrLf & "El efectivo de ese día SUBE " &
-                total.ToString("C2") & ": ese dinero sí está en el cajón."
+        ElseIf despuesAFectivo AndAlso efectivoAntes <> total Then
+            texto &= vbCrLf & "El efectivo de ese día SUBE " &
+                (total - efectivoAntes).ToString("C2") & ": ese dinero sí está en el cajón."
         End If
         If ReferenciaPago.RequiereReferencia(nueva) Then
             ' Before the reference dialog has been completed, this shows a reminder.
