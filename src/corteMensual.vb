@@ -262,6 +262,7 @@ Partial Public Class corteMensual
 
     Private Sub MarcarTodos(valor As Boolean)
         dgvMorosos.EndEdit()
+        If tabla Is Nothing Then Return
         For Each fila As DataRow In tabla.Rows
             ' Ticking all skips rows without an identifier. Unticking applies to every row.
             If valor AndAlso String.IsNullOrWhiteSpace(Convert.ToString(fila("Identificador"))) Then Continue For
@@ -271,6 +272,10 @@ Partial Public Class corteMensual
 
     Private Sub btnCortar_Click(sender As Object, e As EventArgs)
         If Sesion.BloqueadoPorSoloConsulta(Me, "aplicar el corte") Then Return
+        If tabla Is Nothing Then
+            MostrarEstado("No hay clientes marcados.", True)
+            Return
+        End If
         dgvMorosos.EndEdit()
 
         ' A row without an identifier can still be ticked by clicking its checkbox, so this filter
