@@ -63,7 +63,9 @@ Public Class cuentaPagoDialogo
             cboForma.ValueMember = "id"
             cboForma.DataSource = Datos.Consultar(
                 "SELECT id, descripcion FROM formapagos ORDER BY descripcion", Nothing)
-        Catch
+        Catch ex As Exception
+            MessageBox.Show("No se pudieron cargar las formas de pago: " & ex.Message,
+                "Cuenta", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
         Controls.Add(cboForma)
         y += 36
@@ -179,7 +181,7 @@ Public Class cuentaPagoDialogo
         cuenta.Notas = txtNotas.Text
         cuenta.Activa = chkActiva.Checked
         Try
-            cuenta.FormaPagoId = Convert.ToInt32(cboForma.SelectedValue)
+            If cboForma.SelectedValue IsNot Nothing Then cuenta.FormaPagoId = Convert.ToInt32(cboForma.SelectedValue)
         Catch
             cuenta.FormaPagoId = 0
         End Try
