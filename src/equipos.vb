@@ -797,6 +797,10 @@ Public Class equipos
                     ' The new id is kept, so a second click on Guardar updates this equipment
                     ' instead of creating another one.
                     equipoSeleccionado = CatalogoEquipos.CrearEquipoDelSistema(conexion, comunidadId, rol, txtNombre.Text.Trim(), ip, mac, txtFirmware.Text.Trim(), ValorEntero(cboMarca), ValorEntero(cboModelo))
+                    ' El alta no recibe la casilla Activo; si se desmarcó, se guarda enseguida.
+                    If Not chkActivo.Checked Then
+                        CatalogoEquipos.GuardarEquipoDelSistema(conexion, equipoSeleccionado, txtNombre.Text.Trim(), mac, txtFirmware.Text.Trim(), ValorEntero(cboMarca), ValorEntero(cboModelo), False, comunidadId, rol, ip)
+                    End If
                 Else
                     CatalogoEquipos.GuardarEquipoDelSistema(conexion, equipoSeleccionado, txtNombre.Text.Trim(), mac, txtFirmware.Text.Trim(), ValorEntero(cboMarca), ValorEntero(cboModelo), chkActivo.Checked, comunidadId, rol, ip)
                 End If
