@@ -548,10 +548,11 @@ Public Class mikrotikDiagnostico
                     guardados += 1
                 Next
 
-                ' The prefix is saved only when the box has text, after normalizing it the
-                ' same way as seeding and discovery.
-                If Not String.IsNullOrWhiteSpace(txtPrefijo.Text) Then
-                    DiagnosticoRed.GuardarPrefijo(conn, comunidad.Id, DiagnosticoRed.NormalizarPrefijo(txtPrefijo.Text))
+                ' The prefix is normalized the same way as seeding and discovery, and saved
+                ' only when NormalizarPrefijo accepts it.
+                Dim prefijoNormalizado As String = DiagnosticoRed.NormalizarPrefijo(txtPrefijo.Text)
+                If prefijoNormalizado <> "" Then
+                    DiagnosticoRed.GuardarPrefijo(conn, comunidad.Id, prefijoNormalizado)
                 End If
 
                 ' Reloading replaces dispositivos, which clears every row state after the
