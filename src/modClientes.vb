@@ -561,6 +561,16 @@ Public Class modClientes
             DateTimePicker2.Value = Convert.ToDateTime(row("ult_pago"))
 
             ComboBox1.SelectedValue = row("id_comunidad")
+            'una comunidad inactiva no viene en el combo: se agrega para conservarla
+            Dim comunidades As DataTable = TryCast(ComboBox1.DataSource, DataTable)
+            If ComboBox1.SelectedValue Is Nothing AndAlso Not row.IsNull("id_comunidad") AndAlso comunidades IsNot Nothing Then
+                Dim com As DataTable = Datos.Consultar("SELECT id, descripcion FROM comunidad WHERE id = @id",
+                    Datos.Parametros("@id", row("id_comunidad")))
+                If com.Rows.Count > 0 Then
+                    comunidades.ImportRow(com.Rows(0))
+                    ComboBox1.SelectedValue = row("id_comunidad")
+                End If
+            End If
             ComboBox2.SelectedValue = row("id_tiposcliente")
 
             CheckBox1.Checked = Convert.ToBoolean(row("contrato"))
@@ -589,9 +599,9 @@ Public Class modClientes
             ' the stored cost.
             CargarPlanes(planOriginal)
             txtMac.Text = Texto(dt, row, "mac")
+            CargarEquipo(Convert.ToInt32(row("id")))
             ' The MAC is stored normalized so the save compares like with like.
             macOriginal = MikrotikServicio.NormalizarMac(txtMac.Text)
-            CargarEquipo(Convert.ToInt32(row("id")))
             ' Locking the id box also stops LostFocus from loading the client again.
             TextBox1.Enabled = False
 
