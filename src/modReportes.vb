@@ -297,6 +297,12 @@ Public Class modReportes
 
         Dim respuesta As String = RichTextBox2.Text.Trim()
         Dim status As Integer = ComboBox1.SelectedIndex
+        If status < 0 Then
+            MessageBox.Show(Me, "Elige el status del reporte de la lista.", "Reporte",
+                            MessageBoxButtons.OK, MessageBoxIcon.Information)
+            ComboBox1.Focus()
+            Return
+        End If
 
         ' Quien le escribe algo a un reporte sin atender y no le cambió el status lo deja
         ' en seguimiento.
