@@ -640,6 +640,7 @@ Public Class pagoClientes
         ' Date only, with the time stripped. The picker is disabled and set to now at load.
         Dim fechaPago As DateTime = DateTimePicker1.Value.Date
         If Not ConfirmarCobro(aCobrar) Then Exit Sub
+        Dim cobroRegistrado As Boolean = False
 
         Try
             Using conexion As MySqlConnection = Datos.AbrirConexion()
@@ -719,6 +720,7 @@ Public Class pagoClientes
                         End Using
 
                         tran.Commit()
+                        cobroRegistrado = True
                     Catch
                         ' Rolls back and rethrows to the outer handler. That handler shows the
                         ' message and leaves before the uploads, the reactivation and the receipt.
@@ -748,6 +750,10 @@ Public Class pagoClientes
             diasFestivos = ObtenerDiasFestivosVigentes(fechaPago.Year, DateTime.Now)
         Catch ex As Exception
             MessageBox.Show(Me, "Error: " & ex.Message)
+            If cobroRegistrado Then
+                SubirComprobantes()
+                ReactivarTrasPago()
+            End If
             Exit Sub
         End Try
 
@@ -919,7 +925,7 @@ Public Class pagoClientes
             Dim sql As String = "SELECT fecha, descripcion FROM dias_festivos WHERE YEAR(fecha) = @anio AND fecha >= @fecha ORDER BY fecha"
             Dim cmd As New MySqlCommand(sql, conexion)
             cmd.Parameters.AddWithValue("@anio", anio)
-            cmd.Parameters.AddWithValue("@fecha", fechaImpresion)
+            cmd.Parameters.AddWithValue("@fecha", fechaImpresion.Date)
 
             Using reader As MySqlDataReader = cmd.ExecuteReader()
                 While reader.Read()
@@ -941,14 +947,16 @@ Public Class pagoClientes
     Private Sub PrintDocument1_PrintPage(sender As Object, e As System.Drawing.Printing.PrintPageEventArgs) Handles PrintDocument1.PrintPage
         Dim g As Graphics = e.Graphics
         Dim y As Integer = 50
-        Dim fuente As New Font("Arial", 10)
-        Dim fuentePequena As New Font("Arial", 8)
-        Dim fuenteNegrita As New Font("Arial", 10, FontStyle.Bold)
-        Dim fuenteGrande As New Font("Arial", 14, FontStyle.Bold)
+        Using fuente As New Font("Arial", 10),
+              fuentePequena As New Font("Arial", 8),
+              fuenteNegrita As New Font("Arial", 10, FontStyle.Bold),
+              fuenteGrande As New Font("Arial", 14, FontStyle.Bold)
 
         ' Logo
         If IO.File.Exists("C:\sistema\logo.png") Then
-            g.DrawImage(Image.FromFile("C:\sistema\logo.png"), 50, y, 100, 100)
+            Using logo As Image = Image.FromFile("C:\sistema\logo.png")
+                g.DrawImage(logo, 50, y, 100, 100)
+            End Using
         End If
 
         If esReimpresion Then
@@ -1080,5 +1088,6 @@ Public Class pagoClientes
                 y += 20
             Next
         End If
+        End Using
     End Sub
 End Class
