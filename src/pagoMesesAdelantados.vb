@@ -353,7 +353,7 @@ Public Class pagoMesesAdelantados
         Dim lista As New List(Of String)
         Dim cmd As New MySqlCommand("SELECT fecha, descripcion FROM dias_festivos WHERE YEAR(fecha) = @anio AND fecha >= @fecha ORDER BY fecha", conn)
         cmd.Parameters.AddWithValue("@anio", anio)
-        cmd.Parameters.AddWithValue("@fecha", fechaImpresion)
+        cmd.Parameters.AddWithValue("@fecha", fechaImpresion.Date)
         Using reader = cmd.ExecuteReader()
             While reader.Read()
                 Dim fecha As Date = reader.GetDateTime("fecha")
@@ -376,7 +376,9 @@ Public Class pagoMesesAdelantados
 
         ' The logo is optional. Its space is reserved either way, so the layout does not shift.
         If IO.File.Exists("C:\sistema\logo.png") Then
-            g.DrawImage(Image.FromFile("C:\sistema\logo.png"), 50, y, 100, 100)
+            Using logo As Image = Image.FromFile("C:\sistema\logo.png")
+                g.DrawImage(logo, 50, y, 100, 100)
+            End Using
         End If
         y += 110
 
@@ -415,6 +417,9 @@ Public Class pagoMesesAdelantados
             Next
         End If
 
+        fuenteNormal.Dispose()
+        fuenteNegrita.Dispose()
+        fuenteMes.Dispose()
     End Sub
 
 End Class
