@@ -120,7 +120,7 @@ Partial Public Class prorrogaDialogo
         ' The user cannot request more days than are left in the period.
         nudDias.Maximum = disponibles
         DescribirVencimiento()
-        txtMotivo.Focus()
+        Me.ActiveControl = txtMotivo
     End Sub
 
     Private Sub DescribirVencimiento()
