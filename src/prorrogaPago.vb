@@ -151,9 +151,9 @@ Partial Class prorrogaPago
                                      "@hoy", Date.Today))
             End Using
 
+            MostrarEstado("", False)
             dgvClientes.DataSource = tablaClientes
             Filtrar()
-            MostrarEstado("", False)
         Catch ex As Exception
             MostrarEstado("No se pudo cargar la lista de clientes: " & ex.Message, True)
         End Try
@@ -251,6 +251,10 @@ Partial Class prorrogaPago
             End Using
         Catch ex As Exception
             MostrarEstado("No se pudo revisar la prórroga del cliente: " & ex.Message, True)
+            lblSeleccion.Text = nombre & " — no se pudo revisar su prórroga."
+            lblSeleccion.ForeColor = Color.Firebrick
+            btnOtorgar.Enabled = False
+            Return
         End Try
 
         Dim estadoAdeudo = If(meses = 0, "sin adeudo vencido", "debe " & meses & " mes(es)")
