@@ -162,9 +162,9 @@ Public Class pruAnt
             ' same block.
             For Each linea In lineas
                 If linea.Contains(";;;") Then comentario = linea.Substring(linea.IndexOf(";;;") + 3).Trim() : Continue For
-                If linea.Contains("name=") Then usuario = ObtenerValorConEspacios(linea, "name=")
+                If linea.Contains("name=") Then usuario = ObtenerValorEntreComillas(linea, "name=")
                 If linea.Contains("profile=") Then perfil = ExtraerValor(linea, "profile=")
-                If linea.Contains("address=") Then ip = ExtraerValor(linea, "address=")
+                If (" " & linea).Contains(" address=") Then ip = ExtraerValor(" " & linea, " address=")
                 If linea.Contains("mac-address=") Then mac = ExtraerValor(linea, "mac-address=")
                 If linea.Contains("comment=") Then comentario = ObtenerValorConEspacios(linea, "comment=")
             Next
@@ -185,6 +185,22 @@ Public Class pruAnt
         Dim pos = texto.IndexOf(clave)
         If pos = -1 Then Return ""
         Return texto.Substring(pos + clave.Length).Trim().Trim(""""c)
+    End Function
+
+    ''' <summary>
+    ''' Takes a quoted value up to its closing quote, so spaces inside stay whole; unquoted values
+    ''' end at the next space.
+    ''' </summary>
+    Private Function ObtenerValorEntreComillas(texto As String, clave As String) As String
+        Dim pos = texto.IndexOf(clave)
+        If pos = -1 Then Return ""
+        Dim inicio = pos + clave.Length
+        If inicio < texto.Length AndAlso texto(inicio) = """"c Then
+            Dim fin = texto.IndexOf(""""c, inicio + 1)
+            If fin = -1 Then fin = texto.Length
+            Return texto.Substring(inicio + 1, fin - inicio - 1).Trim()
+        End If
+        Return ExtraerValor(texto, clave)
     End Function
 
     ''' <summary>
