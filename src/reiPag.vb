@@ -86,7 +86,7 @@ Public Class reiPag
             ' and the list comes back empty.
             Dim cmd As New MySqlCommand("SELECT fecha, descripcion FROM dias_festivos WHERE YEAR(fecha) = @anio AND fecha >= @fecha ORDER BY fecha", conn)
             cmd.Parameters.AddWithValue("@anio", anio)
-            cmd.Parameters.AddWithValue("@fecha", fechaImpresion)
+            cmd.Parameters.AddWithValue("@fecha", fechaImpresion.Date)
             Using reader = cmd.ExecuteReader()
                 While reader.Read()
                     Dim fecha = reader.GetDateTime("fecha")
@@ -139,7 +139,9 @@ Public Class reiPag
         If File.Exists("C:\sistema\logo.png") Then
             ' The logo is optional and is drawn 100x100 from x=50, left of the text column at
             ' x=180.
-            g.DrawImage(Image.FromFile("C:\sistema\logo.png"), 50, y, 100, 100)
+            Using logo = Image.FromFile("C:\sistema\logo.png")
+                g.DrawImage(logo, 50, y, 100, 100)
+            End Using
         End If
         g.DrawString("REIMPRESIÓN", fontTitulo, Brushes.Black, 600, y)
 
@@ -192,6 +194,9 @@ Public Class reiPag
                 y += 20
             Next
         End If
+        fontNormal.Dispose()
+        fontBold.Dispose()
+        fontTitulo.Dispose()
     End Sub
 
     Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click
@@ -225,7 +230,9 @@ Public Class reiPag
 
         ' Logo
         If File.Exists("C:\sistema\logo.png") Then
-            g.DrawImage(Image.FromFile("C:\sistema\logo.png"), 50, y, 100, 100)
+            Using logo = Image.FromFile("C:\sistema\logo.png")
+                g.DrawImage(logo, 50, y, 100, 100)
+            End Using
         End If
 
         ' The text starts at y=60, beside the logo rather than below it. The reprint mark goes in
@@ -279,6 +286,9 @@ Public Class reiPag
                 y += 20
             Next
         End If
+        fontNormal.Dispose()
+        fontBold.Dispose()
+        fontTitulo.Dispose()
     End Sub
 
 End Class
