@@ -113,8 +113,7 @@ Public Class repCli
     End Sub
 
     Private Sub PrintDocument1_PrintPage(sender As Object, e As PrintPageEventArgs) Handles PrintDocument1.PrintPage
-        Dim fuente As New Font("Arial", 9)
-        Dim fuenteTitulo As New Font("Arial", 12, FontStyle.Bold)
+        Using fuente As New Font("Arial", 9), fuenteTitulo As New Font("Arial", 12, FontStyle.Bold)
         Dim posY As Integer = 60
         Dim margenX As Integer = 50
         Dim alturaFila As Integer = 20
@@ -155,6 +154,7 @@ Public Class repCli
         End While
 
         e.HasMorePages = False
+        End Using
     End Sub
 
     Private Sub ComboBox1_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ComboBox1.SelectedIndexChanged
