@@ -187,8 +187,8 @@ Partial Public Class repDiagnosticos
     End Sub
 
     Private Sub dgvClientes_DobleClic(sender As Object, e As DataGridViewCellEventArgs)
-        If dgvClientes.CurrentRow Is Nothing Then Exit Sub
-        Dim vista As DataRowView = TryCast(dgvClientes.CurrentRow.DataBoundItem, DataRowView)
+        If e.RowIndex < 0 Then Exit Sub
+        Dim vista As DataRowView = TryCast(dgvClientes.Rows(e.RowIndex).DataBoundItem, DataRowView)
         ' Without a key there is no client to open, so nothing happens.
         If vista Is Nothing OrElse vista.Row.IsNull("clave") Then Exit Sub
 
