@@ -421,11 +421,12 @@ Public Partial Class repEquipos
         Dim sinPlan = Contar("Paquete", "(sin paquete)")
         Dim atrasados As Integer = 0
         Dim adeudoAtrasados As Decimal = 0
+        Dim vistos As New HashSet(Of String)()
         If resultados.Columns.Contains("Meses_atraso") Then
             For Each fila As DataRow In resultados.Rows
                 ' Meses_atraso is never NULL, since it is coalesced to 0. For example, rows with
                 ' 0, 2 and 5 months owing 0, 400 and 1000 give 2 overdue customers and 1,400.
-                If Convert.ToInt32(fila("Meses_atraso")) > 0 Then
+                If Convert.ToInt32(fila("Meses_atraso")) > 0 AndAlso vistos.Add(Convert.ToString(fila("Clave"))) Then
                     atrasados += 1
                     adeudoAtrasados += Convert.ToDecimal(fila("Adeudo"))
                 End If
@@ -548,9 +549,8 @@ Public Partial Class repEquipos
     Private filaImpresion As Integer
 
     Private Sub documento_PrintPage(sender As Object, e As PrintPageEventArgs)
-        Dim cuerpo As New Font("Arial", 8)
-        Dim titulo As New Font("Arial", 12, FontStyle.Bold)
-        Dim encabezado As New Font("Arial", 8, FontStyle.Bold)
+        Using cuerpo As New Font("Arial", 8), titulo As New Font("Arial", 12, FontStyle.Bold),
+              encabezado As New Font("Arial", 8, FontStyle.Bold)
 
         Dim columnas = New String() {"Cliente", "Comunidad", "Situacion", "Paquete",
             "IP", "MAC", "Marca", "Modelo"}
@@ -594,6 +594,7 @@ Public Partial Class repEquipos
         e.Graphics.DrawString($"{resultados.Rows.Count} cliente(s) · impreso {Date.Now:dd/MM/yyyy HH:mm}",
                               cuerpo, Brushes.Gray, x0, y + 10)
         e.HasMorePages = False
+        End Using
     End Sub
 
     Private Function DescribirFiltros() As String
