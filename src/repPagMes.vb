@@ -170,11 +170,12 @@ Public Class repPagMes
         totalImpreso = 0
 
         ' Mostrar vista preliminar
-        Dim ppd As New PrintPreviewDialog
+        Using ppd As New PrintPreviewDialog
         ppd.Document = pd
         ' Landscape is set before ShowDialog so the preview pages are already laid out landscape.
         pd.DefaultPageSettings.Landscape = True
         ppd.ShowDialog()
+        End Using
     End Sub
 
     ' =============================================
@@ -217,7 +218,7 @@ Public Class repPagMes
     ' =============================================
 
     Private Sub pd_PrintPage(sender As Object, e As PrintPageEventArgs) Handles pd.PrintPage
-        Dim fuente As New Font("Arial", 10)
+        Using fuente As New Font("Arial", 10)
 
         Dim y As Integer = 100
         Dim x As Integer = 50
@@ -227,7 +228,9 @@ Public Class repPagMes
         Dim anchos() As Integer = {80, 200, 100, 100, 120, 120} ' Recibo, Cliente, Cantidad, Comunidad, F.Cargo, F.Pago
 
         ' Título del reporte
-        e.Graphics.DrawString("Reporte de Pagos por Comunidad", New Font("Arial", 14, FontStyle.Bold), Brushes.Black, x + 200, 40)
+        Using fuenteTitulo As New Font("Arial", 14, FontStyle.Bold)
+            e.Graphics.DrawString("Reporte de Pagos por Comunidad", fuenteTitulo, Brushes.Black, x + 200, 40)
+        End Using
 
         ' Encabezado de información de reporte
         e.Graphics.DrawString("Comunidad: " & ComboBox3.Text, fuente, Brushes.Black, x, y - 40)
@@ -278,7 +281,9 @@ Public Class repPagMes
 
         ' Total al final
         y += 20
-        e.Graphics.DrawString("Total: " & totalImpreso.ToString("C2"), New Font("Arial", 10, FontStyle.Bold), Brushes.Black, 50, y)
+        Using fuenteTotal As New Font("Arial", 10, FontStyle.Bold)
+            e.Graphics.DrawString("Total: " & totalImpreso.ToString("C2"), fuenteTotal, Brushes.Black, 50, y)
+        End Using
         e.Graphics.DrawString("Registros: " & tabla.Rows.Count.ToString(), fuente, Brushes.Black, 300, y)
 
         ' Reiniciar para próxima impresión
@@ -286,6 +291,7 @@ Public Class repPagMes
         totalImpreso = 0
 
         e.HasMorePages = False
+        End Using
     End Sub
 
 End Class
