@@ -165,12 +165,13 @@ Public Class reportePagosSimple
         ' Rewinds the row cursor before each preview, so it also restarts from the first row if
         ' the last run stopped partway.
         Me.filaActual = 0
-        Dim previewDlg As New PrintPreviewDialog
+        Using previewDlg As New PrintPreviewDialog
 
         previewDlg.Document = pd
         ' Set before the dialog is shown, so the preview already renders in landscape.
         pd.DefaultPageSettings.Landscape = True
         previewDlg.ShowDialog()
+        End Using
     End Sub
 
     Private Sub ButtonCancelar_Click(ByVal sender As Object, ByVal e As EventArgs) Handles Button2.Click
@@ -200,9 +201,7 @@ Public Class reportePagosSimple
     End Sub
 
     Private Sub pd_PrintPage(ByVal sender As System.Object, ByVal e As System.Drawing.Printing.PrintPageEventArgs) Handles pd.PrintPage
-        Dim fuenteDato As New Font("Arial", 10)
-        Dim fuenteTitulo As New Font("Arial", 14, FontStyle.Bold)
-        Dim fuenteEncabezado As New Font("Arial", 10, FontStyle.Bold)
+        Using fuenteDato As New Font("Arial", 10), fuenteTitulo As New Font("Arial", 14, FontStyle.Bold), fuenteEncabezado As New Font("Arial", 10, FontStyle.Bold)
 
         Dim margenY As Integer = 100
         Dim margenX As Integer = 50
@@ -258,6 +257,7 @@ Public Class reportePagosSimple
         ' is rewound here or the second pass would start past the last row.
         filaActual = 0
         e.HasMorePages = False
+        End Using
     End Sub
 
 End Class
