@@ -134,10 +134,11 @@ Public Class tamanosEtiqueta
     End Sub
 
     Private Sub BtnImpresora_Click(sender As Object, e As EventArgs) Handles BtnImpresora.Click
-        ' The stored printer is emptied before AsegurarImpresora. Its result is ignored, and the
-        ' label shows whatever is stored afterwards.
+        ' The stored printer is emptied before AsegurarImpresora. If no printer is chosen, the
+        ' earlier one is put back, and the label shows whatever is stored afterwards.
+        Dim anterior As String = EtiquetaInventario.Impresora
         EtiquetaInventario.Impresora = ""
-        EtiquetaInventario.AsegurarImpresora(Me)
+        If Not EtiquetaInventario.AsegurarImpresora(Me) Then EtiquetaInventario.Impresora = anterior
         MostrarImpresora()
     End Sub
 
