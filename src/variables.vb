@@ -51,10 +51,14 @@ Module variables
     End Sub
     'funcion que armara la cadena de conexion
     Public Function CadenaConexion() As String
-        Return $"Server={server};Port={puerto};Database={bd};Uid={UsuarioConexion()};Pwd={ClaveConexion()};SslMode=None;AllowPublicKeyRetrieval=True;"
+        Dim cadena As New MySqlConnectionStringBuilder($"Server={server};Port={puerto};Database={bd};Uid={UsuarioConexion()};SslMode=None;AllowPublicKeyRetrieval=True;")
+        cadena.Password = ClaveConexion()
+        Return cadena.ConnectionString
     End Function
     Public Function CadenaConexionServidor() As String
-        Return $"Server={server};Port={puerto};Uid={UsuarioConexion()};Pwd={ClaveConexion()};SslMode=None;AllowPublicKeyRetrieval=True;"
+        Dim cadena As New MySqlConnectionStringBuilder($"Server={server};Port={puerto};Uid={UsuarioConexion()};SslMode=None;AllowPublicKeyRetrieval=True;")
+        cadena.Password = ClaveConexion()
+        Return cadena.ConnectionString
     End Function
     Public Function UsuarioConexion() As String
         If Not SoloConsulta Then Return user
@@ -111,7 +115,9 @@ Module variables
     Public Function GuardarConfiguracionConexion(servidor As String, puertoNuevo As String, usuario As String, clave As String, baseDatos As String) As String
         Try
             Dim contenidoPlano = CifradoConfiguracion.ArmarConfiguracion(servidor, puertoNuevo, usuario, clave, baseDatos)
-            File.WriteAllText(ObtenerRutaConfiguracionConexion(), CifradoConfiguracion.Cifrar(contenidoPlano))
+            Dim rutaArchivo = ObtenerRutaConfiguracionConexion()
+            If Not File.Exists(RutaConfiguracionConexion) Then Directory.CreateDirectory(RutaConfiguracionConexion)
+            File.WriteAllText(rutaArchivo, CifradoConfiguracion.Cifrar(contenidoPlano))
             server = servidor
             puerto = puertoNuevo
             user = usuario
@@ -172,12 +178,14 @@ Module variables
         Try
             ' Siempre se escribe la configuracion cifrada.
             Dim contenidoPlano = CifradoConfiguracion.ArmarConfiguracion(server, puerto, user, pass, bd)
-            File.WriteAllText(ObtenerRutaConfiguracionConexion(), CifradoConfiguracion.Cifrar(contenidoPlano))
+            Dim rutaArchivo = ObtenerRutaConfiguracionConexion()
+            If Not File.Exists(RutaConfiguracionConexion) Then Directory.CreateDirectory(RutaConfiguracionConexion)
+            File.WriteAllText(rutaArchivo, CifradoConfiguracion.Cifrar(contenidoPlano))
         Catch
         End Try
     End Sub
     Private Function ObtenerRutaConfiguracionConexion() As String
-        If Directory.Exists(RutaConfiguracionConexion) Then
+        If Directory.Exists(RutaConfiguracionConexion) OrElse Not File.Exists(RutaConfiguracionConexion) Then
             Return Path.Combine(RutaConfiguracionConexion, "par.txt")
         End If
 
@@ -186,7 +194,7 @@ Module variables
 
     Public Function Num2Text(ByVal value As Double) As String
         Select Case value
-            Case 0 : Num2Text = "zero"
+            Case 0 : Num2Text = "CERO"
             Case 1 : Num2Text = "UN"
             Case 2 : Num2Text = "DOS"
             Case 3 : Num2Text = "TRES"
