@@ -199,6 +199,11 @@ Public Class ClientesTests
             Campo(Of TextBox)(f, "txtFolioCrt").Text = "CRT-77"
             Campo(Of TextBox)(f, "txtPlazo").Text = "12"
             Campo(Of TextBox)(f, "txtInstalacion").Text = "950"
+            ' Si el contrato no se puede guardar, el cliente tampoco queda; el segundo intento no lo duplica.
+            Campo(Of TextBox)(f, "txtFolioCrt").Text = New String("X"c, 41)
+            Boton(f, "Dar de alta").PerformClick()
+            Assert.Equal(0L, Convert.ToInt64(Entorno.Valor("SELECT COUNT(*) FROM cliente WHERE nombre = 'Dora Pérez'")))
+            Campo(Of TextBox)(f, "txtFolioCrt").Text = "CRT-77"
             Boton(f, "Dar de alta").PerformClick()
 
             Dim lbl = Campo(Of Label)(f, "lblEstado").Text
@@ -319,6 +324,8 @@ Public Class ClientesTests
         Entorno.BaseNueva()
         Const ip = "127.77.9.10", mac = "02:C1:1E:09:00:10"
         Dim cat = ClienteConPlan(ip, mac)
+        ' Su comunidad ya no está activa: la ficha la conserva.
+        Datos.Ejecutar("UPDATE comunidad SET estatus = 0 WHERE id = @c", Datos.Parametros("@c", cat.Norte))
         Insertar("INSERT INTO pagos (cliente_id, fecha_cargo, cantidad, fecha_pago, forma_pago) VALUES (1, '2024-02-04', 350, '2024-02-05', 1)")
         Insertar("INSERT INTO pagos (cliente_id, fecha_cargo, cantidad) VALUES (1, '2024-03-04', 350)")
 
@@ -364,8 +371,8 @@ Public Class ClientesTests
             End Using
             CerrarLaLista()
 
-            Assert.Equal("Fernanda Soto|555-1010|" & cat.Plan20 & "|450.00|4M|20M",
-                         Convert.ToString(Entorno.Valor("SELECT CONCAT_WS('|', nombre, telefono, plan_id, cantidad, velocidad_subida, velocidad_bajada) FROM cliente WHERE id = 1")))
+            Assert.Equal("Fernanda Soto|555-1010|" & cat.Plan20 & "|450.00|4M|20M|" & cat.Norte,
+                         Convert.ToString(Entorno.Valor("SELECT CONCAT_WS('|', nombre, telefono, plan_id, cantidad, velocidad_subida, velocidad_bajada, id_comunidad) FROM cliente WHERE id = 1")))
             ' El recibo sin pagar pasa a la cuota nueva; el pagado no se toca.
             Assert.Equal("350.00|450.00", Convert.ToString(Entorno.Valor("SELECT GROUP_CONCAT(cantidad ORDER BY fecha_cargo SEPARATOR '|') FROM pagos WHERE cliente_id = 1")))
             Assert.Equal("350.00|450.00|El cliente contrató más velocidad",

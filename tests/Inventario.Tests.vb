@@ -190,6 +190,9 @@ Public Class InventarioTests
             Campo(Of TextBox)(forma, "txtDescripcion").Text = "San Pedro"
             Pulsar(Campo(Of Button)(forma, "btnGuardar"))
             Dim id = Convert.ToInt32(Entorno.Valor("SELECT id FROM comunidad WHERE descripcion = 'San Pedro' AND estatus = 1"))
+            ' Guardada, la pantalla queda lista para otra comunidad nueva, sin cargar la primera de la lista.
+            Assert.True(Campo(Of Button)(forma, "btnGuardar").Enabled)
+            Assert.Equal("", Campo(Of TextBox)(forma, "txtDescripcion").Text)
 
             Dim rejilla = Campo(Of DataGridView)(forma, "dgvComunidades")
             rejilla.CurrentCell = rejilla.Rows.Cast(Of DataGridViewRow)().First(Function(f) Convert.ToInt32(f.Cells("id").Value) = id).Cells("descripcion")

@@ -410,6 +410,13 @@ Public Class RouterTests
         MikrotikConfiguracion.Cargar(True)
         Assert.Equal(12, MikrotikConfiguracion.DiaCorte)
         Assert.Equal(7, Prorrogas.DiasMaximos())
+
+        ' Una estación sin su archivo toma la configuración de la base, no la pisa con la suya.
+        MikrotikConfiguracion.DiaCorte = 3
+        IO.File.Delete(MikrotikConfiguracion.RutaArchivo())
+        MikrotikConfiguracion.Cargar(True)
+        Assert.Equal(12, MikrotikConfiguracion.DiaCorte)
+        Assert.Equal("12", Entorno.Valor("SELECT valor FROM configuracion WHERE clave = 'dia_corte'"))
     End Sub
 
     ' ---------------------------------------------------------------- reglas
