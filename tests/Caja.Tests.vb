@@ -3,10 +3,10 @@ Imports System.Reflection
 Imports System.Threading
 
 ''' <summary>
-''' Caja. Jobs 27 (Corte de caja: EntregaEfectivo from the toolbar, its Telegram notice, history,
-''' CSV, print; a COLABORADOR's history only reaches the current period), 28 (CajaGeneral),
-''' 29 (correccionFormaPantalla / correccionFormaDialogo), 30 (MoverPago), 31 (conciliacionBancaria),
-''' 32 (cuentasPago / cuentaPagoDialogo), 45 (AboutBox1) and 22 (reportePagosConsolidado).
+''' Caja: Corte de caja (EntregaEfectivo from the toolbar, its Telegram notice, history, CSV, print;
+''' a COLABORADOR's history only reaches the current period), CajaGeneral, correccionFormaPantalla /
+''' correccionFormaDialogo, MoverPago, conciliacionBancaria, cuentasPago / cuentaPagoDialogo, AboutBox1
+''' and reportePagosConsolidado.
 ''' </summary>
 Public Class CajaTests
 

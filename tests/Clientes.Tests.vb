@@ -2,9 +2,9 @@ Imports System.Reflection
 Imports System.Threading
 
 ''' <summary>
-''' Jobs 5 (Principal: lista, filtros, búsqueda, equipos de la comunidad), 7 (altaContrato con su
-''' impresión), 8 (altaClientes con alta en el router), 9 (modClientes: edición, cambio de red,
-''' baúl) y 14 (baul: archivar, consultar, reintegrar, antena).
+''' Principal (lista, filtros, búsqueda, equipos de la comunidad), altaContrato con su impresión,
+''' altaClientes con alta en el router, modClientes (edición, cambio de red, baúl) y baul (archivar,
+''' consultar, reintegrar, antena).
 ''' </summary>
 Public Class ClientesTests
 
@@ -95,7 +95,7 @@ Public Class ClientesTests
         End Sub
     End Class
 
-    ' ---------------------------------------------------------------- job 5
+    ' ---------------------------------------------------------------- Principal
 
     <Fact>
     Public Sub PrincipalListaFiltraBuscaYMuestraLosEquiposDeLaComunidad()
@@ -151,7 +151,7 @@ Public Class ClientesTests
         End Using
     End Sub
 
-    ' ---------------------------------------------------------------- job 7
+    ' ---------------------------------------------------------------- altaContrato
 
     <Fact>
     Public Sub AltaDeContratoGuardaClienteContratoReporteCobroEImprime()
@@ -227,7 +227,7 @@ Public Class ClientesTests
         End Using
     End Sub
 
-    ' ---------------------------------------------------------------- job 8
+    ' ---------------------------------------------------------------- altaClientes
 
     ''' <summary>Lo que el router (el sustituto de stubs/) contesta a una instrucción.</summary>
     Private Shared Function Router(instruccion As String) As String
@@ -290,7 +290,7 @@ Public Class ClientesTests
         End Try
     End Sub
 
-    ' ---------------------------------------------------------------- job 9
+    ' ---------------------------------------------------------------- modClientes
 
     ''' <summary>Cliente 1 activo en Norte con el plan dado, su IP y su MAC, y el paquete siguiente.</summary>
     Private Shared Function ClienteConPlan(ip As String, mac As String) As (Norte As Integer, Plan10 As Integer, Plan20 As Integer)
@@ -444,7 +444,7 @@ Public Class ClientesTests
         End Try
     End Sub
 
-    ' ---------------------------------------------------------------- job 14
+    ' ---------------------------------------------------------------- baul
 
     <Fact>
     Public Sub BaulArchivaConsultaRecogeLaAntenaYReintegra()
@@ -608,7 +608,7 @@ Public Class ClientesTests
 End Class
 
 ''' <summary>
-''' Job 8 en la ventana principal, como la usa el programa: en un proceso propio, porque las pruebas de
+''' altaClientes en la ventana principal, como la usa el programa: en un proceso propio, porque las pruebas de
 ''' arriba abren pantallas fuera de ella y Mono les deja ventanas ya desechadas que luego se repintan.
 ''' </summary>
 Public Class VueltaALaListaTests

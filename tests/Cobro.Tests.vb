@@ -5,10 +5,10 @@ Imports System.Reflection
 Imports System.Threading
 
 ''' <summary>
-''' Cobro from the client screen. Jobs 46 (pagoClientes: receipts in order, payment reference with
+''' Cobro from the client screen: pagoClientes (receipts in order, payment reference with
 ''' the receipt read and uploaded, reactivation, receipt print, Descuento por falla, Ajustar el
-''' paquete), 47 (IngresosEgresos), 48 (ordenes), 50 (reiPag), 51 (pagoMesesAdelantados),
-''' 53 (Prórroga and Caja sin cliente from Principal), 54 (CierreInstalacion) and 55 (Ping).
+''' paquete), IngresosEgresos, ordenes, reiPag, pagoMesesAdelantados,
+''' Prórroga and Caja sin cliente from Principal, CierreInstalacion and Ping.
 ''' </summary>
 Public Class CobroTests
 

@@ -1,9 +1,9 @@
 Imports System.Reflection
 
 ''' <summary>
-''' Jobs 1 (login), 2 (connection and new database), 3 (start-up work of the main window),
-''' 4 (menus by permission and profile), 15 (mantenimientoBD), 16 (permisos, altaUsuarios),
-''' 17 (apiConfig), 18 (modelo.GenerarCuentas), 19 (empresaConfig, contratoPlantilla),
+''' Login, connection and new database, start-up work of the main window, menus by permission and
+''' profile, mantenimientoBD, permisos and altaUsuarios, apiConfig, modelo.GenerarCuentas, empresaConfig
+''' and contratoPlantilla,
 ''' and the rules they rest on: refused logins logged, a schema step applied only once,
 ''' a dropped column put back, a new user granted the screens of the catalogue.
 ''' </summary>
@@ -73,7 +73,7 @@ Public Class InicioTests
                        Datos.Parametros("@n", usuario, "@u", usuario, "@h", variables.CifrarSHA256(clave), "@p", perfil))
     End Sub
 
-    ' ------------------------------------------------------------- 1. entrada
+    ' ------------------------------------------------------------- entrada
 
     <Fact>
     Public Sub EntraComoAdminEnUnaBaseNueva()
@@ -125,7 +125,7 @@ Public Class InicioTests
         End Using
     End Sub
 
-    ' --------------------------------------------- 2. conexión y base nueva
+    ' --------------------------------------------- conexión y base nueva
 
     <Fact>
     Public Sub ConfiguraLaConexionCreaLaBaseYEntraComoAdmin()
@@ -157,7 +157,7 @@ Public Class InicioTests
         End Try
     End Sub
 
-    ' ------------------------------------------------------ 3. arranque
+    ' ------------------------------------------------------ arranque
 
     <Fact>
     Public Sub AlEntrarLaVentanaPrincipalHaceElTrabajoDeArranque()
@@ -211,7 +211,7 @@ Public Class InicioTests
         End Try
     End Sub
 
-    ' -------------------------------------------- 4. menús por permiso y perfil
+    ' -------------------------------------------- menús por permiso y perfil
 
     <Fact>
     Public Sub MenusSegunPermisoYPerfil()
@@ -280,7 +280,7 @@ Public Class InicioTests
         End Try
     End Sub
 
-    ' ------------------------------------------------ 15. mantenimiento de BD
+    ' ------------------------------------------------ mantenimiento de BD
 
     <Fact>
     Public Sub MantenimientoAplicaElEsquemaPendienteYReponeUnaColumna()
@@ -317,7 +317,7 @@ Public Class InicioTests
         Assert.Equal(ModVersionApp.VersionApp, Entorno.Valor("SELECT version_app FROM sistema_migraciones"))
     End Sub
 
-    ' ------------------------------------------------ 16. usuarios y permisos
+    ' ------------------------------------------------ usuarios y permisos
 
     <Fact>
     Public Sub AltaDeColaboradorYGestionDeSusPermisos()
@@ -392,7 +392,7 @@ Public Class InicioTests
         End Try
     End Sub
 
-    ' ------------------------------------------------------------- 17. API
+    ' ------------------------------------------------------------- API
 
     <Fact>
     Public Sub LlavesDeLaApiYSuBitacora()
@@ -436,7 +436,7 @@ Public Class InicioTests
         End Using
     End Sub
 
-    ' --------------------------------------------------- 18. generar cuentas
+    ' --------------------------------------------------- generar cuentas
 
     <Fact>
     Public Sub GenerarCuentasCargaElMesUnaSolaVez()
@@ -463,7 +463,7 @@ Public Class InicioTests
         End Using
     End Sub
 
-    ' ---------------------------------------- 19. empresa y texto del contrato
+    ' ---------------------------------------- empresa y texto del contrato
 
     <Fact>
     Public Sub DatosDeLaEmpresaYTextoDelContrato()

@@ -3,13 +3,12 @@ Imports System.Net.Sockets
 Imports System.Reflection
 
 ''' <summary>
-''' Jobs 10 (Inventario: búsqueda, mover, ficha con foto, lugares, tamaños de etiqueta e impresión),
-''' 11 (Comunidades; Rutas de comunidades: aviso y luego Equipos), 12 (Planes de servicio) y
-''' 13 (Tipos de reporte).
+''' Inventario (búsqueda, mover, ficha con foto, lugares, tamaños de etiqueta e impresión), Comunidades
+''' y Rutas de comunidades (aviso y luego Equipos), Planes de servicio y Tipos de reporte.
 ''' </summary>
 Public Class InventarioTests
 
-    ' ---------------------------------------------------------------- Job 10
+    ' ---------------------------------------------------------------- Inventario
 
     <Fact>
     Public Sub AltaDeArticuloConFotoBusquedaYMovimiento()
@@ -178,7 +177,7 @@ Public Class InventarioTests
         End Using
     End Sub
 
-    ' ---------------------------------------------------------------- Job 11
+    ' ---------------------------------------------------------------- Comunidades y rutas
 
     <Fact>
     Public Sub ComunidadAltaCambioYBaja()
@@ -230,7 +229,7 @@ Public Class InventarioTests
         End Using
     End Sub
 
-    ' ---------------------------------------------------------------- Job 12
+    ' ---------------------------------------------------------------- Planes de servicio
 
     <Fact>
     Public Sub PlanNuevoRevisionPorTarifaYBajaDeUnPlanEnUso()
@@ -271,7 +270,7 @@ Public Class InventarioTests
         End Using
     End Sub
 
-    ' ---------------------------------------------------------------- Job 13
+    ' ---------------------------------------------------------------- Tipos de reporte
 
     <Fact>
     Public Sub TipoDeReporteAltaYRetiro()

@@ -2,11 +2,10 @@ Imports System.Reflection
 Imports System.Threading
 
 ''' <summary>
-''' Jobs 37 (Mapa de la red con «Revisar la red ahora»: RutinaRevision / RevisionClientes),
-''' 38 (Equipos de la red: catálogo y detección desde los vecinos del router), 39 (Verificar
-''' velocidades), 40 (Diagnóstico de enlace por comunidad: topología, cadena de pings, antena por
-''' SSH), 42 (Equipos apagados), 43 (Monitoreo en vivo con PanelHistorial), 44 (Buscar
-''' actualización, ActualizadorApp.BuscarADemanda) y 52 (Diagnóstico del cliente).
+''' Mapa de la red con «Revisar la red ahora» (RutinaRevision / RevisionClientes), Equipos de la red
+''' (catálogo y detección desde los vecinos del router), Verificar velocidades, Diagnóstico de enlace
+''' por comunidad (topología, cadena de pings, antena por SSH), Equipos apagados, Monitoreo en vivo con
+''' PanelHistorial, Buscar actualización (ActualizadorApp.BuscarADemanda) y Diagnóstico del cliente.
 ''' Las IPs de los datos son de 127.0.0.0/8 (el router de prueba contesta el ping por ellas); las
 ''' del router de prueba (172.16.10.x, sus vecinos) sólo se comparan en la base, no se les manda nada.
 ''' </summary>
@@ -59,7 +58,7 @@ Public Class RedTests
         End Using
     End Sub
 
-    ' ---------------------------------------------------------------- job 37
+    ' ---------------------------------------------------------------- mapa de la red
 
     <Fact>
     Public Sub MapaRevisarLaRedGuardaLaRevisionYMarcaLoQueNoResponde()
@@ -119,7 +118,7 @@ Public Class RedTests
         End Using
     End Sub
 
-    ' ---------------------------------------------------------------- job 38
+    ' ---------------------------------------------------------------- equipos de la red
 
     <Fact>
     Public Sub EquiposDetectarDesdeElRouterCompletaModeloMacYFirmware()
@@ -186,7 +185,7 @@ Public Class RedTests
                      Texto("SELECT CONCAT_WS('|', rol, nombre, orden, en_trazo, auditoria) FROM comunidad_dispositivo WHERE ip = '127.0.38.5' AND comunidad_id = @c", "@c", norte))
     End Sub
 
-    ' ---------------------------------------------------------------- job 39
+    ' ---------------------------------------------------------------- velocidades
 
     <Fact>
     Public Sub VelocidadesComparaContraLasColasYAplicaLaDelSistemaAlRouter()
@@ -229,7 +228,7 @@ Public Class RedTests
         End Try
     End Sub
 
-    ' ---------------------------------------------------------------- job 40
+    ' ---------------------------------------------------------------- diagnóstico de enlace
 
     <Fact>
     Public Sub DiagnosticoDeEnlaceCreaLaTopologiaRecorreLaCadenaYConsultaLaAntena()
@@ -313,7 +312,7 @@ Public Class RedTests
         Assert.Equal(4, Numero("SELECT COUNT(*) FROM diagnostico_detalle d JOIN diagnostico_red r ON r.id = d.diagnostico_id WHERE r.cliente_id = @c", "@c", ivan))
     End Sub
 
-    ' ---------------------------------------------------------------- job 42
+    ' ---------------------------------------------------------------- equipos apagados
 
     <Fact>
     Public Sub EquiposApagadosListaLosQueNoRespondieronDelMasViejoAlMasNuevo()
@@ -358,7 +357,7 @@ Public Class RedTests
         End Using
     End Sub
 
-    ' ---------------------------------------------------------------- job 43
+    ' ---------------------------------------------------------------- monitoreo
 
     <Fact>
     Public Sub MonitoreoMuestraEnLineaIncidenciasYElConsumoDelElegido()
@@ -406,7 +405,7 @@ Public Class RedTests
         End Using
     End Sub
 
-    ' ---------------------------------------------------------------- job 44
+    ' ---------------------------------------------------------------- buscar actualización
 
     <Fact>
     Public Sub BuscarActualizacionOfreceLaVersionPublicadaSinInstalarla()
@@ -444,7 +443,7 @@ Public Class RedTests
         Assert.Equal(antes, If(IO.File.Exists(bitacora), IO.File.ReadAllText(bitacora), ""))
     End Sub
 
-    ' ---------------------------------------------------------------- job 52
+    ' ---------------------------------------------------------------- diagnóstico del cliente
 
     <Fact>
     Public Sub DiagnosticoDelClienteRecorreSuCadenaYLoGuardaEnSuHistorial()
@@ -477,7 +476,7 @@ Public Class RedTests
 End Class
 
 ''' <summary>
-''' Job 40 desde el menú de la ventana principal, en un proceso propio: con ella a la vista, las
+''' El diagnóstico de enlace desde el menú de la ventana principal, en un proceso propio: con ella a la vista, las
 ''' ventanas sueltas de RedTests reciben al cerrarse mensajes de Mono.
 ''' </summary>
 Public Class TopologiaDesdeElMenuTests

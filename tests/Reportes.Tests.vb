@@ -4,10 +4,9 @@ Imports System.Threading
 Imports ClosedXML.Excel
 
 ''' <summary>
-''' Reportes. Jobs 20 (RepQuejas «Pendientes» -> modReportes: seguimiento y cierre), 21 (repPagMes,
-''' reportePagosSimple), 23 (repCli: llenado y exportación .xlsx), 24 (repEquipos: llenado y
-''' exportación .xlsx), 25 (repDiagnosticos), 26 (resumenMensual) y 49 (repQueCliente -> altaReportes
-''' -> modReportes); la regla: un reporte no se cierra sin decir qué se hizo, y una instalación
+''' Reportes: RepQuejas «Pendientes» -> modReportes (seguimiento y cierre), repPagMes y
+''' reportePagosSimple, repCli (llenado y exportación .xlsx), repEquipos (llenado y exportación .xlsx),
+''' repDiagnosticos, resumenMensual y repQueCliente -> altaReportes -> modReportes; la regla: un reporte no se cierra sin decir qué se hizo, y una instalación
 ''' pendiente no se guarda desde modReportes.
 ''' </summary>
 Public Class ReportesTests

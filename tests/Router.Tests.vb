@@ -2,10 +2,10 @@ Imports System.Reflection
 Imports System.Threading
 
 ''' <summary>
-''' Jobs 6 (pruAnt: leases y usuarios de hotspot deshabilitados), 33 (mikrotikPanel: alta, corte,
-''' activación, velocidad, revisión, listados, prueba), 34 (mikrotikPendientes: reintentar y
-''' descartar), 35 (corteMensual: corte del periodo a mano), 36 (prorrogaPago con prorrogaDialogo)
-''' y 41 (mikrotikConfig: probar y guardar); y las reglas del corte y la baja automáticos que
+''' pruAnt (leases y usuarios de hotspot deshabilitados), mikrotikPanel (alta, corte, activación,
+''' velocidad, revisión, listados, prueba), mikrotikPendientes (reintentar y descartar), corteMensual
+''' (corte del periodo a mano), prorrogaPago con prorrogaDialogo y mikrotikConfig (probar y guardar);
+''' y las reglas del corte y la baja automáticos que
 ''' MDIParent1 corre al entrar (CorteAutomatico, BajaAutomatica).
 ''' El router es el sustituto de stubs/ (compartido): cada prueba usa MACs, IPs de 127.0.0.0/8 y
 ''' nombres propios, y los quita al terminar.
@@ -182,7 +182,7 @@ Public Class RouterTests
 
     ' ---------------------------------------------------------------- trabajos
 
-    ''' <summary>Job 6: Pruebas Conexión lee los leases y los usuarios de hotspot deshabilitados.</summary>
+    ''' <summary>Pruebas Conexión lee los leases y los usuarios de hotspot deshabilitados.</summary>
     <Fact>
     Public Sub PruebasConexionMuestraLeasesYCortados()
         Preparar()
@@ -214,7 +214,7 @@ Public Class RouterTests
         End Using
     End Sub
 
-    ''' <summary>Job 33: el panel del router da de alta, corta, lista, activa, revisa y cambia la velocidad.</summary>
+    ''' <summary>El panel del router da de alta, corta, lista, activa, revisa y cambia la velocidad.</summary>
     <Fact>
     Public Sub PanelDelRouterAltaCorteYActivacion()
         Preparar()
@@ -267,7 +267,7 @@ Public Class RouterTests
         End Using
     End Sub
 
-    ''' <summary>Job 34: Pendientes del router descarta uno y reintenta el otro en el router.</summary>
+    ''' <summary>Pendientes del router descarta uno y reintenta el otro en el router.</summary>
     <Fact>
     Public Sub PendientesDelRouterDescartaYReintenta()
         Preparar()
@@ -300,7 +300,7 @@ Public Class RouterTests
         End Using
     End Sub
 
-    ''' <summary>Job 35: Corte del periodo por adeudo corta a los morosos marcados, no al que trae prórroga.</summary>
+    ''' <summary>Corte del periodo por adeudo corta a los morosos marcados, no al que trae prórroga.</summary>
     <Fact>
     Public Sub CorteDelPeriodoCortaALosMorosos()
         Preparar()
@@ -328,7 +328,7 @@ Public Class RouterTests
         End Using
     End Sub
 
-    ''' <summary>Job 36: Prórrogas de pago otorga (con su diálogo), reactiva en el router y cancela.</summary>
+    ''' <summary>Prórrogas de pago otorga (con su diálogo), reactiva en el router y cancela.</summary>
     <Fact>
     Public Sub ProrrogaOtorgaReactivaYCancela()
         Preparar()
@@ -377,7 +377,7 @@ Public Class RouterTests
         End Using
     End Sub
 
-    ''' <summary>Job 41: Configuración del router prueba la conexión y guarda; rechaza un día de corte imposible.</summary>
+    ''' <summary>Configuración del router prueba la conexión y guarda; rechaza un día de corte imposible.</summary>
     <Fact>
     Public Sub ConfiguracionDelRouterPruebaYGuarda()
         Preparar()

@@ -1,7 +1,7 @@
 Imports System.Reflection
 
 ''' <summary>
-''' Job 56: la pestaña «Clientes Soluciones» de Principal (DataGridView2 con clientesn); su botón Reportes
+''' La pestaña «Clientes Soluciones» de Principal (DataGridView2 con clientesn); su botón Reportes
 ''' abre repQueClienten -> altaReportesn, el doble clic de un reporte abre modReportesn (seguimiento y
 ''' cierre), y el doble clic de un cliente abre su ficha modClientesn.
 ''' </summary>
