@@ -60,7 +60,7 @@ Public NotInheritable Class CorteEntrega
     Public Shared Function Detalle(ByVal conn As MySqlConnection, ByVal tx As MySqlTransaction, ByVal corteId As Integer?) As DataTable
         ' With an id, this lists that closing's sealed rows. Without one, it lists what is still
         ' pending.
-        Dim S As Boolean = corteId.HasValue
+        Dim sellado As Boolean = corteId.HasValue
         Dim sql As String = String.Format(
             "SELECT * FROM (
                 SELECT p.fecha_pago AS fecha, 'Cobro' AS tipo, CAST(p.id AS CHAR) AS folio,
@@ -91,7 +91,7 @@ Public NotInheritable Class CorteEntrega
                  WHERE {3} AND x.cantidad <> 0
               ) t
               ORDER BY fecha DESC, folio DESC",
-            CondCobro("p.", S), CondCobro("a.", S), CondMov("e.", S), CondMov("x.", S))
+            CondCobro("p.", sellado), CondCobro("a.", sellado), CondMov("e.", sellado), CondMov("x.", sellado))
 
         ' @corte is always bound. For the pending query GetValueOrDefault gives 0, which the
         ' unsealed conditions never reference.

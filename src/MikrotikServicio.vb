@@ -122,11 +122,11 @@ Public Class MikrotikServicio
             $"/ip dhcp-server lease make-static [find mac-address=""{macEsc}"" dynamic=yes]}}"))
         ' 2) Sin lease con esa MAC se crea (con el servidor DHCP configurado, si lo
         '    hay); si ya existe se corrigen su IP y su comentario.
-        Dim cortar2 As String = If(String.IsNullOrWhiteSpace(MikrotikConfiguracion.ServidorDhcp), "",
+        Dim parametroServidor As String = If(String.IsNullOrWhiteSpace(MikrotikConfiguracion.ServidorDhcp), "",
             $" server=""{EscaparValor(MikrotikConfiguracion.ServidorDhcp.Trim())}""")
         salida.AppendLine(Ejecutar(
             $":if ([:len [/ip dhcp-server lease find mac-address=""{macEsc}""]] = 0) do={{" &
-            $"/ip dhcp-server lease add address=""{ipEsc}"" mac-address=""{macEsc}"" comment=""{comEsc}""{cortar2}}} else={{" &
+            $"/ip dhcp-server lease add address=""{ipEsc}"" mac-address=""{macEsc}"" comment=""{comEsc}""{parametroServidor}}} else={{" &
             $"/ip dhcp-server lease set [find mac-address=""{macEsc}""] address=""{ipEsc}"" comment=""{comEsc}""}}"))
         ' This is checked before the queue is touched, so a rejected lease never leaves a queue or
         ' account behind.

@@ -355,8 +355,8 @@ Friend Class PanelHistorial
     Private Sub DibujarBarras(ByVal g As Graphics, ByVal area As Rectangle, ByVal tope As Double)
         ' Horizontal space for each bucket. The bar takes 66% of it and at least 3 px, e.g. 700 px
         ' over 7 days gives a 100 px slot and a 66 px bar.
-        Dim novena As Double = area.Width / cubos.Count
-        Dim ancho As Integer = Math.Max(3, CInt(novena * 0.66))
+        Dim anchoCubo As Double = area.Width / cubos.Count
+        Dim ancho As Integer = Math.Max(3, CInt(anchoCubo * 0.66))
 
         Using relleno As New SolidBrush(TemaVisual.Secundario),
               subidaBrush As New SolidBrush(TemaVisual.Acento),
@@ -370,11 +370,11 @@ Friend Class PanelHistorial
             Dim anchoEti As Single = g.MeasureString("mié 22", TemaVisual.FuenteBase).Width + 6
             ' Label every cada-th bucket. With a 50 px label and 20 px slots, ceil(2.5) = 3, so
             ' every third bucket gets a label.
-            Dim cada As Integer = Math.Max(1, CInt(Math.Ceiling(anchoEti / novena)))
+            Dim cada As Integer = Math.Max(1, CInt(Math.Ceiling(anchoEti / anchoCubo)))
 
             For i As Integer = 0 To cubos.Count - 1
                 Dim c As Cubo = cubos(i)
-                Dim x As Integer = area.Left + CInt(novena * i + (novena - ancho) / 2.0)
+                Dim x As Integer = area.Left + CInt(anchoCubo * i + (anchoCubo - ancho) / 2.0)
 
                 If Not c.HayDato Then
                     g.FillRectangle(vacio, x, area.Bottom - 2, ancho, 2)
@@ -406,13 +406,13 @@ Friend Class PanelHistorial
 
                 ' The hit box covers the whole slot height, not just the bar. It is only set while
                 ' painting, so before the first paint no bucket matches the mouse.
-                c.Caja = New Rectangle(CInt(area.Left + novena * i), area.Top, Math.Max(1, CInt(novena)), area.Height)
+                c.Caja = New Rectangle(CInt(area.Left + anchoCubo * i), area.Top, Math.Max(1, CInt(anchoCubo)), area.Height)
                 cubos(i) = c
 
                 If i Mod cada = 0 Then
                     Dim medida = g.MeasureString(c.Etiqueta, TemaVisual.FuenteBase)
                     g.DrawString(c.Etiqueta, TemaVisual.FuenteBase, If(c.HayDato, texto, vacio),
-                                 CSng(area.Left + novena * i + (novena - medida.Width) / 2.0), area.Bottom + 4)
+                                 CSng(area.Left + anchoCubo * i + (anchoCubo - medida.Width) / 2.0), area.Bottom + 4)
                 End If
             Next
         End Using

@@ -71,10 +71,10 @@ Partial Public Class ajustePlanDialogo
         Dim btnCerrar As Button
         Using conexion = Datos.AbrirConexion()
             ' A customer without a plan passes 0 as the current plan id.
-            Dim paquetesAtencia = AjustePlan.ParaSuTipo(conexion, d.TipoId, If(d.Plan Is Nothing, 0, d.Plan.Id))
+            Dim planesDeSuTipo = AjustePlan.ParaSuTipo(conexion, d.TipoId, If(d.Plan Is Nothing, 0, d.Plan.Id))
             cboPlan.DisplayMember = "etiqueta"
             cboPlan.ValueMember = "id"
-            cboPlan.DataSource = paquetesAtencia
+            cboPlan.DataSource = planesDeSuTipo
 
             Dim correcto As PlanServicio = Nothing
             ' When the pending amount differs from the charged fee, the plan matching that amount

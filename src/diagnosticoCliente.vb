@@ -219,14 +219,14 @@ Public Class diagnosticoCliente
 
                 ' Punto de partida del recorrido: primero la antena que surte a ESTE
                 ' cliente (su emisor asignado).
-                Dim sinEmisor As Boolean = False
+                Dim emisorAsignado As Boolean = False
                 If ipCliente <> "" Then
-                    pasos = DiagnosticoRed.ObtenerCadenaDeCliente(conexion, clienteId, ipCliente, sinEmisor)
+                    pasos = DiagnosticoRed.ObtenerCadenaDeCliente(conexion, clienteId, ipCliente, emisorAsignado)
                 End If
                 ' Used when there is no IP or the client chain came back empty. It walks the
                 ' whole community topology instead.
                 If pasos.Count = 0 Then pasos = DiagnosticoRed.ObtenerTopologia(conexion, comunidadId)
-                avisoSinEmisor = If(sinEmisor, "", "Este cliente no tiene emisor asignado, así que se revisaron todos los del segmento. Asígnaselo en Red › Diagnóstico de enlace, pestaña Topología.")
+                avisoSinEmisor = If(emisorAsignado, "", "Este cliente no tiene emisor asignado, así que se revisaron todos los del segmento. Asígnaselo en Red › Diagnóstico de enlace, pestaña Topología.")
 
                 ' Y al final, el equipo del cliente (su antena o CPE) para revisar si
                 ' responde. Se le pone un orden muy tardío para que quede al final de la

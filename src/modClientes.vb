@@ -98,7 +98,7 @@ Public Class modClientes
     Private Sub ConstruirBarraDeModo()
         ' This runs before ConstruirCampoCosto widens the form, so positions use the form's
         ' starting width. The widening adds room on the right, so the bar still fits afterwards.
-        Dim nClientClient As Integer = Me.ClientSize.Width - 12
+        Dim bordeDerecho As Integer = Me.ClientSize.Width - 12
 
         Dim nPegadoABotones As Integer = TextBox1.Right + 16
         ' 466 is the label (180), a gap (8), the cobro button (120), a gap (8) and the edit button
@@ -107,7 +107,7 @@ Public Class modClientes
         ' The bar sits as far right as the width allows, but never over the id box. With a 643 px
         ' client area, 631 - 466 = 165 is less than 128 + 132 + 16 = 276, so the bar starts at
         ' 276.
-        Dim xDer As Integer = Math.Max(nPegadoABotones, nClientClient - anchoReservado)
+        Dim xDer As Integer = Math.Max(nPegadoABotones, bordeDerecho - anchoReservado)
 
         btnEditar = New Button() With {.Text = "Habilitar edición", .Size = New Size(150, 30), .Location = New Point(xDer + 180 + 8 + 120 + 8, 8)}
         AddHandler btnEditar.Click, Sub() HabilitarEdicion()

@@ -205,8 +205,7 @@ Public Class reportePagosSimple
 
         Dim margenY As Integer = 100
         Dim margenX As Integer = 50
-        ' Despite its name, filaY is the X coordinate of the column start.
-        Dim filaY As Integer = margenX
+        Dim columnaX As Integer = margenX
         Dim espacio As Integer = 25
 
         ' Column widths in header order. The row code adds them up to the same offsets, giving X =
@@ -220,24 +219,24 @@ Public Class reportePagosSimple
 
         Dim encabezados() As String = {"Recibo", "Cliente", "Cantidad", "Comunidad", "F. Cargo", "F. Pago"}
         For i As Integer = 0 To encabezados.Length - 1
-            e.Graphics.DrawString(encabezados(i), fuenteEncabezado, Brushes.Black, filaY, margenY)
-            filaY += espacios(i)
+            e.Graphics.DrawString(encabezados(i), fuenteEncabezado, Brushes.Black, columnaX, margenY)
+            columnaX += espacios(i)
         Next
         margenY += espacio
 
-        filaY = margenX
+        columnaX = margenX
         While filaActual < tabla.Rows.Count
             Dim fila As DataRow = tabla.Rows(filaActual)
-            e.Graphics.DrawString(fila("NoRecibo").ToString(), fuenteDato, Brushes.Black, filaY, margenY)
-            e.Graphics.DrawString(fila("nombre").ToString(), fuenteDato, Brushes.Black, filaY + espacios(0), margenY)
-            e.Graphics.DrawString(Convert.ToDecimal(fila("cantidad")).ToString("C2"), fuenteDato, Brushes.Black, filaY + espacios(0) + espacios(1), margenY)
-            e.Graphics.DrawString(fila("descripcion").ToString(), fuenteDato, Brushes.Black, filaY + espacios(0) + espacios(1) + espacios(2), margenY)
-            e.Graphics.DrawString(Convert.ToDateTime(fila("fecha_cargo")).ToString("dd/MM/yyyy"), fuenteDato, Brushes.Black, filaY + espacios(0) + espacios(1) + espacios(2) + espacios(3), margenY)
+            e.Graphics.DrawString(fila("NoRecibo").ToString(), fuenteDato, Brushes.Black, columnaX, margenY)
+            e.Graphics.DrawString(fila("nombre").ToString(), fuenteDato, Brushes.Black, columnaX + espacios(0), margenY)
+            e.Graphics.DrawString(Convert.ToDecimal(fila("cantidad")).ToString("C2"), fuenteDato, Brushes.Black, columnaX + espacios(0) + espacios(1), margenY)
+            e.Graphics.DrawString(fila("descripcion").ToString(), fuenteDato, Brushes.Black, columnaX + espacios(0) + espacios(1) + espacios(2), margenY)
+            e.Graphics.DrawString(Convert.ToDateTime(fila("fecha_cargo")).ToString("dd/MM/yyyy"), fuenteDato, Brushes.Black, columnaX + espacios(0) + espacios(1) + espacios(2) + espacios(3), margenY)
             ' Unpaid receipts print "-" in the payment date column.
             If IsDBNull(fila("fecha_pago")) Then
-                e.Graphics.DrawString("-", fuenteDato, Brushes.Black, filaY + espacios(0) + espacios(1) + espacios(2) + espacios(3) + espacios(4), margenY)
+                e.Graphics.DrawString("-", fuenteDato, Brushes.Black, columnaX + espacios(0) + espacios(1) + espacios(2) + espacios(3) + espacios(4), margenY)
             Else
-                e.Graphics.DrawString(Convert.ToDateTime(fila("fecha_pago")).ToString("dd/MM/yyyy"), fuenteDato, Brushes.Black, filaY + espacios(0) + espacios(1) + espacios(2) + espacios(3) + espacios(4), margenY)
+                e.Graphics.DrawString(Convert.ToDateTime(fila("fecha_pago")).ToString("dd/MM/yyyy"), fuenteDato, Brushes.Black, columnaX + espacios(0) + espacios(1) + espacios(2) + espacios(3) + espacios(4), margenY)
             End If
             margenY += espacio
             filaActual += 1
