@@ -74,10 +74,10 @@ Public Module BitacoraPlan
                 "@usuario", Sesion.NombreUsuarioActual,
                 "@cliente", clienteId, "@nombre", Recortar(clienteNombre, 60),
                 "@planAnt", If(anterior Is Nothing OrElse anterior.Id = 0, Nothing, CType(anterior.Id, Object)),
-                "@nombreAnt", If(anterior Is Nothing, CType("(sin paquete)", Object), CType(anterior.Nombre, Object)),
+                "@nombreAnt", If(anterior Is Nothing, "(sin paquete)", anterior.Nombre),
                 "@tarifaAnt", If(anterior Is Nothing, 0D, anterior.Tarifa), "@velAnt", velocidadAnterior,
                 "@planNue", If(nuevo Is Nothing OrElse nuevo.Id = 0, Nothing, CType(nuevo.Id, Object)),
-                "@nombreNue", If(nuevo Is Nothing, CType("(sin paquete)", Object), CType(nuevo.Nombre, Object)),
+                "@nombreNue", If(nuevo Is Nothing, "(sin paquete)", nuevo.Nombre),
                 "@tarifaNue", If(nuevo Is Nothing, 0D, nuevo.Tarifa),
                 "@velNue", If(nuevo Is Nothing, "", $"{nuevo.Bajada}/{nuevo.Subida}"),
                 "@motivo", Recortar(motivo, 255), "@estado", estadoRouter))

@@ -590,20 +590,17 @@ Public Module CatalogoEquipos
     ''' MAC, y si el cliente tiene uno solo, ese.
     ''' </summary>
     Private Function AparatoQueSeEstaGuardando(conn As MySqlConnection, clienteId As Integer, ip As String, mac As String) As EquipoCliente
-        Dim ipEsta As String = ip
-        Dim macEsta As String = mac
-
         Dim delCliente As List(Of EquipoCliente) = EquiposDeCliente(conn, clienteId, "")
         If delCliente.Count = 0 Then Return Nothing
 
         ' Rows with an empty stored IP or MAC never match. Both comparisons are
         ' case-insensitive but otherwise exact, so a MAC written with different separators
         ' does not match.
-        Dim porIp As EquipoCliente = delCliente.FirstOrDefault(Function(e) e.Ip <> String.Empty AndAlso e.Ip.Equals(ipEsta, StringComparison.OrdinalIgnoreCase))
+        Dim porIp As EquipoCliente = delCliente.FirstOrDefault(Function(e) e.Ip <> String.Empty AndAlso e.Ip.Equals(ip, StringComparison.OrdinalIgnoreCase))
         If porIp IsNot Nothing Then Return porIp
 
-        If macEsta <> String.Empty Then
-            Dim porMac As EquipoCliente = delCliente.FirstOrDefault(Function(e) e.Mac <> String.Empty AndAlso e.Mac.Equals(macEsta, StringComparison.OrdinalIgnoreCase))
+        If mac <> String.Empty Then
+            Dim porMac As EquipoCliente = delCliente.FirstOrDefault(Function(e) e.Mac <> String.Empty AndAlso e.Mac.Equals(mac, StringComparison.OrdinalIgnoreCase))
             If porMac IsNot Nothing Then Return porMac
         End If
 

@@ -430,15 +430,15 @@ Public Module DiagnosticoAntena
             End If
         Next
 
-        Dim bestH As Integer = -1
+        Dim mejorSuma As Integer = -1
         For hh = 0 To 23
             ' Sums a three-hour window starting at hh that wraps past midnight: hh = 22 adds hours
             ' 22, 23 and 0.
             Dim suma = porHora(hh Mod 24) + porHora((hh + 1) Mod 24) + porHora((hh + 2) Mod 24)
             ' A window needs at least max(3, 40% of Propio) own outages. Because the test is a
             ' strict >, ties keep the earliest hour. Franja stays -1 when no window qualifies.
-            If suma > bestH AndAlso suma >= Math.Max(3, CInt(r.Propio * 0.4)) Then
-                bestH = suma : r.Franja = hh
+            If suma > mejorSuma AndAlso suma >= Math.Max(3, CInt(r.Propio * 0.4)) Then
+                mejorSuma = suma : r.Franja = hh
             End If
         Next
         ' 2592000 is 30 days in seconds, so 25920 s out gives 99.0%.

@@ -599,11 +599,11 @@ Public Partial Class repEquipos
 
     Private Function DescribirFiltros() As String
         Dim partes As New List(Of String) From {Convert.ToString(cboEstatus.SelectedItem)}
-        If Valor(cboComunidad) > 0 Then partes.Add(Convert.ToString(cboComunidad.Text))
+        If Valor(cboComunidad) > 0 Then partes.Add(cboComunidad.Text)
         ' The test is "<> 0" so that the "(sin paquete asignado)" choice (-1) is also named.
-        If Valor(cboPlan) <> 0 Then partes.Add(Convert.ToString(cboPlan.Text))
-        If Valor(cboMarca) > 0 Then partes.Add(Convert.ToString(cboMarca.Text))
-        If Valor(cboModelo) > 0 Then partes.Add(Convert.ToString(cboModelo.Text))
+        If Valor(cboPlan) <> 0 Then partes.Add(cboPlan.Text)
+        If Valor(cboMarca) > 0 Then partes.Add(cboMarca.Text)
+        If Valor(cboModelo) > 0 Then partes.Add(cboModelo.Text)
         If Convert.ToString(cboFalta.SelectedItem) <> "(no filtrar)" Then partes.Add(Convert.ToString(cboFalta.SelectedItem))
         If txtBuscar.Text.Trim() <> "" Then partes.Add($"que digan '{txtBuscar.Text.Trim()}'")
         Return String.Join(" · ", partes)
