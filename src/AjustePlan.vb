@@ -472,11 +472,11 @@ Public Module AjustePlan
 
         ' The history entry is written after the commit and outside the transaction. Its errors
         ' are swallowed, so a logging failure never turns an applied change into a failure. The
-        ' last argument is 1 when the client has an IP and 2 otherwise.
+        ' last argument is EstadoAplicado when the client has an IP and EstadoNoIntentado otherwise.
         If res.Bien Then
             Try
                 BitacoraPlan.Registrar(conn, d.ClienteId, d.Nombre, d.Plan, d.VelocidadFicha, nuevo,
-                  motivo, If(d.Ip <> "", 1, 2))
+                  motivo, If(d.Ip <> "", BitacoraPlan.EstadoAplicado, BitacoraPlan.EstadoNoIntentado))
             Catch
             End Try
         End If

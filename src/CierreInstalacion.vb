@@ -816,7 +816,7 @@ Partial Public Class CierreInstalacion
         ' Con hotspot por MAC la cuenta del cliente es su MAC; si va vacía se le
         ' deja la que ya tenía.
         Dim usuarioHotspot = CuentaDelRouter(mac)
-        Const statusAnterior As Integer = 0
+        Const statusAnterior As Integer = ReporteTipos.StatusActivo
         Dim nota = txtNota.Text.Trim()
         ' Reset before each attempt. After the commit it holds what GenerarPrimerCargo returned,
         ' and Nothing makes the final message show the date the first charge is due instead.
@@ -868,7 +868,7 @@ Partial Public Class CierreInstalacion
                                 fecha_movimiento = @cierre, pendiente = NULL
                           WHERE id = @id", conn, trans)
                         With cmd.Parameters
-                            .AddWithValue("@status", 2)
+                            .AddWithValue("@status", ReporteTipos.StatusTerminado)
                             .AddWithValue("@cierre", fechaMovimiento)
                             .AddWithValue("@respuesta", nota)
                             .AddWithValue("@id", reporteId)
@@ -889,7 +889,7 @@ Partial Public Class CierreInstalacion
                             .AddWithValue("@fecha", fechaMovimiento)
                             .AddWithValue("@usuario", Sesion.NombreUsuarioActual)
                             .AddWithValue("@antes", statusAnterior)
-                            .AddWithValue("@despues", 2)
+                            .AddWithValue("@despues", ReporteTipos.StatusTerminado)
                             .AddWithValue("@nota", nota)
                         End With
                         cmd.ExecuteNonQuery()

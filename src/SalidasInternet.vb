@@ -270,7 +270,7 @@ Public Class PasoDiagnostico
         Get
             ' Only replies slower than 50 ms are slow, and exactly 50 ms is not. A missing or
             ' failed ping is never slow.
-            Return Ping IsNot Nothing AndAlso Ping.Respondio AndAlso Ping.LatenciaMs > 50
+            Return Ping IsNot Nothing AndAlso Ping.Respondio AndAlso Ping.LatenciaMs > Auditoria.LatenciaAltaMs
         End Get
     End Property
 End Class

@@ -88,7 +88,7 @@ Public Class altaReportes
                     "@cliente", idcliente,
                     "@tipo", tipo,
                     "@detalles", RichTextBox1.Text,
-                    "@status", 0))
+                    "@status", ReporteTipos.StatusActivo))
 
             MsgBox("Actualizado")
             Close()

@@ -927,7 +927,7 @@ Public Class modClientes
             Using cx = Datos.AbrirConexion()
                 folio = BitacoraPlan.Registrar(cx, idCliente, TextBox2.Text.Trim(),
                     PlanOriginalCompleto(), $"{bajadaOriginal}/{subidaOriginal}", plan, motivo,
-                    If(aplicar, 0, 2))
+                    If(aplicar, BitacoraPlan.EstadoPendiente, BitacoraPlan.EstadoNoIntentado))
             End Using
         Catch ex As Exception
             MessageBox.Show(Me, "El cambio de paquete se guardó, pero no se pudo registrar en la bitácora: " & ex.Message,
@@ -958,7 +958,7 @@ Public Class modClientes
             Using mk As New MikrotikServicio()
                 Dim conexion = mk.Conectar()
                 If Not conexion.Exito Then
-                    AnotarRouter(folio, 0, conexion.Mensaje)
+                    AnotarRouter(folio, BitacoraPlan.EstadoPendiente, conexion.Mensaje)
                     MessageBox.Show(Me, "El paquete quedó guardado, pero no se pudo entrar al router:" & vbCrLf & vbCrLf & conexion.Mensaje & vbCrLf & vbCrLf &
                                     "El cambio queda como PENDIENTE de aplicar. Termínalo desde Red › Panel del router cuando vuelva la conexión.",
                                     "Velocidad en el router", MessageBoxButtons.OK, MessageBoxIcon.Warning)
@@ -969,7 +969,7 @@ Public Class modClientes
                 resultado = mk.CambiarVelocidad(cuenta, ipCorte, plan.Subida, plan.Bajada, True)
             End Using
         Catch ex As Exception
-            AnotarRouter(folio, 0, ex.Message)
+            AnotarRouter(folio, BitacoraPlan.EstadoPendiente, ex.Message)
             MessageBox.Show(Me, "El paquete quedó guardado, pero el cambio de velocidad en el router falló: " & ex.Message & vbCrLf & vbCrLf &
                             "El cambio queda como PENDIENTE de aplicar.",
                             "Velocidad en el router", MessageBoxButtons.OK, MessageBoxIcon.Warning)
@@ -978,7 +978,7 @@ Public Class modClientes
             Cursor = Cursors.Default
         End Try
 
-        AnotarRouter(folio, If(resultado.Exito, 1, 0), resultado.Mensaje)
+        AnotarRouter(folio, If(resultado.Exito, BitacoraPlan.EstadoAplicado, BitacoraPlan.EstadoPendiente), resultado.Mensaje)
         'y queda grabada en la bitácora propia del router
         Try
             Using cx = Datos.AbrirConexion()

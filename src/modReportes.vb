@@ -255,8 +255,8 @@ Public Class modReportes
         ' Status 2 is the third combo entry, "Terminado". The close button is shown only for an
         ' installation report that is not yet closed, and the combo is locked for as long as the
         ' button shows.
-        Dim esInstalacion = claveTipo.Equals("INSTALACION", StringComparison.OrdinalIgnoreCase)
-        Dim yaCerrado = status = 2
+        Dim esInstalacion = claveTipo.Equals(ReporteTipos.ClaveInstalacion, StringComparison.OrdinalIgnoreCase)
+        Dim yaCerrado = status = ReporteTipos.StatusTerminado
 
         btnCerrarInstalacion.Visible = esInstalacion AndAlso Not yaCerrado
         ComboBox1.Enabled = Not btnCerrarInstalacion.Visible
@@ -306,13 +306,13 @@ Public Class modReportes
 
         ' Quien le escribe algo a un reporte sin atender y no le cambió el status lo deja
         ' en seguimiento.
-        If status = statusOriginal AndAlso respuesta <> "" AndAlso status = 0 Then
-            status = 1
+        If status = statusOriginal AndAlso respuesta <> "" AndAlso status = ReporteTipos.StatusActivo Then
+            status = ReporteTipos.StatusEnProceso
         End If
 
         ' A report can only be closed with a response written, because that response is the only
         ' record of the visit.
-        If status = 2 AndAlso respuesta = "" Then
+        If status = ReporteTipos.StatusTerminado AndAlso respuesta = "" Then
             MessageBox.Show(Me,
                             "Para cerrar el reporte hay que escribir qué se hizo." & vbCrLf & vbCrLf &
                             "Es lo único que va a quedar de esta visita.",
