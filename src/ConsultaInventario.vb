@@ -185,7 +185,7 @@ Partial Public Class ConsultaInventario
 
         ' Apostrophes are doubled because RowFilter encloses text in single quotes; O'Brien
         ' becomes 'O''Brien'.
-        Dim texto = EscaparLike(TextFiltro.Text.Trim()).Replace("'", "''")
+        Dim texto = Datos.EscaparLike(TextFiltro.Text.Trim()).Replace("'", "''")
         If texto <> "" Then
             condiciones.Add(String.Format("(descripcion LIKE '%{0}%' OR codigo LIKE '%{1}%' OR ", texto, texto) &
                             String.Format("noserie LIKE '%{0}%' OR familia LIKE '%{1}%' OR mac LIKE '%{2}%')",
@@ -198,7 +198,7 @@ Partial Public Class ConsultaInventario
         If lugar IsNot Nothing Then
             ' This is a prefix match, so any ubicacion that begins with the route counts as being
             ' in that place.
-            condiciones.Add(String.Format("ubicacion LIKE '{0}%'", EscaparLike(lugar.Ruta).Replace("'", "''")))
+            condiciones.Add(String.Format("ubicacion LIKE '{0}%'", Datos.EscaparLike(lugar.Ruta).Replace("'", "''")))
         End If
 
         If ComboEstado.SelectedIndex > 0 Then
@@ -215,19 +215,6 @@ Partial Public Class ConsultaInventario
             _tabla.DefaultView.RowFilter = ""
         End Try
     End Sub
-
-    ' Brackets and wildcards are enclosed in brackets so LIKE reads them literally.
-    Private Shared Function EscaparLike(valor As String) As String
-        Dim sb As New System.Text.StringBuilder()
-        For Each c As Char In valor
-            If c = "["c OrElse c = "]"c OrElse c = "*"c OrElse c = "%"c Then
-                sb.Append("["c).Append(c).Append("]"c)
-            Else
-                sb.Append(c)
-            End If
-        Next
-        Return sb.ToString()
-    End Function
 
     Private Function IdsSeñalados() As List(Of Integer)
         Dim ids As New List(Of Integer)

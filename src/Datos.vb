@@ -181,4 +181,17 @@ Public Module Datos
         Next
     End Sub
 
+    ''' <summary>Brackets and wildcards are enclosed in brackets so a RowFilter LIKE reads them
+    ''' literally.</summary>
+    Public Function EscaparLike(valor As String) As String
+        Dim sb As New System.Text.StringBuilder()
+        For Each c As Char In valor
+            If c = "["c OrElse c = "]"c OrElse c = "*"c OrElse c = "%"c Then
+                sb.Append("["c).Append(c).Append("]"c)
+            Else
+                sb.Append(c)
+            End If
+        Next
+        Return sb.ToString()
+    End Function
 End Module

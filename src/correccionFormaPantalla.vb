@@ -120,19 +120,6 @@ Partial Public Class correccionFormaPantalla
         If rejilla.Columns.Contains(columna) Then rejilla.Columns(columna).HeaderText = encabezado
     End Sub
 
-    ' Wraps the LIKE wildcard and bracket characters in brackets so they match literally.
-    Private Shared Function EscaparLike(valor As String) As String
-        Dim sb As New System.Text.StringBuilder()
-        For Each c As Char In valor
-            If c = "["c OrElse c = "]"c OrElse c = "*"c OrElse c = "%"c Then
-                sb.Append("[").Append(c).Append("]")
-            Else
-                sb.Append(c)
-            End If
-        Next
-        Return sb.ToString()
-    End Function
-
     Private Sub Filtrar()
         If Me.pagosCobrados Is Nothing Then Exit Sub
 
@@ -145,7 +132,7 @@ Partial Public Class correccionFormaPantalla
             ' Name and form match anywhere in the text, but the customer key must match exactly:
             ' typing 12 finds key 12 and not 120.
             Me.pagosCobrados.DefaultView.RowFilter =
-                $"nombre LIKE '%{EscaparLike(texto)}%' OR forma LIKE '%{EscaparLike(texto)}%' OR CONVERT(clave, 'System.String') = '{texto}'"
+                $"nombre LIKE '%{Datos.EscaparLike(texto)}%' OR forma LIKE '%{Datos.EscaparLike(texto)}%' OR CONVERT(clave, 'System.String') = '{texto}'"
         End If
 
         lblEstado.ForeColor = Color.DimGray
