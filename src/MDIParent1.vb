@@ -470,11 +470,10 @@ Public Class MDIParent1
     ''' </summary>
     Private Sub RevisarBajasPorAdeudo()
         Try
-            ' Unlike the cut, here the permission decides whether the write-offs run at all.
-            ' Without "baul", nothing is processed.
-            If Not Sesion.PuedeAbrir("baul") Then Exit Sub
             Dim resumen As ResumenBaja = BajaAutomatica.CorrerSiToca()
             If resumen Is Nothing Then Exit Sub
+            ' As with the cut, the permission decides only who sees the report.
+            If Not Sesion.PuedeAbrir("baul") Then Exit Sub
             Dim informe As String = BajaAutomatica.Informe(resumen)
             If informe = "" Then Exit Sub
             MessageBox.Show(Me, informe, "Bajas por adeudo", MessageBoxButtons.OK,

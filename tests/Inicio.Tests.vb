@@ -187,6 +187,36 @@ Public Class InicioTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The write-offs run at login whoever logs in; only the report needs the baul permission.
+    ''' </summary>
+    <Fact>
+    Public Sub LaBajaPorAdeudoCorreAunqueQuienEntraNoTengaElBaul()
+        Entorno.BaseNueva()
+        NuevoUsuario("cobrador", "cobra", "COLABORADOR")
+        Dim cliente = NuevoCliente("Debe tres periodos", 300D)
+        Datos.Ejecutar("UPDATE cliente SET fecha_alta = CURDATE() - INTERVAL 1 YEAR WHERE id = @c", Datos.Parametros("@c", cliente))
+        Dim inicioDeMes = New Date(Date.Today.Year, Date.Today.Month, 1)
+        For i = 1 To 3
+            Datos.Ejecutar("INSERT INTO pagos (cliente_id, fecha_cargo, cantidad) VALUES (@c, @f, 300)",
+                           Datos.Parametros("@c", cliente, "@f", inicioDeMes.AddMonths(-i)))
+        Next
+        MikrotikConfiguracion.BajaAutomaticaActiva = True
+        MikrotikConfiguracion.MesesParaBajaAutomatica = 3
+        MikrotikConfiguracion.Guardar()
+        Try
+            Using avisos As New Avisos(DialogResult.No)
+                Assert.NotNull(Entrar("cobrador", "cobra"))
+                Assert.Equal(0, Numero("SELECT estatus FROM cliente WHERE id = @c", "@c", cliente))
+                Assert.DoesNotContain(avisos.Textos, Function(t) t.StartsWith("Bajas por adeudo"))
+            End Using
+        Finally
+            MikrotikConfiguracion.BajaAutomaticaActiva = False
+            MikrotikConfiguracion.Guardar()
+            SoltarPrincipal()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub LosCambiosDeCostoSeAvisanUnaSolaVezDesdeElAccesoAnterior()
         Entorno.BaseNueva()
