@@ -14,8 +14,9 @@ Module variables
     Public puerto As String = "3306"
     Public Const BaseOperacion As String = "wisp_op"
     Public Const BaseHistorica As String = "wisp"
-    Private Const UsuarioSoloLectura As String = "wisp_consulta"
-    Private Const ClaveSoloLectura As String = "CAMBIAR_CLAVE_SOLO_LECTURA"
+    ' The read-only account of the historic base; par.txt may name another (user_consulta, password_consulta).
+    Private UsuarioSoloLectura As String = "wisp_consulta"
+    Private ClaveSoloLectura As String = "CAMBIAR_CLAVE_SOLO_LECTURA"
     ' La base operativa (pruebas) no debe levantar advertencias de solo lectura;
     ' solo la base historica (produccion real) las activa.
     Public ReadOnly Property SoloConsulta As Boolean
@@ -103,6 +104,8 @@ Module variables
             user = ObtenerValorConfiguracion(valores, "user", "usuario", "uid", user)
             pass = ObtenerValorConfiguracion(valores, "password", "pass", "pwd", "clave", pass)
             bd = ObtenerValorConfiguracion(valores, "database", "base", "bd", "dbname", bd)
+            UsuarioSoloLectura = ObtenerValorConfiguracion(valores, "user_consulta", "usuario_consulta", UsuarioSoloLectura)
+            ClaveSoloLectura = ObtenerValorConfiguracion(valores, "password_consulta", "clave_consulta", ClaveSoloLectura)
         Catch
             server = "localhost"
             puerto = "3306"
@@ -114,7 +117,8 @@ Module variables
 
     Public Function GuardarConfiguracionConexion(servidor As String, puertoNuevo As String, usuario As String, clave As String, baseDatos As String) As String
         Try
-            Dim contenidoPlano = CifradoConfiguracion.ArmarConfiguracion(servidor, puertoNuevo, usuario, clave, baseDatos)
+            Dim contenidoPlano = CifradoConfiguracion.ArmarConfiguracion(servidor, puertoNuevo, usuario, clave, baseDatos) &
+                vbLf & $"user_consulta={UsuarioSoloLectura}" & vbLf & $"password_consulta={ClaveSoloLectura}"
             Dim rutaArchivo = ObtenerRutaConfiguracionConexion()
             If Not File.Exists(RutaConfiguracionConexion) Then Directory.CreateDirectory(RutaConfiguracionConexion)
             File.WriteAllText(rutaArchivo, CifradoConfiguracion.Cifrar(contenidoPlano))
