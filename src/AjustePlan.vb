@@ -377,11 +377,12 @@ Public Module AjustePlan
                 Dim baja As Boolean = EsBajada(d, nuevo)
                 ' The notice text is built here with the initial detalle text and built again once
                 ' the router step has set detalle.
-                Dim mensaje = AvisoTelegram.DeBajadaDePlan(
+                Dim armarMensaje = Function() AvisoTelegram.DeBajadaDePlan(
                    d.Nombre, d.ClienteId, "", d.CuotaFicha, nuevo.Tarifa,
                    d.BajadaFicha, nuevo.Bajada, d.SubidaFicha, nuevo.Subida,
                    If(d.Plan Is Nothing, "(sin plan)", d.Plan.Nombre), nuevo.Nombre,
                    res.CargosTocados, detalle, motivo, Sesion.NombreUsuarioActual, DateTime.Now)
+                Dim mensaje = armarMensaje()
 
                 ' The log row goes in before the router is touched so that its id exists; its
                 ' detalle is filled in after the router result is known.
@@ -431,11 +432,7 @@ Public Module AjustePlan
                             Return res
                         End If
                         detalle = "router: " & nuevo.Bajada & "/" & nuevo.Subida & " aplicado"
-                        mensaje = AvisoTelegram.DeBajadaDePlan(
-                           d.Nombre, d.ClienteId, "", d.CuotaFicha, nuevo.Tarifa,
-                           d.BajadaFicha, nuevo.Bajada, d.SubidaFicha, nuevo.Subida,
-                           If(d.Plan Is Nothing, "(sin plan)", d.Plan.Nombre), nuevo.Nombre,
-                           res.CargosTocados, detalle, motivo, Sesion.NombreUsuarioActual, DateTime.Now)
+                        mensaje = armarMensaje()
                     End Using
                 End If
 
