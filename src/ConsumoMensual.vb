@@ -208,12 +208,8 @@ Public Module ConsumoMensual
     ''' <summary>Marca el periodo como reiniciado: a partir de ese momento baja,
     ''' sub y la velocidad salen del monitor, que ya arranca del cero.</summary>
     Private Sub MarcarReiniciado(conn As MySqlConnection, cuenta As String, periodo As Date)
-        Try
-            Datos.Ejecutar(conn, "UPDATE consumo_mensual SET reiniciado = 1 WHERE cuenta = @cuenta AND periodo = @periodo",
-                Datos.Parametros("@cuenta", cuenta, "@periodo", periodo))
-        Catch
-            Throw
-        End Try
+        Datos.Ejecutar(conn, "UPDATE consumo_mensual SET reiniciado = 1 WHERE cuenta = @cuenta AND periodo = @periodo",
+            Datos.Parametros("@cuenta", cuenta, "@periodo", periodo))
     End Sub
 
     ''' <summary>Las cifras capturadas de un cliente, del más reciente al más viejo.</summary>
