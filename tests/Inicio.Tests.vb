@@ -195,7 +195,6 @@ Public Class InicioTests
         Entorno.BaseNueva()
         NuevoUsuario("cobrador", "cobra", "COLABORADOR")
         Dim cliente = NuevoCliente("Debe tres periodos", 300D)
-        Datos.Ejecutar("UPDATE cliente SET fecha_alta = CURDATE() - INTERVAL 1 YEAR WHERE id = @c", Datos.Parametros("@c", cliente))
         Dim inicioDeMes = New Date(Date.Today.Year, Date.Today.Month, 1)
         For i = 1 To 3
             Datos.Ejecutar("INSERT INTO pagos (cliente_id, fecha_cargo, cantidad) VALUES (@c, @f, 300)",
